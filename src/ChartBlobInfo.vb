@@ -168,8 +168,8 @@ Public Class ChartBlobInfo
         ''' </summary>
         Public Shared Function GetNextChartBLob(ByVal lBlobInfoRow As RZX2.RSZW_BLOBINFO, ByVal itBlobData As RZX2.RSZW_BLOBDATATable, _
                 ByRef Lines4Prev As Int32, ByVal LineLen As Int32) As ChartBlobInfo3x
-            Dim ABlobSerie As ChartSerie, ABlobData As RZX2.RSZW_BLOBDATA, lChartBlob As ChartBlobInfo3x
-            Dim DataLine As String, DataLineLen As Integer
+            Dim ABlobData As RZX2.RSZW_BLOBDATA, lChartBlob As ChartBlobInfo3x
+            Dim DataLine As Byte(), DataLineLen As Integer
             Dim i As Integer, j As Integer, w As Integer, NumOfLines As Integer, Ind As Integer
 
             lChartBlob = New ChartBlobInfo3x

@@ -39,6 +39,10 @@ Public Interface IWADAlternativeTemplateRepresentation
     Delegate Sub ItemRemovedEventHandler(ByVal iTechname As String)
     Delegate Sub DataprovidersRemovedEventHandler()
     Delegate Sub DataproviderRemovedEventHandler(ByVal iTechname As String)
+    Event ItemsRemoved As ItemsRemovedEventHandler
+    Event ItemRemoved As ItemRemovedEventHandler
+    Event DataprovidersRemoved As DataprovidersRemovedEventHandler
+    Event DataproviderRemoved As DataproviderRemovedEventHandler
 #End Region
 
     Delegate Function DelegObtainRepresentationCallback(ByVal iObtainValidAcceptedXML As Boolean) As Boolean

@@ -61,25 +61,25 @@ Public Class WADSplitTemplate
     ''' item(s) removed 
     ''' </summary>
     ''' <remarks></remarks>
-    Friend Event ItemsRemoved As IWADAlternativeTemplateRepresentation.ItemsRemovedEventHandler
+    Friend Event ItemsRemoved As IWADAlternativeTemplateRepresentation.ItemsRemovedEventHandler Implements IWADAlternativeTemplateRepresentation.ItemsRemoved
 
     ''' <summary>
     ''' Single Item removed
     ''' </summary>
     ''' <remarks></remarks>
-    Friend Event ItemRemoved As IWADAlternativeTemplateRepresentation.ItemRemovedEventHandler
+    Friend Event ItemRemoved As IWADAlternativeTemplateRepresentation.ItemRemovedEventHandler Implements IWADAlternativeTemplateRepresentation.ItemRemoved
 
     ''' <summary>
     ''' data providers all removed (One event for all if multiple removed)
     ''' </summary>
     ''' <remarks></remarks>
-    Friend Event DataprovidersRemoved As IWADAlternativeTemplateRepresentation.DataprovidersRemovedEventHandler
+    Friend Event DataprovidersRemoved As IWADAlternativeTemplateRepresentation.DataprovidersRemovedEventHandler Implements IWADAlternativeTemplateRepresentation.DataprovidersRemoved
 
     ''' <summary>
     ''' a datasource has been removed
     ''' </summary>
     ''' <remarks></remarks>
-    Friend Event DataproviderRemoved As IWADAlternativeTemplateRepresentation.DataproviderRemovedEventHandler
+    Friend Event DataproviderRemoved As IWADAlternativeTemplateRepresentation.DataproviderRemovedEventHandler Implements IWADAlternativeTemplateRepresentation.DataproviderRemoved
 #End Region
     ''' <summary>
     ''' While True, InjectandAssignItem puts new items first under the extract's document element

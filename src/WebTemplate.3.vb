@@ -5,8 +5,6 @@ Imports com.sap.bi.et.xml.lowlevel
 Imports com.sap.bi.et.xmlservices
 
 Partial Public Class WebTemplate
-    Inherits WADSnapShots.IUDPrimaryObject
-
     Implements WADConst.IWebTemplate
     Implements IWebTemplateControllerCalls
 

@@ -706,7 +706,7 @@ Partial Public Class WebTemplate
     End Get
   End Property
 
-  ReadOnly Property ItemTags() As ArrayList
+  ReadOnly Property ItemTags() As ArrayList Implements IWebTemplate.ItemTags
     Get
       'Check this for nodes that do not qualify: <bi:item webitem="" ... /> toplevel combined with <bi:item type=TnT..>...</bi:item>
       Dim lTagsColl As Xml.XmlNodeList = ItemTagsXML.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr)
@@ -1245,7 +1245,7 @@ Partial Public Class WebTemplate
   Private Sub TrimTextNodes(ByVal iXMLNode As Xml.XmlNode)
     Dim lChildXMLText As Xml.XmlNode
     For Each lChildXMLText In iXMLNode.ChildNodes
-      If lChildXMLText.NodeType = Xml.XmlNodeType.Text Then
+      If lChildXMLText.NodeType = System.Xml.XmlNodeType.Text Then
         ' Example: " a\r\nb " becomes "a  b". The carriage return and the line feed are each
         ' replaced by a space.
         lChildXMLText.InnerText = lChildXMLText.InnerText.Trim.Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbCrLf, " ")

@@ -5,7 +5,8 @@ Imports com.sap.bi.et.wad.pageobjects.CSIs
 Imports com.sap.bi.et.wad.snapshots
 Imports com.sap.bi.et.common.appl
 Imports com.sap.bi.et.wad.wadconst
-Imports com.sap.bi.et.wad.wadconst.IWebTemplate
+Imports ITemplateInternalState = com.sap.bi.et.wad.wadconst.IWebTemplate.ITemplateInternalState
+Imports EnumTemplateType = com.sap.bi.et.wad.wadconst.IWebTemplate.EnumTemplateType
 Imports System.Xml
 Imports com.sap.bi.et.wad.WADServices
 Imports System.Collections.Generic
