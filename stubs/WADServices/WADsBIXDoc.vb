@@ -14,7 +14,9 @@ Namespace com.sap.bi.et.wad.WADServices
         End Enum
 
         Public Shared Function GetXPATHValueorDBNull(ByVal iNode As XmlNode, ByVal iXPath As String) As Object
-            Throw New NotImplementedException
+            Dim lNode As XmlNode = iNode.SelectSingleNode(iXPath, BINamespaceManager.xmlnsmgr)
+            If lNode Is Nothing Then Return DBNull.Value
+            Return lNode.Value
         End Function
 
         Public Shared Sub SetXPATHCreating(ByVal iNode As XmlElement, ByVal iXPath As String, ByVal iValue As String)
@@ -22,7 +24,13 @@ Namespace com.sap.bi.et.wad.WADServices
         End Sub
 
         Public Shared Sub RemoveXPathNodes(ByVal iNode As XmlNode, ByVal iXPath As String)
-            Throw New NotImplementedException
+            For Each lNode As XmlNode In iNode.SelectNodes(iXPath, BINamespaceManager.xmlnsmgr)
+                If TypeOf lNode Is XmlAttribute Then
+                    CType(lNode, XmlAttribute).OwnerElement.RemoveAttributeNode(CType(lNode, XmlAttribute))
+                ElseIf lNode.ParentNode IsNot Nothing Then
+                    lNode.ParentNode.RemoveChild(lNode)
+                End If
+            Next
         End Sub
 
         Public Shared Function CreateEmptyParamIfMissing(ByVal iNode As XmlElement, ByVal iName As String) As XmlElement
@@ -50,11 +58,11 @@ Namespace com.sap.bi.et.wad.WADServices
         End Sub
 
         Public Shared Function isDPNode(ByVal iNode As XmlNode, ByVal iDeep As Boolean) As Boolean
-            Throw New NotImplementedException
+            Return iNode IsNot Nothing AndAlso iNode.NodeType = XmlNodeType.Element AndAlso iNode.LocalName = "data_provider" AndAlso iNode.NamespaceURI = BINamespaceManager.biuri
         End Function
 
         Public Shared Function isItemNode(ByVal iNode As XmlNode, ByVal iDeep As Boolean) As Boolean
-            Throw New NotImplementedException
+            Return iNode IsNot Nothing AndAlso iNode.NodeType = XmlNodeType.Element AndAlso iNode.LocalName = "item" AndAlso iNode.NamespaceURI = BINamespaceManager.biuri
         End Function
 
         Public Shared Function GetUniqueAttribValueStringArray(ByVal iNode As XmlNode, ByVal iXPath As String, ByVal iAttribute As String) As String()
@@ -79,15 +87,28 @@ Namespace com.sap.bi.et.wad.WADServices
 
         Public Class Simple
             Public Shared Function getParameterNode(ByVal iNode As XmlElement, ByVal iName As String) As XmlElement
-                Throw New NotImplementedException
+                For Each lParam As XmlNode In iNode.ChildNodes
+                    If lParam.NodeType = XmlNodeType.Element AndAlso lParam.LocalName = "param" AndAlso lParam.NamespaceURI = BINamespaceManager.biuri AndAlso
+                       CType(lParam, XmlElement).GetAttribute("name") = iName Then Return CType(lParam, XmlElement)
+                Next
+                Return Nothing
             End Function
 
             Public Shared Function getParameterNodeCreating(ByVal iNode As XmlElement, ByVal iName As String) As XmlElement
-                Throw New NotImplementedException
+                Dim lParam As XmlElement = getParameterNode(iNode, iName)
+                If lParam Is Nothing Then
+                    lParam = iNode.OwnerDocument.CreateElement(BINamespaceManager.biprefix, "param", BINamespaceManager.biuri)
+                    lParam.SetAttribute("name", iName)
+                    iNode.AppendChild(lParam)
+                End If
+                Return lParam
             End Function
 
             Public Shared Function setParameterIfDistinct(ByVal iNode As XmlElement, ByVal iName As String, ByVal iValue As String) As Boolean
-                Throw New NotImplementedException
+                Dim lParam As XmlElement = getParameterNodeCreating(iNode, iName)
+                If lParam.HasAttribute("value") AndAlso lParam.GetAttribute("value") = iValue Then Return False
+                lParam.SetAttribute("value", iValue)
+                Return True
             End Function
         End Class
 
