@@ -95,7 +95,7 @@ Public Class WADsLargeData
         End If
 
         If iNode.NodeType = XmlNodeType.Element Then
-            If iNode.LocalName = "param" AndAlso iNode.NamespaceURI = "http://xml.vendor.example/2005/01/bi/wad/bisp" Then
+            If iNode.LocalName = "param" AndAlso iNode.NamespaceURI = BINamespaceManager.biuri Then
                 Dim lMetaInfo As WADcMetadata.ParamEntry
                 lMetaInfo = WADcMetadata.getParameter(CType(iNode, XmlElement).GetAttribute("name"))
                 If lMetaInfo IsNot Nothing Then
@@ -245,7 +245,7 @@ Public Class WADsLargeData
     End Sub ' sextractLargeData
 
     Private Shared Sub extractLargeDataOnNode(ByVal iNode As XmlNode)
-        If iNode.LocalName = "param" AndAlso iNode.NamespaceURI = "http://xml.vendor.example/2005/01/bi/wad/bisp" Then
+        If iNode.LocalName = "param" AndAlso iNode.NamespaceURI = BINamespaceManager.biuri Then
             Dim lMetaInfo As WADcMetadata.ParamEntry
             lMetaInfo = WADcMetadata.getParameter(CType(iNode, XmlElement).GetAttribute("name"))
             If lMetaInfo IsNot Nothing Then

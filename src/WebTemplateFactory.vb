@@ -113,7 +113,7 @@ Public Class WebTemplateFactory
             newTemplate.SetXMLFromStringDirect(xmlString)
         Else
             Log.Push(Log.Level.WARNING, String.Concat("$ File not found: ", iTypeName), Nothing)
-            newTemplate.SetXMLFromStringDirect(String.Concat("<bi:pattern type='", iTypeName, "' id='", newTemplate.TechName, "' xmlns:bi='http://xml.vendor.example/2005/01/bi/wad/bisp' />"))
+            newTemplate.SetXMLFromStringDirect(String.Concat("<bi:pattern type='", iTypeName, "' id='", newTemplate.TechName, "' xmlns:bi='" & BINamespaceManager.biuri & "' />"))
         End If
 
         ' Applied after the XML is set, so it acts on the loaded document and the fallback
@@ -128,7 +128,7 @@ Public Class WebTemplateFactory
         Dim newTemplate As WebTemplate = New WebTemplate(oUDController)
         With newTemplate
             If iAsFragment Then
-                newTemplate.SetXMLFromStringDirect("<bi:library xmlns:bi='http://xml.vendor.example/2005/01/bi/wad/bisp' >" & _
+                newTemplate.SetXMLFromStringDirect("<bi:library xmlns:bi='" & BINamespaceManager.biuri & "' >" & _
                           "<!-- " & _
                           "THIS IS A LIBRARY, NOT A TEMPLATE! " & vbNewLine & " INFORMATION CONTAINED WITHIN (LIB)ITEMS reflects the actual data. " & vbNewLine & _
                           "INFORMATION IN HERE MAY NOT REFLECT THE CURRENT (LIB)ITEM-STATE!!!" & _
