@@ -2623,7 +2623,7 @@ Partial Public Class WebTemplate
     Catch ex As Xml.XmlException
       ' an undeclared namespace prefix is declared on the root element and the load is retried.
       Dim lMatch As System.Text.RegularExpressions.Match = _
-        System.Text.RegularExpressions.Regex.Match(ex.Message, "'([^']+)' is an undeclared namespace")
+        System.Text.RegularExpressions.Regex.Match(ex.Message, "'([^']+)' is an undeclared")
       If lMatch.Success AndAlso idepth < 10 Then
         ' The sample is scanned for namespace declarations only on the first pass, because retries
         ' pass an empty sample.

@@ -339,7 +339,7 @@ Public Class WebTemplate35
 
     ''' <summary>
     ''' Retries r.LoadXml up to 10 more times, each time declaring the prefix named by the
-    ''' XmlException on the root tag. Only a message matching the "is an undeclared namespace"
+    ''' XmlException on the root tag. Only a message matching the "is an undeclared"
     ''' pattern is handled; any other exception is rethrown unchanged. The patched text is
     ''' handed back through aParsedString.
     ''' </summary>
@@ -350,7 +350,7 @@ Public Class WebTemplate35
             r.LoadXml(aParsedString)
         Catch ex As XmlException
             lMsg = ex.Message
-            lMat = Regex.Match(lMsg, "'([^']+)' is an undeclared namespace")
+            lMat = Regex.Match(lMsg, "'([^']+)' is an undeclared")
             ' idepth counts retries. At depth 10 the next undeclared prefix is rethrown, so
             ' there are at most 11 load attempts in all.
             If lMat.Success AndAlso idepth < 10 Then

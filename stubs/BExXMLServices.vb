@@ -102,8 +102,9 @@ Namespace com.sap.bi.et.common.BExXMLServices
             Return lResult
         End Function
 
+        ''' <summary>The result replaces the content; a failing rule leaves the content as it was.</summary>
         Public Sub TransformInplaceByRule(ByVal iRule As wad.wadconst.XSLTRule, ByVal iArgs As BExXSLTArgumentList)
-            LoadXml(TransformByRuleNONXML(iRule, iArgs))
+            LoadXml(TransformByRule(iRule, iArgs).OuterXml)
         End Sub
 #End Region
 

@@ -2,6 +2,8 @@
 ' (com.sap.bi.et.wad.WADServices): parameter and item type metadata read from Resources.MDFile,
 ' parameter overlay, parameter arrangement and standard alignments.
 Imports System.Xml
+Imports System.Linq
+Imports System.Collections.Generic
 Imports com.sap.bi.et.common.BExXMLServices
 Imports com.sap.bi.et.wad.wadconst
 
@@ -105,8 +107,30 @@ Namespace com.sap.bi.et.wad.WADServices
     End Class
 
     Public Class WADsPrepareParameterSet
+        ''' <summary>
+        ''' Puts the direct bi:param children of every item and data provider in the normal order:
+        ''' a stable sort by name. The parameters take the places that parameters held before, so
+        ''' the other children stay where they are. The template is not needed here.
+        ''' </summary>
         Public Shared Sub ArrangeDocument(ByVal iDoc As XmlDocument, ByVal iTemplate As Object)
-            Throw New NotImplementedException
+            If iDoc Is Nothing Then Return
+            For Each lOwner As XmlElement In iDoc.SelectNodes("//bi:item | //bi:data_provider", BINamespaceManager.xmlnsmgr)
+                Dim lParams As New List(Of XmlElement)
+                For Each lParam As XmlElement In lOwner.SelectNodes("bi:param", BINamespaceManager.xmlnsmgr)
+                    lParams.Add(lParam)
+                Next
+                Dim lSorted As List(Of XmlElement) = lParams.OrderBy(Function(p) p.GetAttribute("name"), StringComparer.Ordinal).ToList()
+                If Not lSorted.SequenceEqual(lParams) Then
+                    Dim lSlots As New List(Of XmlNode)
+                    For Each lParam As XmlElement In lParams
+                        lSlots.Add(iDoc.CreateComment(""))
+                        lOwner.ReplaceChild(lSlots(lSlots.Count - 1), lParam)
+                    Next
+                    For i As Integer = 0 To lSlots.Count - 1
+                        lOwner.ReplaceChild(lSorted(i), lSlots(i))
+                    Next
+                End If
+            Next
         End Sub
     End Class
 
