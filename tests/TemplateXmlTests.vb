@@ -97,6 +97,11 @@ Public Class TemplateXmlTests
         Assert.Equal("urn:text", lDoc.DocumentElement.NamespaceURI)
         Assert.Equal("urn:table", lDoc.DocumentElement.FirstChild.NamespaceURI)
 
+        ' The copy in the older template class does the same.
+        lText = "<bi:bisp><bi:item /></bi:bisp>"
+        WebTemplate35.LoadXMLForcingNamespaces(lDoc, lText, New Hashtable)
+        Assert.Equal(BINamespaceManager.biuri, lDoc.DocumentElement.FirstChild.NamespaceURI)
+
         ' Other parse errors are not retried.
         Assert.Throws(Of XmlException)(Sub() WebTemplate.LoadXMLForcingNamespaces(lDoc, "<bi:a>", New Hashtable))
     End Sub
