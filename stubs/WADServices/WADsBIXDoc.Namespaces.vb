@@ -47,7 +47,9 @@ Namespace com.sap.bi.et.wad.WADServices
                     If Not lMatch.Success OrElse lDepth = 10 Then Throw
                     Dim lPrefix As String = lMatch.Groups(1).Value
                     Dim lURI As String = If(CStr(lNamespaces(lPrefix)), BINamespaceManager.biuri)
-                    Dim lNew As String = Regex.Replace(lText, "^(\s*(?:<\?[^>]+\?>\s*)?<[^?!][^\s/>]*)", "$1 xmlns:" & lPrefix & "=""" & lURI & """")
+                    ' The URI is escaped for the attribute and for the replacement pattern.
+                    Dim lValue As String = lURI.Replace("&", "&amp;").Replace("""", "&quot;").Replace("$", "$$")
+                    Dim lNew As String = Regex.Replace(lText, "^(\s*(?:<\?[^>]+\?>\s*)?<[^?!][^\s/>]*)", "$1 xmlns:" & lPrefix & "=""" & lValue & """")
                     If lNew = lText Then Throw
                     lText = lNew
                 End Try
