@@ -232,6 +232,7 @@ Public Class TemplateXmlTests
             Assert.Equal(lFallback.TechName, lFallback.XML.DocumentElement.GetAttribute("id"))
             Assert.False(lFallback.XML.DocumentElement.HasAttribute("patternversion"))
             Assert.True(lFallback.isPattern())
+            Assert.Equal("CW_MISSING", lFallback.CWTypeName)
 
             Assert.Null(msFactory.CreateNewPatternTMPLTemplate("", "3"))
         Finally
