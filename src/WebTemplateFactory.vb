@@ -437,8 +437,7 @@ Public Class WebTemplateFactory
 
 
     Public Shared Sub ErrorsKillThread()
-        fErrorsPushingThread.Suspend()
-        fErrorsPushingThread.Abort()
+        ErrorUpdateWaitTimeMS = -1
     End Sub
 
     Private Shared Sub ErrorsThreadStart()
