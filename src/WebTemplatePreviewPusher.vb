@@ -35,6 +35,14 @@ Public Class WebTemplatePreviewPusher
     End Sub
 
     ''' <summary>
+    ''' The shared constructor runs on the first use of the type, at the latest when the error
+    ''' refresh first hands over a best XML, and starts the pusher thread once per process.
+    ''' </summary>
+    Shared Sub New()
+        PreviewThreadStart()
+    End Sub
+
+    ''' <summary>
     ''' Delay in milliseconds, so 60000 is one minute. It is read before every sleep, so a
     ''' change takes effect after the current wait ends.
     ''' </summary>
@@ -74,12 +82,38 @@ Public Class WebTemplatePreviewPusher
 
     Private Shared Function DoPushPreview() As Boolean
         msPending = True
+        DoPushPreview = RefreshPreview()
         msPending = False
     End Function
 
+    ''' <summary>
+    ''' Makes the layout preview of the best XML that the error refresh handed over, writes its
+    ''' markup to a new file of the cache folder and raises PreviewUpdate with the file's URL and
+    ''' the current template. Only a changed XML is previewed, and it counts as shown before the
+    ''' split, so a failed split is not tried again for the same XML. False only when it failed.
+    ''' </summary>
     Private Shared Function RefreshPreview() As Boolean
         Dim lOut As Boolean = False
-
+        Dim lXMLString As String
+        SyncLock fsPreviewLockObject
+            lXMLString = fsPreviewCurrentBestXML
+        End SyncLock
+        If lXMLString Is Nothing OrElse lXMLString = msLastPreviewXMLString Then Return True
+        msLastPreviewXMLString = lXMLString
+        Try
+            Dim lXML As New common.BExXMLServices.BExXMLDoc
+            lXML.LoadXml(lXMLString)
+            Splitter.HTMLText = Nothing
+            Splitter.XMLToSplitTemplate(lXML)
+            If Splitter.HTMLText Is Nothing Then Return lOut
+            Dim lFN As String = common.BExFileServices.ResolveFilename("cache\Preview_" & common.BExGUID.GetGuid25() & ".html")
+            common.BExFileServices.StringToFileFN(lFN, Splitter.HTMLText)
+            RaiseEvent PreviewUpdate(New Uri(lFN).AbsoluteUri, WebTemplateFactory.CurTemplate)
+            lOut = True
+        Catch ex As Exception
+            common.appl.Log.Debug.Exception("Preview push failed", ex)
+        End Try
+        Return lOut
     End Function
 
 #End Region
