@@ -280,8 +280,8 @@ Public Class ChartBlobInfo3x
             lByteIdx = 0
             Dim lNewDataRow As RSZW_BLOBDATA
             For lIdx = 1 To lNumOfLines Step 1
-                ' The first line of the first blob is read as Item(1 + 0).
-                lNewDataRow = itBlobData.Item(lIdx + Lines4Prev)
+                ' The tables are 0-based: the first line of the first blob is Item(0 + 0).
+                lNewDataRow = itBlobData.Item(lIdx - 1 + Lines4Prev)
                 lNewDataLine = lNewDataRow.LINE
                 lIdx2 = 0
                 For lLineIdx = 0 To LineLen - 1 Step 1
@@ -325,6 +325,7 @@ Public Class ChartBlobInfo3x
             ' A Nothing reference child makes InsertAfter place the new node first among
             ' aNode's children.
             aNode.InsertAfter(lNewNode, Nothing)
+            lNewNode.SetAttribute("name", "CHARTINFO")
             lNewNode.SetAttribute("datalen", lChartBlob.ByteLen.ToString)
             ' A zero-length blob gets an empty data attribute instead of encoded bytes.
             If lChartBlob.ByteLen > 0 Then
@@ -364,10 +365,8 @@ Public Class ChartBlobInfo3x
 
                 For lOffSet = 0 To lLineLen - 1
                     If lByteIdx < iChartBlob.ByteLen Then
-                        lBlobDataNew.LINE(lOffSet) = HighNibble(CByte(lData(lByteIdx)))
-                        If lOffSet + 1 < lLineLen Then
-                            lBlobDataNew.LINE(lOffSet + 1) = LowNibble(CByte(lData(lByteIdx)))
-                        End If
+                        lBlobDataNew.LINE(2 * lOffSet) = HighNibble(CByte(lData(lByteIdx)))
+                        lBlobDataNew.LINE(2 * lOffSet + 1) = LowNibble(CByte(lData(lByteIdx)))
                         lByteIdx = lByteIdx + 1
                     Else
                         lByteIdx = lByteIdx + 1

@@ -235,7 +235,7 @@ Public Class WebItemLib35
 
     ' Purpose: retrieve the DOM weitag element via its Name
     Public Function FindItemTagByName(ByVal iName As String) As XmlElement
-
+        If mCollection.Contains(iName) Then Return CType(mCollection(iName), XmlElement)
     End Function
 
     '=====================================================
