@@ -658,7 +658,7 @@ Partial Public Class WebTemplate
         Log.Debug.Fail("NIY")
       End If
       Dim lIteminTnT As Xml.XmlElement
-      For Each lIteminTnT In lTemplate.ItemTagsXML
+      For Each lIteminTnT In lTemplate.ItemTags
         If WebItemTag.hasLibItem(lIteminTnT) Then
           If lUsedItems Is Nothing Then lUsedItems = New ArrayList(5)
           lUsedItems.Add(WebItemTag.LibItem(lIteminTnT))
