@@ -365,7 +365,7 @@ Public Class WADsLargeData
         Dim lKey As String
         ' Next line could be setLargeParameter to keep things general.
         ' For SP 0 only methods supporting CDATA are allowed
-        lKey = Add(iNode.FirstChild.OuterXml() _
+        lKey = Add(iValue _
                    )
         iNode.SetAttribute("value", getHTMLKey(lKey))
         If iNode.FirstChild IsNot Nothing Then

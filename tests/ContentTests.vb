@@ -165,4 +165,165 @@ Public Class ContentTests
         Assert.Equal("TABLE_1", WADsBIXDoc.GenerateInitialName(lT.XML, WADsBIXDoc.EnumNameType.Item, "TABLE"))
         Assert.Equal("CHART_2", WADsBIXDoc.GenerateInitialName(lT.XML, WADsBIXDoc.EnumNameType.Item, "CHART"))
     End Sub
+    <Fact>
+    Public Sub DataProviderKindsKeepTheirNamesTextsAndDescriptions()
+        Dim lT As WebTemplate = Template("<bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_1'>" &
+            "<bi:param name='INITIAL_STATE' type='CHOICE' value='QUERY'><bi:param name='QUERY' value='ZQ1' text='Sales'/></bi:param></bi:data_provider>")
+        Dim lDP As WebDataProvider = CType(lT.FindDataProvByName("DP_1"), WebDataProvider)
+        Assert.Equal({"ZQ1", "Sales", "DP_1 Query: ZQ1", "DP_1 Query"}, {lDP.TechnicalName, lDP.Text, lDP.ToolTipLongText, lDP.TypeDescription})
+        Assert.True(lDP.ViewIsInitialized())
+
+        Dim lKinds As New Dictionary(Of DPKind, String()) From {
+            {DPKind.QUERY, {"INITIAL_STATE", "QUERY", "Query: N", "Query"}},
+            {DPKind.VIEW, {"INITIAL_STATE", "VIEW", "View: N", "View"}},
+            {DPKind.INFOPROVIDER, {"INITIAL_STATE", "INFOPROVIDER", "InfoProvider: N", "InfoProvider"}},
+            {DPKind.FILTER_QUERY, {"SELECTOR_INITIAL_STATE", "QUERY", "Filter: Query: N", "Filter (Query)"}},
+            {DPKind.FILTER_SELECTIONOBJECT, {"SELECTOR_INITIAL_STATE", "SELECTION_OBJECT", "Filter: Selection Object: N", "Filter (Selection Object)"}},
+            {DPKind.FILTER_INFOPROVIDER, {"SELECTOR_INITIAL_STATE", "INFOPROVIDER", "Filter: InfoProvider: N", "Filter (InfoProvider)"}},
+            {DPKind.FILTER_VIEW, {"SELECTOR_INITIAL_STATE", "SELECTOR_VIEW", "Filter: Selector View: N", "Filter (Selector View)"}},
+            {DPKind.FILTER_NAMED_PROPERTY_LIST, {"SELECTOR_INITIAL_STATE", "NAMED_PROPERTY_LIST", "Filter: Property List", "Filter (Named Property List)"}},
+            {DPKind.FILTER_EMPTY, {"SELECTOR_INITIAL_STATE", "EMPTY", "Filter: Empty", "Filter (Empty)"}}}
+        For Each lKind As KeyValuePair(Of DPKind, String()) In lKinds
+            lDP.InitialStateType = lKind.Key
+            lDP.TechnicalName = "N"
+            lDP.Text = "Text"
+            Assert.Equal(lKind.Key, lDP.InitialStateType)
+            Dim lState As XmlElement = Assert.Single(lDP.pNode.ChildNodes.Cast(Of XmlElement))
+            Assert.Equal({lKind.Value(0), lKind.Value(1), "CHOICE"}, {lState.GetAttribute("name"), lState.GetAttribute("value"), lState.GetAttribute("type")})
+            Dim lHolds As Boolean = lKind.Value(2).EndsWith(": N")
+            Assert.Equal(If(lHolds, "N", ""), lDP.TechnicalName)
+            Assert.Equal(If(lHolds, "Text", ""), lDP.Text)
+            Assert.Equal(lHolds, lDP.ViewIsInitialized())
+            If lHolds Then Assert.Equal("N", Sel(lState, "bi:param[@name='" & lKind.Value(1) & "']").GetAttribute("value"))
+            Assert.Equal("DP_1 " & lKind.Value(2), lDP.ToolTipLongText)
+            Assert.Equal("DP_1 " & lKind.Value(3), lDP.TypeDescription)
+        Next
+
+        ' A technical name prunes the other objects of the state; %NV% counts as not initialized.
+        lDP.InitialStateType = DPKind.VIEW
+        lDP.TechnicalName = "V1"
+        WADsBIXDoc.Simple.getParameterNodeCreating(CType(lDP.pNode.FirstChild, XmlElement), "QUERY")
+        lDP.TechnicalName = "%NV%"
+        Assert.Equal({"VIEW"}, lDP.pNode.FirstChild.ChildNodes.Cast(Of XmlElement).Select(Function(e) e.GetAttribute("name")).ToArray())
+        Assert.False(lDP.ViewIsInitialized())
+
+        lDP.Clear()
+        Assert.Equal({DPKind.QUERY.ToString(), ""}, {lDP.InitialStateType.ToString(), lDP.TechnicalName})
+        lDP.TechnicalName = "ZQ2"
+        lDP.DataProviderType = "SELECTOR_DATA_PROVIDER"
+        Assert.False(lDP.pNode.HasChildNodes)
+        Assert.Equal("SELECTOR_DATA_PROVIDER", lDP.DataProviderType)
+        lDP.DataProviderType = "ODD"
+        Assert.Equal("QUERY_VIEW_DATA_PROVIDER", lDP.DataProviderType)
+        lDP.ID = "DP_9"
+        Assert.Same(lDP.pNode, CType(lT.FindDataProvByName("DP_9"), WebDataProvider).pNode)
+        lDP.pNode.RemoveAttribute("name")
+        Assert.Equal("-- Query", lDP.TypeDescription)
+    End Sub
+
+    <Fact>
+    Public Sub ItemTagsReachTheirDataProviderLibraryItemAndTemplate()
+        Dim lLib As WebLibItem = RegisteredLibItem("CHART")
+        Try
+            Dim lT As WebTemplate = Template("<bi:item type='CHART' name='C1'><bi:param name='DATA_PROVIDER_REF' value='DP_1'/></bi:item>" &
+                "<bi:item type='TABLE' name='T1' webitem='" & lLib.TechName & "'/><bi:item name='X1' webitem='NO_SUCH_LIB'/>" &
+                "<bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_1'/><bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_2'/>")
+            Dim lC1 As XmlElement = lT.FindItemTagNodeByName("C1")
+            Dim lT1 As XmlElement = lT.FindItemTagNodeByName("T1")
+            Dim lX1 As XmlElement = lT.FindItemTagNodeByName("X1")
+            Assert.Equal("DP_1", WebItemTag.DataProv(lC1).ID)
+            WebItemTag.DataProv(lC1) = lT.FindDataProvByName("DP_2")
+            Assert.Equal("DP_2", WebItemTag.DPNameNode(lC1).GetAttribute("value"))
+            WebItemTag.DataProv(lC1) = Nothing
+            Assert.Null(WebItemTag.DataProv(lC1))
+            Assert.Equal("", WebItemTag.DPNameNode(lC1).GetAttribute("value"))
+            WebItemTag.DPNameNode(lC1).SetAttribute("value", "DP'1")
+            Assert.Null(WebItemTag.DataProv(lC1))
+            ' Reading the name node of an item without one adds a %NV% reference.
+            Assert.Equal("%NV%", WebItemTag.DPNameNode(lT1).GetAttribute("value"))
+            Assert.Null(WebItemTag.DataProv(lT1))
+            Assert.Equal(1, lT1.SelectNodes("bi:param[@name='DATA_PROVIDER_REF']", BINamespaceManager.xmlnsmgr).Count)
+
+            Assert.Same(lLib.pNode, WebItemTag.LibItem(lT1))
+            Assert.True(WebItemTag.hasLibItem(lT1))
+            Assert.False(WebItemTag.hasLibItem(lX1))
+            Assert.False(WebItemTag.hasLibItem(lC1))
+            Assert.Equal({"T1(01)", "C1", "X1"}, {WebItemTag.DebugText(lT1), WebItemTag.DebugText(lC1), WebItemTag.DebugText(lX1)})
+            WebItemTag.LibItem(lX1) = lLib.pNode
+            Assert.Equal(lLib.TechName, lX1.GetAttribute("webitem"))
+            WebItemTag.LibItem(lX1) = Nothing
+            Assert.False(lX1.HasAttribute("webitem"))
+
+            WebItemTag.CopyAttrCollFromLibItem(lC1, lLib.pNode)
+            Assert.Equal({"C1", "From library", "CHART"}, {WebItemTag.Name(lC1), lC1.GetAttribute("caption"), lC1.GetAttribute("type")})
+            Assert.False(lC1.HasAttribute("webitem"))
+            WebItemTag.Name(lC1) = "C2"
+            Assert.Equal("C2", lC1.GetAttribute("name"))
+
+            Assert.True(WebItemTag.ItemTagEquals(lC1, lT.FindItemTagNodeByName("C2")))
+            Assert.False(WebItemTag.ItemTagEquals(lC1, lT1))
+            Assert.False(WebItemTag.ItemTagEquals(lC1, Template("<bi:item type='CHART' name='C2'/>").FindItemTagNodeByName("C2")))
+            Assert.False(WebItemTag.ItemTagEquals(lC1, Nothing))
+            Assert.Equal({"CHART", "", ""}, {WebItemTag.GetItemTypeName(lC1), WebItemTag.GetItemTypeName(lX1), WebItemTag.GetItemTypeName(Nothing)})
+            Assert.Same(lT, WebItemTag.Template(lC1))
+        Finally
+            WebLibItemFactory.RemoveWebLibItem(lLib)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LargeDataIsExtractedUnderSharedKeysAndInjectedBack()
+        Const cSettings As String = "<bi:settings><bi:type value=""PIE"" /></bi:settings>"
+        Dim lT As WebTemplate = Template("<bi:item type='CHART' name='C1'>" &
+            "<bi:param name='CHART_SETTINGS'>" & cSettings & "</bi:param><bi:param name='XML_CONTENT'>" & cSettings & "</bi:param>" &
+            "<bi:param name='TEXT_CONTENT' value='&lt;b&gt;Hi&lt;/b&gt;'/><bi:param name='EXPRESSION' value='A+B'/><bi:param name='CAPTION' value='Plain'/></bi:item>")
+        Dim lItem As XmlElement = lT.FindItemTagNodeByName("C1")
+        Dim lOriginal As String = lT.XML.OuterXml
+        Dim P As Func(Of String, XmlElement) = Function(n) WADsBIXDoc.Simple.getParameterNode(lItem, n)
+        WADsLargeData.extractLargeData(lT.XML)
+        Dim lKey As String = P("CHART_SETTINGS").GetAttribute("value")
+        Assert.True(WADsLargeData.isKey(lKey))
+        Assert.False(P("CHART_SETTINGS").HasChildNodes)
+        Assert.Equal(lKey, P("XML_CONTENT").GetAttribute("value"))
+        Assert.Equal("<b>Hi</b>", WADsLargeData.getLargeData(P("TEXT_CONTENT").GetAttribute("value")))
+        Assert.Equal("A+B", WADsLargeData.getLargeData(P("EXPRESSION").GetAttribute("value")))
+        Assert.Equal("Plain", P("CAPTION").GetAttribute("value"))
+        Dim lStored As New XmlDocument
+        lStored.LoadXml(WADsLargeData.getLargeData(lKey))
+        Assert.Equal("settings", lStored.DocumentElement.LocalName)
+        WADsLargeData.injectLargeData(lT.XML)
+        Assert.Equal(lOriginal, lT.XML.OuterXml)
+
+        ' An attached element is found through the document; a detached one is walked itself.
+        Dim lNode As XmlNode = P("TEXT_CONTENT")
+        WADsLargeData.extractLargeData(lNode)
+        Dim lDetached As XmlElement = CType(lItem.CloneNode(True), XmlElement)
+        WADsLargeData.injectLargeData(lItem)
+        Assert.Equal(lOriginal, lT.XML.OuterXml)
+        Assert.True(WADsLargeData.isKey(WADsBIXDoc.Simple.getParameterNode(lDetached, "TEXT_CONTENT").GetAttribute("value")))
+        WADsLargeData.injectLargeData(CType(lDetached.FirstChild, XmlElement))
+        Assert.Equal("<b>Hi</b>", WADsBIXDoc.Simple.getParameterNode(lDetached, "TEXT_CONTENT").GetAttribute("value"))
+
+        Assert.Equal({"K1", "", ""}, {WADsLargeData.extractKey(WADsLargeData.getHTMLKey("K1")), WADsLargeData.extractKey("K1"), WADsLargeData.extractKey("biLargeData:")})
+        Assert.False(WADsLargeData.isKey("biLargeData:"))
+        Assert.Null(WADsLargeData.getLargeData("biLargeData:NOT_STORED"))
+
+        WADsLargeData.setLargeParameter(lItem, "TEXT_CONTENT", "<i>new</i>")
+        Assert.True(WADsLargeData.isKey(P("TEXT_CONTENT").GetAttribute("value")))
+        Assert.Equal("<i>new</i>", WADsLargeData.getLargeParameterValueOrDefault(lItem, "TEXT_CONTENT", Nothing, "D"))
+        Assert.Equal("D", WADsLargeData.getLargeParameterValueOrDefault(lItem, "MISSING", Nothing, "D"))
+        Assert.Equal("D", WADsLargeData.getLargeParameterValue(P("CAPTION"), "D"))
+        Assert.Equal(cSettings.Replace("<bi:settings>", "<bi:settings xmlns:bi=""" & BisP & """>"), WADsLargeData.getLargeParameterValue(P("CHART_SETTINGS"), "D"))
+
+        ' XML content: an undeclared prefix is bound to the namespace given; reading it back drops the prefix.
+        WADsLargeData.setParameterXMLContent(P("CHART_SETTINGS"), "<c:chart><c:type>BAR</c:type></c:chart>", "c", "urn:chart")
+        Assert.True(WADsLargeData.isKey(P("CHART_SETTINGS").GetAttribute("value")))
+        Assert.False(P("CHART_SETTINGS").HasChildNodes)
+        Dim lBack As New XmlDocument
+        lBack.LoadXml(WADsLargeData.getParamValueXMLContent(P("CHART_SETTINGS"), "urn:chart"))
+        Assert.Equal({"chart", "", "urn:chart", "BAR"}, {lBack.DocumentElement.LocalName, lBack.DocumentElement.Prefix, lBack.DocumentElement.NamespaceURI, lBack.DocumentElement.InnerText})
+        WADsLargeData.setParameterXMLContent(P("CAPTION"), "", "c", "urn:chart")
+        Assert.False(P("CAPTION").HasAttribute("value") OrElse P("CAPTION").HasChildNodes)
+        Assert.Equal("", WADsLargeData.getParamValueXMLContent(P("CAPTION"), "urn:chart"))
+    End Sub
 End Class
