@@ -12,7 +12,7 @@ Public Class LibraryTests
 
     Private Shared Function Element(ByVal iXml As String) As XmlElement
         Dim lDoc As New BExXMLDoc
-        lDoc.LoadXml(iXml.Replace("<bi:item ", "<bi:item xmlns:bi='" & BisP & "' xmlns:h='http://www.w3.org/1999/xhtml' "))
+        lDoc.LoadXml(iXml.Insert("<bi:item".Length, " xmlns:bi='" & BisP & "'"))
         Return lDoc.DocumentElement
     End Function
 
@@ -90,5 +90,159 @@ Public Class LibraryTests
         Assert.NotSame(lOld.pNode, lOldCopy.pNode)
         Assert.Equal(lOld.pNode.OuterXml, lOldCopy.pNode.OuterXml)
         Assert.Equal({"3", "6", "5", "True", "False"}, {lOldCopy.ChartType, lOldCopy.NumOfDatapoints, lOldCopy.NumOfSeries, lOldCopy.Used, lOldCopy.Changed}.Select(Function(v) v.ToString()).ToArray())
+    End Sub
+    Private Shared Function Texts() As WADTmplLocalTexts.LOCALTEXTDataTable
+        Dim lTexts As WADTmplLocalTexts.LOCALTEXTDataTable = WADStatics.New_TMPLTEXTTABLE()
+        lTexts.AddLOCALTEXTRow("T1", "EN", "Sales", "T1:Sales")
+        lTexts.AddLOCALTEXTRow("T1", "DE", "Umsatz", "T1:Umsatz")
+        lTexts.AddLOCALTEXTRow("T2", "EN", "Other", "T2:Other")
+        Return lTexts
+    End Function
+
+    Private Shared Function ParamNames(ByVal iNode As XmlElement) As String()
+        Return iNode.ChildNodes.Cast(Of XmlNode).Select(Function(n) n.LocalName & If(TypeOf n Is XmlElement, ":" & CType(n, XmlElement).GetAttribute("name"), "")).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub FactoryRegistersAlignsFindsAndRemovesLibraryItems()
+        Dim lEvents As New List(Of String)
+        Dim lOpen As WebLibItemFactory.AfterLibItemOpenEventHandler = Sub(i) lEvents.Add("open " & i.pNode.GetAttribute("text"))
+        Dim lUpdate As WebLibItemFactory.UpdateLibItemEventHandler = Sub(i) lEvents.Add("update " & i.pNode.GetAttribute("text"))
+        Dim lBefore As WebLibItemFactory.BeforeLibItemDeleteEventHandler = Sub(i) lEvents.Add("before " & (WebLibItemFactory.FindWebLibItemByTechName(i.TechName) Is i).ToString())
+        Dim lAfter As WebLibItemFactory.AfterLibItemDeleteEventHandler = Sub(n) lEvents.Add("after " & (WebLibItemFactory.FindWebLibItemByTechName(n) Is Nothing).ToString())
+        AddHandler WebLibItemFactory.AfterLibItemOpen, lOpen
+        AddHandler WebLibItemFactory.UpdateLibItem, lUpdate
+        AddHandler WebLibItemFactory.BeforeLibItemDelete, lBefore
+        AddHandler WebLibItemFactory.AfterLibItemDelete, lAfter
+        Dim lNameA As String = UniqueName("LIBA"), lNameB As String = lNameA.Replace("LIBA", "LIBB")
+        Dim lFirst As New WebLibItem(Element("<bi:item type='CHART' text='First'><bi:param name='WIDTH' value='1'/></bi:item>"), lNameA)
+        Dim lFromText As WebLibItem = Nothing
+        Try
+            Assert.Same(lFirst, WebLibItemFactory.AssureRegisteredAndAligned(lFirst))
+            Dim lSecond As New WebLibItem(Element("<bi:item type='CHART' text='Second'><bi:param name='WIDTH' value='2'/></bi:item>"), lNameA)
+            Assert.Same(lFirst, WebLibItemFactory.AssureRegisteredAndAligned(lSecond))
+            Assert.Null(WebLibItemFactory.AssureRegisteredAndAligned(Nothing))
+            Assert.Equal({"open First", "update Second"}, lEvents.ToArray())
+            Assert.Equal({"2", "true"}, {Sel(lFirst.pNode, "bi:param[@name='WIDTH']").GetAttribute("value"), lFirst.pNode.GetAttribute("islibitem")})
+
+            Dim lRow As New RSDT_X_BITMHEAD With {.OBJID = lNameB}
+            Assert.Null(WebLibItemFactory.NewLibItemFromString(Nothing, lRow, "<bi:item xmlns:bi='" & BisP & "'"))
+            Assert.Null(WebLibItemFactory.FindWebLibItemByTechName(lNameB))
+            lFromText = WebLibItemFactory.NewLibItemFromString(Nothing, lRow, "<bi:item xmlns:bi='" & BisP & "' type='TABLE' text='Third'/>")
+            Assert.Equal({lNameB, lNameB}, {lFromText.pNode.GetAttribute("name"), lFromText.pNode.GetAttribute("webitem")})
+            Assert.Same(lFromText, WebLibItemFactory.FindWebLibItemByTechName(lNameB))
+            Assert.Same(lFirst, WebLibItemFactory.GetReusableWebItem(lNameA))
+            Assert.Null(WebLibItemFactory.GetReusableWebItem(lNameA & "X"))
+
+            Dim lAll As String() = WebLibItemFactory.getAllLibItems().Cast(Of WebLibItem).Select(Function(i) i.TechName).ToArray()
+            Assert.Equal(lAll.OrderBy(Function(n) n, StringComparer.CurrentCulture).ToArray(), lAll)
+            Assert.True(Array.IndexOf(lAll, lNameA) < Array.IndexOf(lAll, lNameB) AndAlso Array.IndexOf(lAll, lNameA) >= 0)
+
+            lEvents.Clear()
+            WebLibItemFactory.RemoveWebLibItem(lFirst)
+            WebLibItemFactory.RemoveWebLibItem(lFirst)
+            Assert.Equal({"before True", "after True"}, lEvents.ToArray())
+            Assert.Null(WebLibItemFactory.FindWebLibItemByTechName(lNameA))
+
+            Assert.False(WebLibItemFactory.isValidWebLibItemType(Element("<bi:item type='CL_RSR_WWW_ITEM_MAPLAYER'/>")))
+            Assert.False(WebLibItemFactory.isValidWebLibItemType(Element("<bi:item type='CL_RSR_WWW_TEMPLATE_PROPERTIES'/>")))
+            Assert.True(WebLibItemFactory.isValidWebLibItemType(Element("<bi:item type='CHART'/>")))
+        Finally
+            RemoveHandler WebLibItemFactory.AfterLibItemOpen, lOpen
+            RemoveHandler WebLibItemFactory.UpdateLibItem, lUpdate
+            RemoveHandler WebLibItemFactory.BeforeLibItemDelete, lBefore
+            RemoveHandler WebLibItemFactory.AfterLibItemDelete, lAfter
+            For Each lItem As WebLibItem In {lFirst, lFromText}
+                If lItem IsNot Nothing AndAlso WebLibItemFactory.FindWebLibItemByTechName(lItem.TechName) Is lItem Then WebLibItemFactory.RemoveWebLibItem(lItem)
+            Next
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ItemTagsBecomeReusableLibraryItemsAndLibraryItemsOverlayTheDefaults()
+        Dim lTemplate As WebTemplate = NewRegisteredTemplate("<bi:bisp xmlns:bi='" & BisP & "' xmlns:h='http://www.w3.org/1999/xhtml'>" &
+            "<bi:item type='CHART' name='C1'><bi:text localkey='T1'/>" &
+            "<bi:param name='WIDTH' value='300'><bi:param name='DATA_PROVIDER_REF' value='DP_1'/></bi:param><bi:param name='DATA_PROVIDER_REF' value='DP_1'/>" &
+            "<bi:param name='UNKNOWN_X' value='1'/><bi:item type='TABLE' name='T1'/><bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_9'/>" &
+            "<bi:command name='X'/><h:div/><x:foo xmlns:x='urn:x'/></bi:item></bi:bisp>")
+        lTemplate.TemplateTexts = Texts()
+        Dim lTag As XmlElement = lTemplate.FindItemTagNodeByName("C1")
+        Dim lItem As WebLibItem = WebLibItemFactory.NewWebLibItemFromItemTag(lTag, "MYCHART", "My chart")
+        Assert.Equal({"text:", "param:WIDTH"}, ParamNames(lItem.pNode))
+        Assert.False(lItem.pNode.FirstChild.NextSibling.HasChildNodes)
+        Assert.Equal({"MYCHART", "My chart", "True", "True"}, {lItem.TechName, lItem.Text, lItem.IsNew.ToString(), lItem.IsModified.ToString()})
+        Assert.Equal({"T1:Sales", "T1:Umsatz"}, lItem.ItemTexts.Rows.Cast(Of WADTmplLocalTexts.LOCALTEXTRow).Select(Function(r) r.KEY_TEXT).ToArray())
+        Assert.Equal(9, lTag.ChildNodes.Count)
+        ' Eight go: seven at the top (purged, unknown names and namespaces, nested objects) and one inside WIDTH.
+        Assert.Equal(8, WebLibItemFactory.PurgeNonReusableItemParameters(CType(lTag.CloneNode(True), XmlElement)))
+
+        Dim lKeep As XmlElement = Element("<bi:item><bi:param name='WIDTH' value='1'/><bi:param name='CAPTION'><bi:param name='ITEM_REF' value='X'/><bi:param name='HEIGHT'/></bi:param><bi:param name='DATA_PROVIDER_REF' value='DP'/></bi:item>")
+        Assert.True(WebLibItemFactory.RemoveParamteresButKeepRWIPurgedParameters(lKeep))
+        Assert.Equal({"param:CAPTION", "param:DATA_PROVIDER_REF"}, ParamNames(lKeep))
+        Assert.Equal({"param:ITEM_REF"}, ParamNames(CType(lKeep.FirstChild, XmlElement)))
+        Dim lNone As XmlElement = Element("<bi:item><bi:param name='WIDTH' value='1'/></bi:item>")
+        Assert.False(WebLibItemFactory.RemoveParamteresButKeepRWIPurgedParameters(lNone))
+        Assert.False(lNone.HasChildNodes)
+
+        Dim lLib As WebLibItem = WebLibItemFactory.AssureRegisteredAndAligned(New WebLibItem(Element("<bi:item type='CHART'><bi:param name='WIDTH' value='500'/></bi:item>"), UniqueName("LIBM")))
+        Try
+            Dim lMerged As XmlElement = WebLibItemFactory.getMergedPreviousNode(Element("<bi:item type='CHART' webitem='" & lLib.TechName & "'/>"))
+            Assert.NotSame(lLib.pNode, lMerged)
+            Assert.Equal({"WIDTH=500", "HEIGHT=200", "CAPTION="}, lMerged.SelectNodes("bi:param", BINamespaceManager.xmlnsmgr).Cast(Of XmlElement).Select(Function(e) e.GetAttribute("name") & "=" & e.GetAttribute("value")).ToArray())
+            Assert.Equal(1, lLib.pNode.ChildNodes.Count)
+            Assert.Equal("300", Sel(WebLibItemFactory.getMergedPreviousNode(Element("<bi:item type='CHART' islibitem='true' webitem='" & lLib.TechName & "'/>")), "bi:param[@name='WIDTH']").GetAttribute("value"))
+            Assert.Equal("400", Sel(WebLibItemFactory.getMergedPreviousNode(Element("<bi:item type='TABLE' webitem='" & lLib.TechName & "'/>")), "bi:param[@name='WIDTH']").GetAttribute("value"))
+            Assert.Null(WebLibItemFactory.getMergedPreviousNode(Nothing))
+        Finally
+            WebLibItemFactory.RemoveWebLibItem(lLib)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LibraryItemsBindOrCopyTheirElementAndKeepFlagsTextsAndParameters()
+        Dim lSource As XmlElement = Element("<bi:item type='CHART' name='OLD'><bi:text localkey='T1'/></bi:item>")
+        Dim lBound As New WebLibItem(lSource, "L1", Texts())
+        Assert.Same(lSource, lBound.pNode)
+        Assert.Equal({"L1", "L1"}, {lSource.GetAttribute("name"), lSource.GetAttribute("webitem")})
+        Assert.Equal(2, lBound.ItemTexts.Rows.Count)
+        Dim lCopy As New WebLibItem("L2", lSource)
+        Assert.NotSame(lSource, lCopy.pNode)
+        Assert.Equal({"L1", "L2", "true"}, {lSource.GetAttribute("name"), lCopy.TechName, lCopy.pNode.GetAttribute("islibitem")})
+        Assert.Null(lCopy.ItemTexts)
+
+        ' The instance flags and the shared (attribute) flags are kept apart.
+        lCopy.IsNew = True
+        Assert.False(WebLibItem.IsNew(lCopy.pNode))
+        WebLibItem.IsModified(lCopy.pNode) = True
+        Assert.Equal({"True", "False", "True"}, {lCopy.pNode.GetAttribute("ismodified"), lCopy.IsModified.ToString(), lCopy.ToBeSaved().ToString()})
+        lCopy.IsLocked = True
+        Assert.Equal("X", lCopy.pNode.GetAttribute("islocked"))
+        Assert.False(WebLibItem.IsLocked(lCopy.pNode))
+        WebLibItem.IsLocked(lCopy.pNode) = True
+        Assert.False(lCopy.IsLocked)
+
+        Assert.Equal({"[L2]", "No text: L2", "[L2] [L2]"}, {lCopy.Text, WebLibItem.Text(lCopy.pNode), lCopy.TechText()})
+        lCopy.Text = "Chart"
+        Assert.Equal({"Chart", "Chart [L2]"}, {WebLibItem.Text(lCopy.pNode), lCopy.TechText()})
+
+        lCopy.AddOverwriteParam("WIDTH", "10", "Ten")
+        lCopy.AddOverwriteParam("WIDTH", "20")
+        Dim lWidth As XmlElement = Assert.Single(lCopy.pNode.SelectNodes("bi:param[@name='WIDTH']", BINamespaceManager.xmlnsmgr).Cast(Of XmlElement))
+        Assert.Equal({"20", "Ten"}, {lWidth.GetAttribute("value"), lWidth.GetAttribute("text")})
+        For Each lName As String In {"ITEM_REF", "TARGET_DATA_PROVIDER_REF", "TARGET_DATA_PROVIDER_REF_LIST"}
+            lCopy.AddOverwriteParam(lName, "X")
+        Next
+        lWidth.AppendChild(lWidth.OwnerDocument.ImportNode(Element("<bi:item><bi:param name='DISPLAY_DATA_PROVIDER_REF'/></bi:item>").FirstChild, True))
+        lCopy.RemoveNonLibItemValuesXXX()
+        Assert.Equal({"text:", "param:WIDTH"}, ParamNames(lCopy.pNode))
+        Assert.False(lWidth.HasChildNodes)
+
+        ' copyData: the target ends with copies of the source's children, its text and the library mark.
+        Dim lTarget As XmlElement = Element("<bi:item name='L2'><bi:param name='HEIGHT'/></bi:item>")
+        WebLibItem.copyData(lTarget, lCopy.pNode)
+        Assert.Equal({"text:", "param:WIDTH"}, ParamNames(lTarget))
+        Assert.Equal({"Chart", "true"}, {lTarget.GetAttribute("text"), lTarget.GetAttribute("islibitem")})
+        WebLibItem.copyData(lTarget, lTarget)
+        Assert.Equal(2, lTarget.ChildNodes.Count)
     End Sub
 End Class
