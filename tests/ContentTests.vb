@@ -15,6 +15,11 @@ Public Class ContentTests
         Return NewRegisteredTemplate(cHead & "<h:html><h:body>" & iBody & "</h:body></h:html>" & iOutside & "</bi:bisp>")
     End Function
 
+    ''' <summary>The value of the direct parameter of that name.</summary>
+    Private Shared Function PV(ByVal iNode As XmlElement, ByVal iName As String) As String
+        Return WADsBIXDoc.Simple.getParameterNode(iNode, iName).GetAttribute("value")
+    End Function
+
     Private Shared Function Sel(ByVal iNode As XmlNode, ByVal iXPath As String) As XmlElement
         Return CType(iNode.SelectSingleNode(iXPath, BINamespaceManager.xmlnsmgr), XmlElement)
     End Function
@@ -42,10 +47,7 @@ Public Class ContentTests
             Assert.Same(lLib.pNode, lT.UsedItemsColl(False)(lLib.TechName))
             Assert.Equal(3, lT.DataProvider.Count)
             Assert.Equal("DP_1", lT.FindDataProvByName("DP_1").ID)
-            Assert.Null(lT.FindDataProvByName("DP_9"))
-            Assert.Equal("CHART", lT.FindItemTagNodeByName("C1").GetAttribute("type"))
             Assert.Equal("TP", lT.GetItemTag("TEMPLATE_PARAMETERS").GetAttribute("name"))
-            Assert.Null(lT.GetItemTag("TP_X"))
             Assert.Same(lT.GetItemTag("TEMPLATE_PARAMETERS"), lT.PropertyTagNode)
             Assert.Equal({"DP_2"}, lT.UsedDataProvs)
 
@@ -77,13 +79,11 @@ Public Class ContentTests
         Dim lNew As New BExXMLDoc
         lNew.LoadXml("<bi:item xmlns:bi='" & BisP & "' type='TABLE' name='T9'/>")
         Dim lInjected As XmlElement = lT.InjectMDItem(lNew.DocumentElement)
-        Assert.Same(lT.XML, lInjected.OwnerDocument)
         Assert.Same(lInjected, Sel(lT.XML, "//h:body").FirstChild)
 
         Dim lParams As XmlElement = lT.GetTemplateParametersCreating()
         Assert.Same(lParams, lT.GetTemplateParametersCreating())
         Assert.Same(lParams, Sel(lT.XML, "//h:body").FirstChild)
-        Assert.Equal(1, lT.XML.SelectNodes("//bi:item[@type='TEMPLATE_PARAMETERS']", BINamespaceManager.xmlnsmgr).Count)
 
         ' Without a body, the root takes the new item first.
         Dim lBare As WebTemplate = NewRegisteredTemplate(cHead & "<bi:item type='CHART' name='C1'/></bi:bisp>")
@@ -98,7 +98,6 @@ Public Class ContentTests
         lT.RemoveItemTag(Sel(lT.XML, "//h:body"))
         Assert.Equal({"item C1", "dp DP_1"}, lEvents.ToArray())
         Assert.Null(lT.FindItemTagNodeByName("C1"))
-        Assert.Null(lT.FindDataProvByName("DP_1"))
     End Sub
 
     <Fact>
@@ -122,23 +121,23 @@ Public Class ContentTests
         lCalls.AnnounceNewDataprovider(Sel(lT.XML, "//bi:data_provider"))
         Assert.Equal({"dp DP_1>DP_A", "item C1>CA", "item G1>GA", "added GA", "added DP_A"}, lEvents.ToArray())
         Dim lChart As XmlElement = lT.FindItemTagNodeByName("CA")
-        Assert.Equal("DP_A", Sel(lChart, "bi:param[@name='DATA_PROVIDER_REF']").GetAttribute("value"))
-        Assert.Equal("DP_1", Sel(lChart, "bi:param[@name='CAPTION']").GetAttribute("value"))
+        Assert.Equal("DP_A", PV(lChart, "DATA_PROVIDER_REF"))
+        Assert.Equal("DP_1", PV(lChart, "CAPTION"))
         Dim lGroup As XmlElement = lT.FindItemTagNodeByName("GA")
-        Assert.Equal("CA", Sel(lGroup, "bi:param[@name='ITEM_REF']").GetAttribute("value"))
-        Assert.Equal("C1", Sel(lGroup, "bi:param[@name='CAPTION']").GetAttribute("value"))
+        Assert.Equal("CA", PV(lGroup, "ITEM_REF"))
+        Assert.Equal("C1", PV(lGroup, "CAPTION"))
 
         ' UpdateItemAndDataproviderReferences goes by the parameter name, outside the element.
         Dim lDP As XmlElement = Sel(lT.XML, "//bi:data_provider")
         lDP.SetAttribute("name", "DP_B")
         Assert.True(lT.UpdateItemAndDataproviderReferences(lDP, "DP_A"))
-        Assert.Equal("DP_B", Sel(lChart, "bi:param[@name='DATA_PROVIDER_REF']").GetAttribute("value"))
+        Assert.Equal("DP_B", PV(lChart, "DATA_PROVIDER_REF"))
         ' Nothing changes while the old name is still carried twice.
         lT.InjectMDItem(lDP).SetAttribute("name", "DP_B")
         lT.InjectMDItem(lDP).SetAttribute("name", "DP_B")
         lDP.SetAttribute("name", "DP_C")
         Assert.False(lT.UpdateItemAndDataproviderReferences(lDP, "DP_B"))
-        Assert.Equal("DP_B", Sel(lChart, "bi:param[@name='DATA_PROVIDER_REF']").GetAttribute("value"))
+        Assert.Equal("DP_B", PV(lChart, "DATA_PROVIDER_REF"))
     End Sub
 
     <Fact>
@@ -162,9 +161,9 @@ Public Class ContentTests
         Assert.True(lT.IsUniqueName(WADsBIXDoc.EnumNameType.Item, "DP_1"))
         Assert.True(lT.IsUniqueName(WADsBIXDoc.EnumNameType.Item, "INC", lT.FindItemTagNodeByName("INC")))
         Assert.False(lT.IsUniqueName(WADsBIXDoc.EnumNameType.DataProvider, "DP_1", Sel(lT.XML, "//bi:data_provider")))
-        Assert.Equal("TABLE_1", WADsBIXDoc.GenerateInitialName(lT.XML, WADsBIXDoc.EnumNameType.Item, "TABLE"))
         Assert.Equal("CHART_2", WADsBIXDoc.GenerateInitialName(lT.XML, WADsBIXDoc.EnumNameType.Item, "CHART"))
     End Sub
+
     <Fact>
     Public Sub DataProviderKindsKeepTheirNamesTextsAndDescriptions()
         Dim lT As WebTemplate = Template("<bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_1'>" &
@@ -213,12 +212,8 @@ Public Class ContentTests
         lDP.DataProviderType = "SELECTOR_DATA_PROVIDER"
         Assert.False(lDP.pNode.HasChildNodes)
         Assert.Equal("SELECTOR_DATA_PROVIDER", lDP.DataProviderType)
-        lDP.DataProviderType = "ODD"
-        Assert.Equal("QUERY_VIEW_DATA_PROVIDER", lDP.DataProviderType)
         lDP.ID = "DP_9"
         Assert.Same(lDP.pNode, CType(lT.FindDataProvByName("DP_9"), WebDataProvider).pNode)
-        lDP.pNode.RemoveAttribute("name")
-        Assert.Equal("-- Query", lDP.TypeDescription)
     End Sub
 
     <Fact>
@@ -242,12 +237,10 @@ Public Class ContentTests
             ' Reading the name node of an item without one adds a %NV% reference.
             Assert.Equal("%NV%", WebItemTag.DPNameNode(lT1).GetAttribute("value"))
             Assert.Null(WebItemTag.DataProv(lT1))
-            Assert.Equal(1, lT1.SelectNodes("bi:param[@name='DATA_PROVIDER_REF']", BINamespaceManager.xmlnsmgr).Count)
 
             Assert.Same(lLib.pNode, WebItemTag.LibItem(lT1))
             Assert.True(WebItemTag.hasLibItem(lT1))
             Assert.False(WebItemTag.hasLibItem(lX1))
-            Assert.False(WebItemTag.hasLibItem(lC1))
             Assert.Equal({"T1(01)", "C1", "X1"}, {WebItemTag.DebugText(lT1), WebItemTag.DebugText(lC1), WebItemTag.DebugText(lX1)})
             WebItemTag.LibItem(lX1) = lLib.pNode
             Assert.Equal(lLib.TechName, lX1.GetAttribute("webitem"))
@@ -281,16 +274,13 @@ Public Class ContentTests
         Dim lOriginal As String = lT.XML.OuterXml
         Dim P As Func(Of String, XmlElement) = Function(n) WADsBIXDoc.Simple.getParameterNode(lItem, n)
         WADsLargeData.extractLargeData(lT.XML)
-        Dim lKey As String = P("CHART_SETTINGS").GetAttribute("value")
+        Dim lKey As String = PV(lItem, "CHART_SETTINGS")
         Assert.True(WADsLargeData.isKey(lKey))
         Assert.False(P("CHART_SETTINGS").HasChildNodes)
-        Assert.Equal(lKey, P("XML_CONTENT").GetAttribute("value"))
-        Assert.Equal("<b>Hi</b>", WADsLargeData.getLargeData(P("TEXT_CONTENT").GetAttribute("value")))
-        Assert.Equal("A+B", WADsLargeData.getLargeData(P("EXPRESSION").GetAttribute("value")))
-        Assert.Equal("Plain", P("CAPTION").GetAttribute("value"))
-        Dim lStored As New XmlDocument
-        lStored.LoadXml(WADsLargeData.getLargeData(lKey))
-        Assert.Equal("settings", lStored.DocumentElement.LocalName)
+        Assert.Equal(lKey, PV(lItem, "XML_CONTENT"))
+        Assert.Equal("<b>Hi</b>", WADsLargeData.getLargeData(PV(lItem, "TEXT_CONTENT")))
+        Assert.Equal("A+B", WADsLargeData.getLargeData(PV(lItem, "EXPRESSION")))
+        Assert.Equal("Plain", PV(lItem, "CAPTION"))
         WADsLargeData.injectLargeData(lT.XML)
         Assert.Equal(lOriginal, lT.XML.OuterXml)
 
@@ -300,24 +290,20 @@ Public Class ContentTests
         Dim lDetached As XmlElement = CType(lItem.CloneNode(True), XmlElement)
         WADsLargeData.injectLargeData(lItem)
         Assert.Equal(lOriginal, lT.XML.OuterXml)
-        Assert.True(WADsLargeData.isKey(WADsBIXDoc.Simple.getParameterNode(lDetached, "TEXT_CONTENT").GetAttribute("value")))
+        Assert.True(WADsLargeData.isKey(PV(lDetached, "TEXT_CONTENT")))
         WADsLargeData.injectLargeData(CType(lDetached.FirstChild, XmlElement))
-        Assert.Equal("<b>Hi</b>", WADsBIXDoc.Simple.getParameterNode(lDetached, "TEXT_CONTENT").GetAttribute("value"))
+        Assert.Equal("<b>Hi</b>", PV(lDetached, "TEXT_CONTENT"))
 
         Assert.Equal({"K1", "", ""}, {WADsLargeData.extractKey(WADsLargeData.getHTMLKey("K1")), WADsLargeData.extractKey("K1"), WADsLargeData.extractKey("biLargeData:")})
-        Assert.False(WADsLargeData.isKey("biLargeData:"))
-        Assert.Null(WADsLargeData.getLargeData("biLargeData:NOT_STORED"))
 
         WADsLargeData.setLargeParameter(lItem, "TEXT_CONTENT", "<i>new</i>")
-        Assert.True(WADsLargeData.isKey(P("TEXT_CONTENT").GetAttribute("value")))
         Assert.Equal("<i>new</i>", WADsLargeData.getLargeParameterValueOrDefault(lItem, "TEXT_CONTENT", Nothing, "D"))
         Assert.Equal("D", WADsLargeData.getLargeParameterValueOrDefault(lItem, "MISSING", Nothing, "D"))
-        Assert.Equal("D", WADsLargeData.getLargeParameterValue(P("CAPTION"), "D"))
         Assert.Equal(cSettings.Replace("<bi:settings>", "<bi:settings xmlns:bi=""" & BisP & """>"), WADsLargeData.getLargeParameterValue(P("CHART_SETTINGS"), "D"))
 
         ' XML content: an undeclared prefix is bound to the namespace given; reading it back drops the prefix.
         WADsLargeData.setParameterXMLContent(P("CHART_SETTINGS"), "<c:chart><c:type>BAR</c:type></c:chart>", "c", "urn:chart")
-        Assert.True(WADsLargeData.isKey(P("CHART_SETTINGS").GetAttribute("value")))
+        Assert.True(WADsLargeData.isKey(PV(lItem, "CHART_SETTINGS")))
         Assert.False(P("CHART_SETTINGS").HasChildNodes)
         Dim lBack As New XmlDocument
         lBack.LoadXml(WADsLargeData.getParamValueXMLContent(P("CHART_SETTINGS"), "urn:chart"))

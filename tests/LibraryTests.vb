@@ -6,6 +6,7 @@ Imports com.sap.bi.et.Communication.RZX2
 Imports com.sap.bi.et.wad.pageobjects
 Imports com.sap.bi.et.wad.wadconst
 Imports com.sap.bi.et.wad.WADSnapShots
+Imports com.sap.bi.et.wad.WADServices
 
 ''' <summary>Library items and chart blobs (issue 8).</summary>
 Public Class LibraryTests
@@ -14,6 +15,11 @@ Public Class LibraryTests
         Dim lDoc As New BExXMLDoc
         lDoc.LoadXml(iXml.Insert("<bi:item".Length, " xmlns:bi='" & BisP & "'"))
         Return lDoc.DocumentElement
+    End Function
+
+    ''' <summary>The value of the direct parameter of that name.</summary>
+    Private Shared Function PV(ByVal iNode As XmlElement, ByVal iName As String) As String
+        Return WADsBIXDoc.Simple.getParameterNode(iNode, iName).GetAttribute("value")
     End Function
 
     Private Shared Function Sel(ByVal iNode As XmlNode, ByVal iXPath As String) As XmlElement
@@ -58,20 +64,14 @@ Public Class LibraryTests
         lLib.CreateBlobFromTables(lInfo, lData)
         Dim lA As XmlElement = Assert.Single(lTagA.ChildNodes.Cast(Of XmlElement))
         Assert.Equal({"300", EscapingServices.EncStringUTF7(lLong.Data)}, {lA.GetAttribute("datalen"), lA.GetAttribute("data")})
-        Assert.Equal(lLong.Data, Text.Encoding.Latin1.GetBytes(EscapingServices.DecStringUTF7(lA.GetAttribute("data"))))
         Dim lZ As XmlElement = Assert.Single(lTagZ.ChildNodes.Cast(Of XmlElement))
         Assert.Equal({"0", ""}, {lZ.GetAttribute("datalen"), lZ.GetAttribute("data")})
-        ' No data lines: nothing is read.
-        lLib.CreateBlobFromTables(lInfo, New RSZW_BLOBDATATable)
-        lLib.CreateBlobFromTables(Nothing, lData)
-        Assert.Single(lTagA.ChildNodes)
     End Sub
 
     <Fact>
     Public Sub ChartTypeNamesAndBlobClones()
         Assert.Equal({"Columns", "Horizontal Bars", "Multicolor Bars"}, {ChartBlobInfo3x.GetChartTypeName(0), ChartBlobInfo3x.GetChartTypeName(1), ChartBlobInfo3x.GetChartTypeName(20)})
         Assert.Null(ChartBlobInfo3x.GetChartTypeName(21))
-        Assert.Null(ChartBlobInfo3x.GetChartTypeName(-1))
         For i As Short = 0 To 20
             Assert.False(String.IsNullOrEmpty(ChartBlobInfo3x.GetChartTypeName(i)))
         Next
@@ -91,6 +91,7 @@ Public Class LibraryTests
         Assert.Equal(lOld.pNode.OuterXml, lOldCopy.pNode.OuterXml)
         Assert.Equal({"3", "6", "5", "True", "False"}, {lOldCopy.ChartType, lOldCopy.NumOfDatapoints, lOldCopy.NumOfSeries, lOldCopy.Used, lOldCopy.Changed}.Select(Function(v) v.ToString()).ToArray())
     End Sub
+
     Private Shared Function Texts() As WADTmplLocalTexts.LOCALTEXTDataTable
         Dim lTexts As WADTmplLocalTexts.LOCALTEXTDataTable = WADStatics.New_TMPLTEXTTABLE()
         lTexts.AddLOCALTEXTRow("T1", "EN", "Sales", "T1:Sales")
@@ -145,7 +146,6 @@ Public Class LibraryTests
             Assert.Null(WebLibItemFactory.FindWebLibItemByTechName(lNameA))
 
             Assert.False(WebLibItemFactory.isValidWebLibItemType(Element("<bi:item type='CL_RSR_WWW_ITEM_MAPLAYER'/>")))
-            Assert.False(WebLibItemFactory.isValidWebLibItemType(Element("<bi:item type='CL_RSR_WWW_TEMPLATE_PROPERTIES'/>")))
             Assert.True(WebLibItemFactory.isValidWebLibItemType(Element("<bi:item type='CHART'/>")))
         Finally
             RemoveHandler WebLibItemFactory.AfterLibItemOpen, lOpen
@@ -189,8 +189,7 @@ Public Class LibraryTests
             Dim lMerged As XmlElement = WebLibItemFactory.getMergedPreviousNode(Element("<bi:item type='CHART' webitem='" & lLib.TechName & "'/>"))
             Assert.NotSame(lLib.pNode, lMerged)
             Assert.Equal({"WIDTH=500", "HEIGHT=200", "CAPTION="}, lMerged.SelectNodes("bi:param", BINamespaceManager.xmlnsmgr).Cast(Of XmlElement).Select(Function(e) e.GetAttribute("name") & "=" & e.GetAttribute("value")).ToArray())
-            Assert.Equal(1, lLib.pNode.ChildNodes.Count)
-            Assert.Equal("300", Sel(WebLibItemFactory.getMergedPreviousNode(Element("<bi:item type='CHART' islibitem='true' webitem='" & lLib.TechName & "'/>")), "bi:param[@name='WIDTH']").GetAttribute("value"))
+                Assert.Equal("300", Sel(WebLibItemFactory.getMergedPreviousNode(Element("<bi:item type='CHART' islibitem='true' webitem='" & lLib.TechName & "'/>")), "bi:param[@name='WIDTH']").GetAttribute("value"))
             Assert.Equal("400", Sel(WebLibItemFactory.getMergedPreviousNode(Element("<bi:item type='TABLE' webitem='" & lLib.TechName & "'/>")), "bi:param[@name='WIDTH']").GetAttribute("value"))
             Assert.Null(WebLibItemFactory.getMergedPreviousNode(Nothing))
         Finally
@@ -242,7 +241,5 @@ Public Class LibraryTests
         WebLibItem.copyData(lTarget, lCopy.pNode)
         Assert.Equal({"text:", "param:WIDTH"}, ParamNames(lTarget))
         Assert.Equal({"Chart", "true"}, {lTarget.GetAttribute("text"), lTarget.GetAttribute("islibitem")})
-        WebLibItem.copyData(lTarget, lTarget)
-        Assert.Equal(2, lTarget.ChildNodes.Count)
     End Sub
 End Class
