@@ -15,15 +15,6 @@ Public Class ContentTests
         Return NewRegisteredTemplate(cHead & "<h:html><h:body>" & iBody & "</h:body></h:html>" & iOutside & "</bi:bisp>")
     End Function
 
-    ''' <summary>The value of the direct parameter of that name.</summary>
-    Private Shared Function PV(ByVal iNode As XmlElement, ByVal iName As String) As String
-        Return WADsBIXDoc.Simple.getParameterNode(iNode, iName).GetAttribute("value")
-    End Function
-
-    Private Shared Function Sel(ByVal iNode As XmlNode, ByVal iXPath As String) As XmlElement
-        Return CType(iNode.SelectSingleNode(iXPath, BINamespaceManager.xmlnsmgr), XmlElement)
-    End Function
-
     ''' <summary>A library item of that type, registered under a unique name.</summary>
     Private Shared Function RegisteredLibItem(ByVal iType As String) As WebLibItem
         Dim lDoc As New BExXMLDoc

@@ -17,15 +17,6 @@ Public Class LibraryTests
         Return lDoc.DocumentElement
     End Function
 
-    ''' <summary>The value of the direct parameter of that name.</summary>
-    Private Shared Function PV(ByVal iNode As XmlElement, ByVal iName As String) As String
-        Return WADsBIXDoc.Simple.getParameterNode(iNode, iName).GetAttribute("value")
-    End Function
-
-    Private Shared Function Sel(ByVal iNode As XmlNode, ByVal iXPath As String) As XmlElement
-        Return CType(iNode.SelectSingleNode(iXPath, BINamespaceManager.xmlnsmgr), XmlElement)
-    End Function
-
     Private Shared Function Blob(ByVal iLength As Integer, ByVal iSeed As Integer, ByVal iType As Short) As ChartBlobInfo3x
         Dim lBlob As New ChartBlobInfo3x With {.ByteLen = iLength, .ChartType = iType}
         lBlob.Data = Enumerable.Range(0, iLength).Select(Function(i) CByte((i * iSeed + 7) Mod 256)).ToArray()

@@ -1,4 +1,7 @@
+Imports System.Xml
 Imports com.sap.bi.et.wad.pageobjects
+Imports com.sap.bi.et.wad.wadconst
+Imports com.sap.bi.et.wad.WADServices
 Imports com.sap.bi.et.wad.WADSnapShots
 
 ''' <summary>Templates as a host makes them, with names no other test uses.</summary>
@@ -16,5 +19,14 @@ Friend Module TestTemplates
         If iXml IsNot Nothing Then lTemplate.SetXMLFromStringDirect(iXml)
         WebTemplateFactory.RegisterTemplateOrLibrary(lTemplate)
         Return lTemplate
+    End Function
+
+    ''' <summary>The value of the direct parameter of that name.</summary>
+    Friend Function PV(ByVal iNode As XmlElement, ByVal iName As String) As String
+        Return WADsBIXDoc.Simple.getParameterNode(iNode, iName).GetAttribute("value")
+    End Function
+
+    Friend Function Sel(ByVal iNode As XmlNode, ByVal iXPath As String) As XmlElement
+        Return CType(iNode.SelectSingleNode(iXPath, BINamespaceManager.xmlnsmgr), XmlElement)
     End Function
 End Module
