@@ -108,14 +108,61 @@ Namespace com.sap.bi.et.common.BExXMLServices
 #End Region
 
 #Region "Packing"
-        ''' <summary>Puts the XML of each layout object into its element's SAPBWPACK attribute.</summary>
+        ''' <summary>
+        ''' For each HTML-side access pointer (bi:idptr with ptrtype "HTML") of the layout view: its
+        ''' first child is the layout element, and the element holds the object. The object's own
+        ''' XML (without the nested pointers and HTML elements that the layout shows inside the
+        ''' element) goes, encoded with EncStringUTF7, into the element's SAPBWPACK attribute; the
+        ''' nested pointers and HTML elements take the object's place in the element.
+        ''' </summary>
         Public Sub PackXML()
-            Throw New NotImplementedException
+            Dim lMgr As XmlNamespaceManager = wad.wadconst.BINamespaceManager.xmlnsmgr
+            For Each lPtr As XmlElement In SelectNodes("//bi:idptr[@ptrtype='HTML']", lMgr).Cast(Of XmlElement).ToList()
+                Dim lElement As XmlElement = TryCast(lPtr.SelectSingleNode("*[1]", lMgr), XmlElement)
+                If lElement Is Nothing Then Continue For
+                Dim lObject As XmlElement = TryCast(lElement.SelectSingleNode("bi:item|bi:data_provider", lMgr), XmlElement)
+                If lObject Is Nothing Then Continue For
+                Dim lOwn As XmlElement = CType(lObject.CloneNode(True), XmlElement)
+                For Each lShown As XmlNode In ShownContent(lOwn)
+                    lOwn.RemoveChild(lShown)
+                Next
+                lElement.SetAttribute("SAPBWPACK", EscapingServices.EncStringUTF7(lOwn.OuterXml))
+                For Each lShown As XmlNode In ShownContent(lObject)
+                    lElement.InsertBefore(lShown, lObject)
+                Next
+                lElement.RemoveChild(lObject)
+            Next
         End Sub
 
-        ''' <summary>Undoes PackXML.</summary>
+        ''' <summary>
+        ''' The children of a layout object that the layout shows as elements of their own: access
+        ''' pointers and HTML elements.
+        ''' </summary>
+        Public Shared Function ShownContent(ByVal iObject As XmlElement) As Collections.Generic.List(Of XmlNode)
+            Dim lList As New Collections.Generic.List(Of XmlNode)
+            For Each lChild As XmlNode In iObject.ChildNodes
+                If lChild.NodeType = XmlNodeType.Element AndAlso
+                   ((lChild.LocalName = "idptr" AndAlso lChild.NamespaceURI = wad.wadconst.BINamespaceManager.biuri) OrElse
+                    lChild.NamespaceURI = wad.wadconst.BINamespaceManager.htmluri) Then lList.Add(lChild)
+            Next
+            Return lList
+        End Function
+
+        ''' <summary>
+        ''' Undoes PackXML: each element's SAPBWPACK attribute is decoded, its object becomes the
+        ''' element's first child (the element's other children stay after it) and the attribute
+        ''' is removed.
+        ''' </summary>
         Public Sub UnPackXML()
-            Throw New NotImplementedException
+            Dim lPacked As New Collections.Generic.List(Of XmlElement)
+            For Each lAttr As XmlAttribute In SelectNodes("//@SAPBWPACK")
+                lPacked.Add(lAttr.OwnerElement)
+            Next
+            For Each lElement As XmlElement In lPacked
+                Dim lObject As XmlDocument = wad.WADServices.WADsBIXDoc.LoadXMLForcingNamespaces(EscapingServices.DecStringUTF7(lElement.GetAttribute("SAPBWPACK")), Nothing)
+                lElement.PrependChild(ImportNode(lObject.DocumentElement, True))
+                lElement.RemoveAttribute("SAPBWPACK")
+            Next
         End Sub
 #End Region
 

@@ -111,8 +111,14 @@ Namespace com.sap.bi.et.wad.WADServices
     End Class
 
     Public Class WADcBIxDocMetadataAwareServices
+        ''' <summary>
+        ''' Aligns a merged template to the standard form the code reads: elements of the bisp
+        ''' namespace carry the prefix "bi", those of the XHTML namespace the prefix "h".
+        ''' </summary>
         Public Shared Sub StandardAlignments(ByVal iDoc As XmlDocument)
-            Throw New NotImplementedException
+            If iDoc Is Nothing OrElse iDoc.DocumentElement Is Nothing Then Return
+            BExXMLShared.ForcePrefix(iDoc.DocumentElement, BINamespaceManager.biprefix, BINamespaceManager.biuri)
+            BExXMLShared.ForcePrefix(iDoc.DocumentElement, "h", BINamespaceManager.htmluri)
         End Sub
     End Class
 
