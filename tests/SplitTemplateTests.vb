@@ -89,6 +89,20 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
+    Public Sub Objects_outside_the_layout_and_html_inside_groups_come_back_unchanged()
+        Dim lHost As Host = MakeHost("<bi:bisp " & cNS & "><bi:item type=""TABLE"" name=""OUT""/>" &
+          "<h:html lang=""de""><h:head><h:script>if (a &lt; b &amp;&amp; c) x();</h:script></h:head><h:body onload=""f(&quot;x&quot;)"">" &
+          "<bi:command name=""CMD1""><bi:param name=""X"" value=""1""/></bi:command><bi:foo/>" &
+          "<bi:item type=""GROUP"" name=""G1""><bi:param name=""WIDTH"" value=""50%""/>" &
+          "<bi:data_provider type=""QUERY_VIEW_DATA_PROVIDER"" name=""DPG""><bi:param name=""QUERY"" value=""Q""/></bi:data_provider>" &
+          "<h:table><h:tr><h:td><bi:item type=""CHART"" name=""C1""><bi:param name=""XML_CONTENT""><foo a=""1""/></bi:param></bi:item></h:td></h:tr></h:table></bi:item>" &
+          "<!-- a comment --></h:body></h:html><bi:tail/></bi:bisp>")
+        Assert.Equal("TABLE", lHost.Split.GetItem("OUT").GetAttribute("type"))
+        Assert.Equal("SAPBWID:item:G1", lHost.El("data_provider:DPG").parentElement.id)
+        Assert.Equal(lHost.Template.XML.OuterXml, lHost.Back().OuterXml)
+    End Sub
+
+    <Fact>
     Public Sub Reading_through_the_representation_sees_the_extracts()
         Dim lHost As Host = MakeHost(cTemplate)
         Dim lT As WebTemplate = lHost.Template

@@ -26,6 +26,10 @@
     <xsl:comment>#SAPBWIID<xsl:value-of select="@id"/>#</xsl:comment>
   </xsl:template>
   <xsl:template match="bi:*|*"/>
+  <!-- script and style text is not entity-encoded in HTML -->
+  <xsl:template match="h:script/text()|h:style/text()">
+    <xsl:value-of select="." disable-output-escaping="yes"/>
+  </xsl:template>
   <xsl:template match="text()|comment()">
     <xsl:copy/>
   </xsl:template>
