@@ -78,11 +78,9 @@ Namespace com.sap.bi.et.common
             Next
         End Sub
 
-        ''' <summary>A new folder under the output folder's trace folder.</summary>
+        ''' <summary>A new folder name under the output folder's trace folder; writing a file there makes it.</summary>
         Public Shared Function GetUniqueTraceDir(ByVal iName As String) As String
-            Dim lDir As String = Path.Combine(AppContext.BaseDirectory, "trace", iName & "_" & BExGUID.GetGuid25())
-            Directory.CreateDirectory(lDir)
-            Return lDir
+            Return Path.Combine(AppContext.BaseDirectory, "trace", iName & "_" & BExGUID.GetGuid25())
         End Function
     End Class
 
