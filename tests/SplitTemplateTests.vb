@@ -79,7 +79,7 @@ Public Class SplitTemplateTests
     End Function
 
     <Fact>
-    Public Sub Unedited_split_template_gives_the_template_back()
+    Public Sub UneditedSplitTemplateGivesTheTemplateBack()
         Dim lHost As Host = MakeHost(cTemplate)
         ' The layout text carries characters beyond ASCII as entities and mimes in the local folder.
         Assert.Contains("&#196;", lHost.Split.HTMLText)
@@ -89,7 +89,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub Objects_outside_the_layout_and_html_inside_groups_come_back_unchanged()
+    Public Sub ObjectsOutsideTheLayoutAndHtmlInsideGroupsComeBackUnchanged()
         Dim lHost As Host = MakeHost("<bi:bisp " & cNS & "><bi:item type=""TABLE"" name=""OUT""/>" &
           "<h:html lang=""de""><h:head><h:script>if (a &lt; b &amp;&amp; c) x();</h:script></h:head><h:body onload=""f(&quot;x&quot;)"">" &
           "<bi:command name=""CMD1""><bi:param name=""X"" value=""1""/></bi:command><bi:foo/>" &
@@ -103,7 +103,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub Reading_through_the_representation_sees_the_extracts()
+    Public Sub ReadingThroughTheRepresentationSeesTheExtracts()
         Dim lHost As Host = MakeHost(cTemplate)
         Dim lT As WebTemplate = lHost.Template
         Assert.Same(lHost.Split.Extracts, lT.CurrentBIXML)
@@ -125,7 +125,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub Overwrite_and_resize_rewrite_the_element_and_show_in_the_template()
+    Public Sub OverwriteAndResizeRewriteTheElementAndShowInTheTemplate()
         Dim lHost As Host = MakeHost(cTemplate)
         Dim lT As WebTemplate = lHost.Template
         Dim lT1 As XmlElement = lT.GetItemTag("T1")
@@ -152,7 +152,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub Rename_through_the_controller_renames_xml_key_and_element()
+    Public Sub RenameThroughTheControllerRenamesXmlKeyAndElement()
         Dim lHost As Host = MakeHost(cTemplate)
         Dim lCalls = CType(lHost.Template, IWebTemplateControllerCalls)
         Dim lC1 As XmlElement = lHost.Template.GetItemTag("C1")
@@ -173,7 +173,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub Remove_drops_xml_element_and_key_unless_the_name_is_wrong()
+    Public Sub RemoveDropsXmlElementAndKeyUnlessTheNameIsWrong()
         Dim lHost As Host = MakeHost(cTemplate)
         Dim lT As WebTemplate = lHost.Template
         lHost.Listen()
@@ -201,7 +201,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub Injected_data_provider_and_created_template_parameters_land_in_the_extracts()
+    Public Sub InjectedDataProviderAndCreatedTemplateParametersLandInTheExtracts()
         Dim lHost As Host = MakeHost("<bi:bisp " & cNS & "><h:html><h:body><bi:item type=""TABLE"" name=""T1""/></h:body></h:html></bi:bisp>")
         Dim lT As WebTemplate = lHost.Template
         Dim lDP As New XmlDocument
@@ -220,7 +220,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub AlignNodes_drops_objects_whose_element_the_assigned_document_lacks()
+    Public Sub AlignNodesDropsObjectsWhoseElementTheAssignedDocumentLacks()
         Dim lHost As Host = MakeHost(cTemplate)
         lHost.Listen()
         lHost.Delete("item:C1")
@@ -245,7 +245,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub A_dropped_element_is_taken_into_the_extracts_under_a_fresh_key()
+    Public Sub ADroppedElementIsTakenIntoTheExtractsUnderAFreshKey()
         Dim lHost As Host = MakeHost(cTemplate)
         Dim lPack As String = EscapingServices.EncStringUTF7("<bi:item type=""CHART"" name=""NEW"" " & cNS & "><bi:param name=""WIDTH"" value=""10""/></bi:item>")
         Dim lBody As mshtml.IHTMLElement = CType(lHost.Split.HTMLDocument, mshtml.IHTMLDocument2).body
@@ -266,7 +266,7 @@ Public Class SplitTemplateTests
     End Sub
 
     <Fact>
-    Public Sub TestSplit_writes_each_object_of_the_template()
+    Public Sub TestSplitWritesEachObjectOfTheTemplate()
         Dim lHost As Host = MakeHost(cTemplate)
         Dim lDir As String = Path.Combine(Path.GetTempPath(), "split_" & BExGUID.GetGuid25()) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(lDir)
