@@ -603,6 +603,7 @@ Partial Public Class WebTemplate
       ' flag, overriding these cloned flags.
       iT.TemplateState = mTemplateState.Clone
       iT.TemplateType = mTemplatetype
+      iT.TemplateTexts = CType(mTemplateTexts.Copy, wadconst.WADTmplLocalTexts.LOCALTEXTDataTable)
       If mXMLString IsNot Nothing Then
         iT.SetXMLFromStringDirect(mXMLString)
       End If
@@ -709,6 +710,7 @@ Partial Public Class WebTemplate
   ReadOnly Property ItemTags() As ArrayList Implements IWebTemplate.ItemTags
     Get
       'Check this for nodes that do not qualify: <bi:item webitem="" ... /> toplevel combined with <bi:item type=TnT..>...</bi:item>
+      If ItemTagsXML Is Nothing Then Return Nothing
       Dim lTagsColl As Xml.XmlNodeList = ItemTagsXML.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr)
       Dim lTags As New ArrayList
       Dim lTagXML As Xml.XmlNode

@@ -33,6 +33,7 @@ Public Class FactoryTests
             Assert.Equal("NewTemplate_1", lFirst.TechName)
             Assert.Equal("New Template 1", lFirst.TxtLG)
             Assert.True(lFirst.IsNew)
+            Assert.True(lFirst.ToBeSaved())
             WebTemplateFactory.RegisterTemplateOrLibrary(lFirst)
             Assert.Same(lFirst, WebTemplateFactory.CurTemplate)
 

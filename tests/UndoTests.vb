@@ -12,16 +12,24 @@ Public Class UndoTests
         Dim lTemplate As WebTemplate = NewRegisteredTemplate("<bi:bisp xmlns:bi='" & BisP & "'><bi:item name='C1' type='CHART'/></bi:bisp>", lFactory)
         Dim lName As String = lTemplate.TechName
         lTemplate.TxtLG = "Before"
-        lTemplate.TemplateTexts.AddLOCALTEXTRow("K", "EN", "Text", "K:Text")
+        lTemplate.TemplateTexts.AddLOCALTEXTRow("HDR", "EN", "Header", "HDR:Header")
+        lTemplate.TemplateTexts.AddLOCALTEXTRow("FTR", "DE", "Fuss", "FTR:Fuss")
+        Dim lTexts = Function() String.Join(" ", lTemplate.TemplateTexts.Rows.Cast(Of WADTmplLocalTexts.LOCALTEXTRow).Select(Function(r) r.KEY & "/" & r.LANG & "=" & r._TEXT))
         Dim lListener As New Object
         Dim lRestored As Object = Nothing
         Dim lChanges As New List(Of WebTemplate.TemplateChangedEventArgs.EnumTemplateChangedEventType)
         AddHandler lTemplate.SerializeStep, Sub(s, a) a.AddContext(lListener, "listener state")
-        Dim lOnRestore As WebTemplate.RestoreStepEventHandler = Sub(s, a) If s Is lTemplate Then lRestored = a.GetMyContext(lListener)
+        Dim lLastStep As UDDeSerializeStepEventArgs = Nothing
+        Dim lOnRestore As WebTemplate.RestoreStepEventHandler = Sub(s, a)
+                                                                      If s Is lTemplate Then lRestored = a.GetMyContext(lListener) : lLastStep = a
+                                                                  End Sub
         AddHandler WebTemplate.RestoreStep, lOnRestore
         AddHandler lTemplate.TemplateChanged, Sub(s, a) lChanges.Add(a.ChangeType)
         Try
-            lTemplate.StoreStep(1, "rename")
+            lTemplate.StoreStep(1, "texts")
+            CType(lTemplate.TemplateTexts.Rows(0), WADTmplLocalTexts.LOCALTEXTRow)._TEXT = "Kopf"
+            lTemplate.TemplateTexts.AddLOCALTEXTRow("BODY", "EN", "Body", "BODY:Body")
+            lTemplate.StoreStep(2, "rename")
 
             lTemplate.TechName = lName & "_NEW"
             lTemplate.TxtLG = "After"
@@ -40,6 +48,13 @@ Public Class UndoTests
             Assert.NotNull(lTemplate.XML.SelectSingleNode("//bi:item[@name='C1']", BINamespaceManager.xmlnsmgr))
             Assert.Equal("listener state", CStr(lRestored))
             Assert.Equal({WebTemplate.TemplateChangedEventArgs.EnumTemplateChangedEventType.Restore}, lChanges.ToArray())
+            ' The texts come back as a copy: editing them, then restoring the same step again, gives the stored rows.
+            Assert.Equal("HDR/EN=Kopf FTR/DE=Fuss BODY/EN=Body", lTexts())
+            lTemplate.TemplateTexts.Clear()
+            lTemplate.RaiseEventRestoreStep(lLastStep)
+            Assert.Equal("HDR/EN=Kopf FTR/DE=Fuss BODY/EN=Body", lTexts())
+            Assert.True(lController.Undo())
+            Assert.Equal("HDR/EN=Header FTR/DE=Fuss", lTexts())
             Assert.False(lController.Undo())
         Finally
             RemoveHandler WebTemplate.RestoreStep, lOnRestore
