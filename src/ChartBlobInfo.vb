@@ -186,12 +186,12 @@ Public Class ChartBlobInfo
 
             Ind = 0
             For i = 1 To NumOfLines
-                ABlobData = itBlobData(Lines4Prev + i)
+                ABlobData = itBlobData(Lines4Prev + i - 1)
                 DataLine = ABlobData.LINE
                 j = 0
 
                 For w = 0 To LineLen - 1
-                    If w + Ind > lChartBlob.ByteLen Then
+                    If w + Ind >= lChartBlob.ByteLen Then
                         Exit For
                     End If
                     ' Each byte comes from two hex characters, so j moves forward twice as fast as

@@ -84,9 +84,7 @@ Public Class WebLibItem
             Exit Sub
         End If
         Try
-            ' The leading // searches the whole owner document of ipNode, not only its
-            ' subtree.
-            Dim textsOfPart = ipNode.SelectNodes("//bi:text", BINamespaceManager.xmlnsmgr)
+            Dim textsOfPart = ipNode.SelectNodes(".//bi:text", BINamespaceManager.xmlnsmgr)
             mItemTexts = WADStatics.New_TMPLTEXTTABLE()
             For Each textNode As XmlNode In textsOfPart
                 ' Text nodes with no localkey, or an empty one, have no template texts to

@@ -57,6 +57,19 @@ Public Class LibraryTests
         Assert.Equal({"300", EscapingServices.EncStringUTF7(lLong.Data)}, {lA.GetAttribute("datalen"), lA.GetAttribute("data")})
         Dim lZ As XmlElement = Assert.Single(lTagZ.ChildNodes.Cast(Of XmlElement))
         Assert.Equal({"0", ""}, {lZ.GetAttribute("datalen"), lZ.GetAttribute("data")})
+
+        ' The older version's reader takes the blobs back one after the other.
+        Dim lBlobs As ChartBlobInfo3x() = {Blob(10, 3, 1), Blob(300, 37, 4), Blob(0, 1, 2), Blob(255, 5, 9)}
+        Dim lOldInfo As New RSZW_BLOBINFOTable, lOldData As New RSZW_BLOBDATATable, lLines As Integer = 0
+        For Each lBlob As ChartBlobInfo3x In lBlobs
+            ChartBlobInfo3x.WADBackendServicesChart35.ChartObjToBLOBTable(lBlob, "B", lOldInfo, lOldData)
+        Next
+        For i As Integer = 0 To lBlobs.Length - 1
+            Dim lRead As ChartBlobInfo3x = ChartBlobInfo.WADBackendServicesChart35.GetNextChartBLob(lOldInfo(i), lOldData, lLines, 255)
+            Assert.Equal(lBlobs(i).Data, CType(lRead.Data, Byte()))
+            Assert.Equal(lBlobs(i).ChartType, lRead.ChartType)
+        Next
+        Assert.Equal(lOldData.Count, lLines)
     End Sub
 
     <Fact>
@@ -155,7 +168,7 @@ Public Class LibraryTests
             "<bi:item type='CHART' name='C1'><bi:text localkey='T1'/>" &
             "<bi:param name='WIDTH' value='300'><bi:param name='DATA_PROVIDER_REF' value='DP_1'/></bi:param><bi:param name='DATA_PROVIDER_REF' value='DP_1'/>" &
             "<bi:param name='UNKNOWN_X' value='1'/><bi:item type='TABLE' name='T1'/><bi:data_provider type='QUERY_VIEW_DATA_PROVIDER' name='DP_9'/>" &
-            "<bi:command name='X'/><h:div/><x:foo xmlns:x='urn:x'/></bi:item></bi:bisp>")
+            "<bi:command name='X'/><h:div/><x:foo xmlns:x='urn:x'/></bi:item><bi:item type='TEXT' name='C2'><bi:text localkey='T2'/></bi:item></bi:bisp>")
         lTemplate.TemplateTexts = Texts()
         Dim lTag As XmlElement = lTemplate.FindItemTagNodeByName("C1")
         Dim lItem As WebLibItem = WebLibItemFactory.NewWebLibItemFromItemTag(lTag, "MYCHART", "My chart")
