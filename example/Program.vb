@@ -19,7 +19,14 @@ Module Program
         Dim lFactory As New WebTemplateFactory(New UDController)
         Dim lTemplate As WebTemplate = CType(lFactory.CreateNewTemplate(False), WebTemplate)
         WebTemplateFactory.RegisterTemplateOrLibrary(lTemplate)
-        If Not lTemplate.TrySetXML(File.ReadAllText(iArgs(0))) Then
+        Dim lText As String
+        Try
+            lText = File.ReadAllText(iArgs(0))
+        Catch lError As IOException
+            Console.Error.WriteLine(lError.Message)
+            Return 1
+        End Try
+        If Not lTemplate.TrySetXML(lText) Then
             Console.Error.WriteLine(Message.LastMessage)
             Return 1
         End If
@@ -33,21 +40,26 @@ Module Program
         Next
 
         ' The first item that a parameter refers to, to show the references follow the new name.
-        Dim lFirst As XmlElement = CType(lTemplate.ItemTags(0), XmlElement)
-        For Each lItem As XmlElement In lTemplate.ItemTags
-            If lTemplate.XML.SelectSingleNode("//bi:param[@value='" & lItem.GetAttribute("name") & "']", BINamespaceManager.xmlnsmgr) IsNot Nothing Then lFirst = lItem : Exit For
-        Next
-        Dim lOldName As String = lFirst.GetAttribute("name")
-        CType(lTemplate, IWebTemplateControllerCalls).RenameItem(lFirst, lOldName & "_RENAMED", lOldName, True)
-        Console.WriteLine("Renamed " & lOldName & " to " & lFirst.GetAttribute("name"))
+        If lTemplate.ItemTags.Count > 0 Then
+            Dim lFirst As XmlElement = CType(lTemplate.ItemTags(0), XmlElement)
+            For Each lItem As XmlElement In lTemplate.ItemTags
+                If lTemplate.XML.SelectSingleNode("//bi:param[@value='" & lItem.GetAttribute("name") & "']", BINamespaceManager.xmlnsmgr) IsNot Nothing Then lFirst = lItem : Exit For
+            Next
+            Dim lOldName As String = lFirst.GetAttribute("name")
+            CType(lTemplate, IWebTemplateControllerCalls).RenameItem(lFirst, lOldName & "_RENAMED", lOldName, True)
+            Console.WriteLine("Renamed " & lOldName & " to " & lFirst.GetAttribute("name"))
+        End If
 
         Dim lSplitter As New WADSplitTemplate
         lSplitter.XMLToSplitTemplate(lTemplate.XML)
         Dim lDocument As New mshtml.HTMLDocumentClass(lSplitter.HTMLText)
         lSplitter.HTMLDocument = lDocument
-        Dim lBack As com.sap.bi.et.common.BExXMLServices.BExXMLDoc = lTemplate.XML
-        lSplitter.SplitTemplate2XML(lDocument.documentElement.outerHTML, lBack)
-        Console.WriteLine("Layout markup: " & lSplitter.HTMLText.Length & " characters, taken back")
+        ' A template without layout markup has no document element to take back.
+        If lDocument.documentElement IsNot Nothing Then
+            Dim lBack As com.sap.bi.et.common.BExXMLServices.BExXMLDoc = lTemplate.XML
+            lSplitter.SplitTemplate2XML(lDocument.documentElement.outerHTML, lBack)
+            Console.WriteLine("Layout markup: " & lSplitter.HTMLText.Length & " characters, taken back")
+        End If
 
         Dim lCompact As String = lTemplate.CompactRepresentation().ToIndentString()
         File.WriteAllText(iArgs(1), lCompact)
