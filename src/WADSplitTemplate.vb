@@ -1363,7 +1363,7 @@ Public Class WADSplitTemplate
         For Each iel In iellist
             Dim lKey As String = "item:" + iel.GetAttribute(cNameID)
 
-            Dim lDP As XmlElement = If(mObjectKeys.getAccessPtr(lKey) Is Nothing, Nothing, mObjectKeys.getAccessPtr(lKey).pTrueNode)
+            Dim lDP As XmlElement = mObjectKeys.getAccessPtr(lKey)?.pTrueNode
             If Not lDP Is Nothing Then
                 ' Key "item:A" writes a file named "ex_item__A".
                 StringToFileFN(ipath + "ex_" + lKey.Replace(":", "__"), lDP.OuterXml)
@@ -1376,7 +1376,7 @@ Public Class WADSplitTemplate
         For Each iel In iellist
             Dim lKey As String = "data_provider:" + iel.GetAttribute(cNameID)
 
-            Dim lDP As XmlElement = If(mObjectKeys.getAccessPtr(lKey) Is Nothing, Nothing, mObjectKeys.getAccessPtr(lKey).pTrueNode)
+            Dim lDP As XmlElement = mObjectKeys.getAccessPtr(lKey)?.pTrueNode
 
             If Not lDP Is Nothing Then
                 StringToFileFN(ipath + "ex_" + lKey.Replace(":", "__"), lDP.OuterXml)
