@@ -73,17 +73,16 @@ Namespace com.sap.bi.et.common.BExXMLServices
         End Function
 
 #Region "Rules"
-        Private Function Transform(ByVal iRule As wad.wadconst.XSLTRule, ByVal iArgs As BExXSLTArgumentList, ByVal iOut As TextWriter) As Boolean
+        Private Sub Transform(ByVal iRule As wad.wadconst.XSLTRule, ByVal iArgs As BExXSLTArgumentList, ByVal iOut As TextWriter)
             Try
                 Dim lArgs As XsltArgumentList = If(iArgs Is Nothing, New XsltArgumentList, iArgs.Arguments)
                 Using lWriter As XmlWriter = XmlWriter.Create(iOut, iRule.Compiled.OutputSettings)
                     iRule.Compiled.Transform(Me, lArgs, lWriter, New XmlUrlResolver)
                 End Using
-                Return True
             Catch ex As Exception
                 Throw New BExXMLServiceException("Transform " & iRule.FileName & " failed: " & ex.Message, ex)
             End Try
-        End Function
+        End Sub
 
         Public Function TransformByRuleNONXML(ByVal iRule As wad.wadconst.XSLTRule, ByVal iArgs As BExXSLTArgumentList) As String
             Using lOut As New StringWriter

@@ -92,11 +92,7 @@ Namespace com.sap.bi.et.wad.WADServices
         ''' </summary>
         Public Shared Sub OverlayParameterSet(ByVal iTarget As XmlElement, ByVal iDefault As XmlElement)
             For Each lDefault As XmlElement In iDefault.SelectNodes("bi:param", BINamespaceManager.xmlnsmgr)
-                Dim lName As String = lDefault.GetAttribute("name")
-                Dim lOwn As XmlElement = Nothing
-                For Each lParam As XmlElement In iTarget.SelectNodes("bi:param", BINamespaceManager.xmlnsmgr)
-                    If lParam.GetAttribute("name") = lName Then lOwn = lParam : Exit For
-                Next
+                Dim lOwn As XmlElement = WADsBIXDoc.Simple.getParameterNode(iTarget, lDefault.GetAttribute("name"))
                 If lOwn Is Nothing Then
                     iTarget.AppendChild(iTarget.OwnerDocument.ImportNode(lDefault, True))
                 Else

@@ -161,7 +161,7 @@ Namespace com.sap.bi.et.wad.WADServices
         Public Shared Sub CopyBIParam(ByVal iTarget As XmlElement, ByVal iSource As XmlElement)
             If iTarget Is Nothing OrElse iSource Is Nothing OrElse iTarget Is iSource Then Return
             For Each lParam As XmlNode In iSource.ChildNodes
-                If lParam.NodeType <> XmlNodeType.Element OrElse lParam.LocalName <> "param" OrElse lParam.NamespaceURI <> BINamespaceManager.biuri Then Continue For
+                If Not IsBIElement(lParam, "param") Then Continue For
                 Dim lCopy As XmlNode = iTarget.OwnerDocument.ImportNode(lParam, True)
                 Dim lOld As XmlElement = Simple.getParameterNode(iTarget, CType(lParam, XmlElement).GetAttribute("name"))
                 If lOld Is Nothing Then
@@ -180,12 +180,17 @@ Namespace com.sap.bi.et.wad.WADServices
             Next
         End Sub
 
+        ''' <summary>True for an element of the bisp namespace with that local name.</summary>
+        Private Shared Function IsBIElement(ByVal iNode As XmlNode, ByVal iLocalName As String) As Boolean
+            Return iNode IsNot Nothing AndAlso iNode.NodeType = XmlNodeType.Element AndAlso iNode.LocalName = iLocalName AndAlso iNode.NamespaceURI = BINamespaceManager.biuri
+        End Function
+
         Public Shared Function isDPNode(ByVal iNode As XmlNode, ByVal iDeep As Boolean) As Boolean
-            Return iNode IsNot Nothing AndAlso iNode.NodeType = XmlNodeType.Element AndAlso iNode.LocalName = "data_provider" AndAlso iNode.NamespaceURI = BINamespaceManager.biuri
+            Return IsBIElement(iNode, "data_provider")
         End Function
 
         Public Shared Function isItemNode(ByVal iNode As XmlNode, ByVal iDeep As Boolean) As Boolean
-            Return iNode IsNot Nothing AndAlso iNode.NodeType = XmlNodeType.Element AndAlso iNode.LocalName = "item" AndAlso iNode.NamespaceURI = BINamespaceManager.biuri
+            Return IsBIElement(iNode, "item")
         End Function
 
         ''' <summary>
@@ -283,8 +288,7 @@ Namespace com.sap.bi.et.wad.WADServices
         Public Class Simple
             Public Shared Function getParameterNode(ByVal iNode As XmlElement, ByVal iName As String) As XmlElement
                 For Each lParam As XmlNode In iNode.ChildNodes
-                    If lParam.NodeType = XmlNodeType.Element AndAlso lParam.LocalName = "param" AndAlso lParam.NamespaceURI = BINamespaceManager.biuri AndAlso
-                       CType(lParam, XmlElement).GetAttribute("name") = iName Then Return CType(lParam, XmlElement)
+                    If IsBIElement(lParam, "param") AndAlso CType(lParam, XmlElement).GetAttribute("name") = iName Then Return CType(lParam, XmlElement)
                 Next
                 Return Nothing
             End Function
