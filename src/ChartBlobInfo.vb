@@ -146,11 +146,11 @@ Public Class ChartBlobInfo
                             If iItem.TechName = BLOBInfoID Then
                                 SetChartBlob(iItem, lChartBlob)
                             End If
-                        Else
-                            lItemNode = iTemplate.FindItemTagByName(BLOBInfoID)
-                            If Not lItemNode Is Nothing Then
-                                SetChartBlob(lItemNode, lChartBlob)
-                            End If
+                        End If
+                    Else
+                        lItemNode = iTemplate.FindItemTagByName(BLOBInfoID)
+                        If Not lItemNode Is Nothing Then
+                            SetChartBlob(lItemNode, lChartBlob)
                         End If
                     End If
                 Next
@@ -227,6 +227,7 @@ Public Class ChartBlobInfo
             lnode = aNode.OwnerDocument.CreateElement("bi", "iip", "http://xml.sap.com/2005/01/bi/wad/bisp")
             ' With a null reference node, InsertAfter puts lnode first among aNode's children.
             aNode.InsertAfter(lnode, Nothing)
+            lnode.SetAttribute("name", "CHARTINFO")
             ' datalen is always written, even when it is 0.
             lnode.SetAttribute("datalen", lChartBlob.ByteLen.ToString)
             If lChartBlob.ByteLen > 0 Then

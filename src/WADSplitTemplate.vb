@@ -222,16 +222,18 @@ Public Class WADSplitTemplate
             End If
             Return
         End If
+        Dim lIHTMLElement As mshtml.IHTMLElement = Nothing
         If lap.HTMLID <> String.Empty Then
-            Dim lIHTMLElement As mshtml.IHTMLElement
             lIHTMLElement = CType(HTMLDocument, mshtml.IHTMLDocument3).getElementById(lap.HTMLID)
+        End If
+        If lIHTMLElement IsNot Nothing Then
             ' Rewrites SAPBWPACK, title, name and key on the element, and moves the table entry by
             ' its HTML id to LocalName + ":" + new name.
             UpdateItemAfterInjectionReturningKey(iMItemNode, lIHTMLElement)
 
         Else
             ' Without an HTML element, only the table key moves.
-            mObjectKeys.updateObjectKey(lap, iOldTechName, iNewTechName)
+            mObjectKeys.updateObjectKey(lap, "item:" + iOldTechName, "item:" + iNewTechName)
         End If
 
         Dim bMassUpdate2 As Boolean = False

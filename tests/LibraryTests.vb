@@ -70,6 +70,15 @@ Public Class LibraryTests
             Assert.Equal(lBlobs(i).ChartType, lRead.ChartType)
         Next
         Assert.Equal(lOldData.Count, lLines)
+        ' Its loader puts them onto the library's item tags in the same way, and without a library
+        ' or an item it leaves everything.
+        ChartBlobInfo.WADBackendServicesChart35.CreateBlobFromTables(lNoLibrary, Nothing, lInfo, lData)
+        Dim lOldLib As New WebItemLib35(New UDController), lTagC As XmlElement = Element("<bi:item type='CHART' name='CHART_C'/>")
+        lOldLib.ItemKeys.Add(lTagC, "CHART_C")
+        ChartBlobInfo.WADBackendServicesChart35.CreateBlobFromTables(lOldLib, Nothing, lInfo, lData)
+        ChartBlobInfo.WADBackendServicesChart35.CreateBlobFromTables(lOldLib, Nothing, lInfo, lData)
+        Dim lC As XmlElement = Assert.Single(lTagC.ChildNodes.Cast(Of XmlElement))
+        Assert.Equal({"CHARTINFO", "20", EscapingServices.EncStringUTF7(lShort.Data)}, {lC.GetAttribute("name"), lC.GetAttribute("datalen"), lC.GetAttribute("data")})
     End Sub
 
     <Fact>

@@ -170,6 +170,14 @@ Public Class SplitTemplateTests
         Dim lBack As BExXMLDoc = lHost.Back()
         Assert.Equal("C2", Names(lBack, "//bi:item[@name='G2']/bi:item"))
         Assert.Equal("G2,C2,T1,TI1,C9,TEMPLATE_PARAMETERS", Names(lBack, "//bi:item"))
+
+        ' An element the host deleted, and an object outside the layout, only move their key.
+        lHost.Delete("item:T1")
+        lCalls.RenameItem(lHost.Template.GetItemTag("T1"), "T2", "T1", False)
+        Dim lOut As Host = MakeHost("<bi:bisp " & cNS & "><bi:item type=""TABLE"" name=""OUT""/><h:html><h:body/></h:html></bi:bisp>")
+        CType(lOut.Template, IWebTemplateControllerCalls).RenameItem(lOut.Template.GetItemTag("OUT"), "OUT2", "OUT", False)
+        Assert.Equal({True, False, True, False}, {lHost.Split.IsPresentItem("item:T2"), lHost.Split.IsPresentItem("item:T1"), lOut.Split.IsPresentItem("item:OUT2"), lOut.Split.IsPresentItem("item:OUT")})
+        Assert.Equal("TABLE", lOut.Split.GetItem("OUT2").GetAttribute("type"))
     End Sub
 
     <Fact>
