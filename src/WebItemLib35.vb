@@ -280,7 +280,7 @@ Public Class WebItemLib35
     Public Function ObtainRepresentationAT(ByVal iTrue As Boolean) As Boolean
         ' Without a callback, the function returns False, its default Boolean value.
         If Not mDelegORCB Is Nothing Then
-            Return mDelegORCB.Invoke(True)
+            Return mDelegORCB.Invoke(iTrue)
         End If
     End Function
 

@@ -149,7 +149,7 @@ Public Class WebLibItem
             ' children only, not a merge.
             BExXMLShared.removeAllChildren(iTarget)
             WADServices.WADsBIXDoc.CopyChildren(iTarget, iSrc)
-            If Not iSrc.GetAttribute("text") Is Nothing Then
+            If iSrc.HasAttribute("text") Then
                 iTarget.SetAttribute("text", iSrc.GetAttribute("text"))
             Else
                 Log.Trace.Fail("Web Item without Description?")
@@ -262,9 +262,9 @@ Public Class WebLibItem
     Public Property IsLocked() As Boolean
         Get
             If Me.pNode IsNot Nothing Then
-                ' The instance form stores "X" for locked and an empty string for unlocked;
-                ' the field is used only when there is no element.
-                Return Me.pNode.GetAttribute("islocked") = "X"
+                ' The instance form reads the attribute as the shared form does; the field is
+                ' used only when there is no element.
+                Return WebLibItem.IsLocked(Me.pNode)
             Else
                 Return Me.oIsLocked
             End If
@@ -273,7 +273,7 @@ Public Class WebLibItem
             Log.Debug.Assert(Me.pNode IsNot Nothing, "No information provided")
             ' The field is updated too, so the value survives if the element is later replaced
             ' by Nothing.
-            Me.pNode.SetAttribute("islocked", IIf(Value, "X", ""))
+            WebLibItem.IsLocked(Me.pNode) = Value
             Me.oIsLocked = Value
         End Set
     End Property
@@ -367,7 +367,7 @@ Public Class WebLibItem
     End Property
 
     Public Function AddOverwriteParam(ByVal iName As String, ByVal iValueKey As String, Optional ByVal iText As String = Nothing) As Boolean
-        WADServices.WADsBIXDoc.CreateOverwriteParam(Me.opNode, iName, iValueKey, iText)
+        Return WADServices.WADsBIXDoc.CreateOverwriteParam(Me.opNode, iName, iValueKey, iText) IsNot Nothing
     End Function
 
     Public Function ToBeSaved() As Boolean

@@ -163,6 +163,6 @@ Public Class FactoryTests
         Assert.True(lLib.ToBeSaved())
         Assert.False(lLib.ObtainRepresentationAT(True))
         lLib.ObtainRepresentationCallBackAT = Function(v) v
-        Assert.True(lLib.ObtainRepresentationAT(False))
+        Assert.Equal({True, False}, {lLib.ObtainRepresentationAT(True), lLib.ObtainRepresentationAT(False)})
     End Sub
 End Class

@@ -222,22 +222,21 @@ Public Class LibraryTests
         Assert.Equal({"L1", "L2", "true"}, {lSource.GetAttribute("name"), lCopy.TechName, lCopy.pNode.GetAttribute("islibitem")})
         Assert.Null(lCopy.ItemTexts)
 
-        ' The instance flags and the shared (attribute) flags are kept apart.
+        ' The instance flags and the shared (attribute) flags are kept apart, but for the lock.
         lCopy.IsNew = True
         Assert.False(WebLibItem.IsNew(lCopy.pNode))
         WebLibItem.IsModified(lCopy.pNode) = True
         Assert.Equal({"True", "False", "True"}, {lCopy.pNode.GetAttribute("ismodified"), lCopy.IsModified.ToString(), lCopy.ToBeSaved().ToString()})
         lCopy.IsLocked = True
-        Assert.Equal("X", lCopy.pNode.GetAttribute("islocked"))
-        Assert.False(WebLibItem.IsLocked(lCopy.pNode))
-        WebLibItem.IsLocked(lCopy.pNode) = True
+        Assert.True(WebLibItem.IsLocked(lCopy.pNode))
+        WebLibItem.IsLocked(lCopy.pNode) = False
         Assert.False(lCopy.IsLocked)
 
         Assert.Equal({"[L2]", "No text: L2", "[L2] [L2]"}, {lCopy.Text, WebLibItem.Text(lCopy.pNode), lCopy.TechText()})
         lCopy.Text = "Chart"
         Assert.Equal({"Chart", "Chart [L2]"}, {WebLibItem.Text(lCopy.pNode), lCopy.TechText()})
 
-        lCopy.AddOverwriteParam("WIDTH", "10", "Ten")
+        Assert.True(lCopy.AddOverwriteParam("WIDTH", "10", "Ten"))
         lCopy.AddOverwriteParam("WIDTH", "20")
         Dim lWidth As XmlElement = Assert.Single(lCopy.pNode.SelectNodes("bi:param[@name='WIDTH']", BINamespaceManager.xmlnsmgr).Cast(Of XmlElement))
         Assert.Equal({"20", "Ten"}, {lWidth.GetAttribute("value"), lWidth.GetAttribute("text")})
