@@ -32,7 +32,7 @@ Public Class WADsLargeData
     Public Shared Sub injectLargeData(ByRef iXmlElement As XmlElement)
         Dim lcontinue As Boolean = True
 
-        Dim lParentToStartWith As XmlElement
+        Dim lParentToStartWith As XmlNode
         Dim lParentNode As XmlNode
         Dim lRunningPage As XmlElement
         lRunningPage = iXmlElement
@@ -58,9 +58,9 @@ Public Class WADsLargeData
                     If TypeOf lParentNode Is XmlElement Then
                         lRunningPage = CType(lParentNode, XmlElement)
                     Else
-                        ' The climb stops with no start node, so only the document itself is
-                        ' walked.
-                        Log.Trace.Fail("can never get here", "")
+                        ' A detached subtree under a document fragment is walked from the
+                        ' fragment.
+                        lParentToStartWith = lParentNode
                         lcontinue = False
                     End If
                 End If
@@ -268,10 +268,10 @@ Public Class WADsLargeData
                 ElseIf lMetaInfo.ParamType = "ESCAPED" _
                         OrElse lMetaInfo.F4Type = "ET" Then
                     If iNode.Attributes.Count <> 0 Then
-                        If TypeOf iNode Is XmlElement Then
+                        If TypeOf iNode Is XmlElement AndAlso Not isKey(CType(iNode, XmlElement).GetAttribute("value")) Then
                             Dim lKey As String
                             ' The whole value attribute text becomes the stored content, and
-                            ' the attribute is replaced by its key.
+                            ' the attribute is replaced by its key. A key already there stays.
                             lKey = Add(CType(iNode, XmlElement).GetAttribute("value"))
                             CType(iNode, XmlElement).SetAttribute("value", getHTMLKey(lKey))
                         End If

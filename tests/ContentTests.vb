@@ -272,6 +272,8 @@ Public Class ContentTests
         Assert.Equal("<b>Hi</b>", WADsLargeData.getLargeData(PV(lItem, "TEXT_CONTENT")))
         Assert.Equal("A+B", WADsLargeData.getLargeData(PV(lItem, "EXPRESSION")))
         Assert.Equal("Plain", PV(lItem, "CAPTION"))
+        ' A second extraction keeps the keys it finds.
+        WADsLargeData.extractLargeData(lT.XML)
         WADsLargeData.injectLargeData(lT.XML)
         Assert.Equal(lOriginal, lT.XML.OuterXml)
 
