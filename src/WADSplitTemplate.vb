@@ -888,7 +888,8 @@ Public Class WADSplitTemplate
     Private Sub Update_Parameterset(ByVal sender As Object, ByVal iNewParameterset As BExXMLDoc, ByVal iDocument As mshtml.IHTMLDocument)
 
         Dim lItemname As String = CType(iNewParameterset.SelectSingleNode("bi:parameterset/bi:*[1]", BINamespaceManager.xmlnsmgr), XmlElement).GetAttribute(cNameID)
-        Dim lObject As Object
+        Dim lObject As Object = CType(iDocument, mshtml.IHTMLDocument3).getElementById(mObjectKeys.getAccessPtr( _
+            CType(iNewParameterset.SelectSingleNode("bi:parameterset/bi:*[1]", BINamespaceManager.xmlnsmgr), XmlElement).LocalName + ":" + lItemname)?.HTMLID)
         SetAttributeSafeString(lObject, "SAPBWPACK", EncStringUTF7(CType(iNewParameterset.SelectSingleNode("bi:parameterset/bi:*[1]", BINamespaceManager.xmlnsmgr), XmlElement).OuterXml))
 
     End Sub
@@ -1359,7 +1360,7 @@ Public Class WADSplitTemplate
         Dim iel As XmlElement
         Dim iellist As XmlNodeList
 
-        Dim itl As TextWriter = New StreamWriter(ipath + "log.xml")
+        Using itl As TextWriter = New StreamWriter(ipath + "log.xml")
 
         iellist = isrcDoc.SelectNodes("//" + BINamespaceManager.biprefix + ":item", BINamespaceManager.xmlnsmgr)
         For Each iel In iellist
@@ -1387,7 +1388,7 @@ Public Class WADSplitTemplate
             End If
             itl.WriteLine("key : " + lKey + "  " + iel.OuterXml)
         Next
-        itl.Close()
+        End Using
     End Sub
 
     ''' <summary>

@@ -317,7 +317,7 @@ Public Class WebDataProvider
         Try
             Dim lis As Object
             ' A missing node gives DBNull, which becomes an empty string, as does any exception.
-            lis = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='" & iType & "']/bi:param/@text")
+            lis = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='" & iType & "' and @value='" & iObject & "']/bi:param[@name='" & iObject & "']/@text")
             If lis Is DBNull.Value Then
                 Return ""
             Else

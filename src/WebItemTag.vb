@@ -273,7 +273,7 @@ Public Class WebItemTag
     Private Sub CopyAttrCollFromLibItem(ByVal iItemNode As XmlElement)
         Log.Debug.Assert(LibItem(iItemNode) IsNot Nothing, "No information provided", "")
         'set the item tag attributes
-        WADsBIXDoc.CopyAttribs(iItemNode, iItemNode)
+        WADsBIXDoc.CopyAttribs(iItemNode, LibItem(iItemNode))
     End Sub
 
     ' one time operation in place of the automatic linkage
