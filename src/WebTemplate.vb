@@ -112,7 +112,7 @@ Partial Public Class WebTemplate
   Public Function isInitialPattern() As Boolean
     ' A type name starting with "IP_", or a bi:initialpattern element anywhere, marks an initial
     ' pattern.
-    isInitialPattern = (Not CWTypeName Is Nothing AndAlso CWTypeName.StartsWith("IP_")) OrElse _
+    isInitialPattern = (Not Me.XML Is Nothing AndAlso Not CWTypeName Is Nothing AndAlso CWTypeName.StartsWith("IP_")) OrElse _
         ((Not Me.XML Is Nothing) AndAlso Me.XML.SelectSingleNode("//bi:initialpattern", BINamespaceManager.xmlnsmgr) IsNot Nothing)
   End Function
 
@@ -378,7 +378,7 @@ Partial Public Class WebTemplate
   Public ReadOnly Property IsFSTechName() As Boolean
     Get
       ' True when the name contains the file-service directory separator.
-      IsFSTechName = Not (oTechName.IndexOf(BExFileServices.cDirSep) = -1)
+      IsFSTechName = oTechName IsNot Nothing AndAlso oTechName.IndexOf(BExFileServices.cDirSep) <> -1
     End Get
   End Property
 #End Region
@@ -439,9 +439,11 @@ Partial Public Class WebTemplate
   Public Function WriteToFile(ByVal fn As String) As Boolean
     ' Writes ValidDocumentText, which is the raw text when the XML is not valid.
     BExFileServices.StringToFile(fn, Me.ValidDocumentText)
+    Return True
   End Function
   Public Function WriteToFileFN(ByVal ifnFull As String) As Boolean
     BExFileServices.StringToFileFN(ifnFull, Me.ValidDocumentText)
+    Return True
   End Function
 
 #End Region
@@ -1579,8 +1581,7 @@ Partial Public Class WebTemplate
   Public Function isStoredXmlHasChanged() As Boolean
     Try
       WebTemplateFactory.ForceErrorsUpdate(Me)
-      ' The state is asked of the factory's current template, not of this instance.
-      If WebTemplateFactory.CurTemplate.ObtainValidAcceptedXMLState Then
+      If Me.ObtainValidAcceptedXMLState Then
         Dim lCurrentXML As BExXMLServices.BExXMLDoc = CurrentBestXML
         Try
           ArrangeTemplate(lCurrentXML, Me)
@@ -1814,8 +1815,8 @@ Partial Public Class WebTemplate
                                           Optional ByVal iIgnoreMetaTagAndItsAttributes As Boolean = False) As Boolean
 
     ' Advances the iterator to the next text, comment or non-ignored element, and skips ignored
-    ' elements by recursion. Any other node type, such as a whitespace node, CDATA or a processing
-    ' instruction, returns False. The caller treats that like the end of the list.
+    ' elements and any other node type, such as a whitespace node, CDATA or a processing
+    ' instruction, by recursion. False means the end of the list.
     eXmlText = Nothing
     eXmlComment = Nothing
     eXmlElement = Nothing
@@ -1841,7 +1842,7 @@ Partial Public Class WebTemplate
         Return True
       End If
     Else
-      Return False
+      Return DetermineRelevantNode(iIterator, eXmlText, eXmlComment, eXmlElement, iIgnoreXmlns, iIgnoreMetaTagAndItsAttributes)
     End If
 
   End Function
@@ -1953,17 +1954,16 @@ Partial Public Class WebTemplate
   End Function
 
   ''' <summary>
-  ''' Compares the complete outer xml of both elements, ignoring case.
+  ''' Compares the complete outer xml of both elements.
   ''' </summary>
   ''' <returns>True if the two elements are the same, false if they differ.</returns>
   Private Shared Function ShortcutForIsEqual(ByRef iRootA As Xml.XmlElement, _
                           ByRef iRootB As Xml.XmlElement, _
                           Optional ByVal iIgnoreXmlns As Boolean = False, _
                           Optional ByVal iIgnoreMetaTagAndItsAttributes As Boolean = False) As Boolean
-    ' The whole subtree is serialized and lowered with the invariant culture. Example:
-    ' value='Dp_1' and value='DP_1' compare equal.
-    Dim lA1 As String = iRootA.OuterXml.ToLowerInvariant
-    Dim lB1 As String = iRootB.OuterXml.ToLowerInvariant
+    ' The whole subtree is serialized. Example: value='Dp_1' and value='DP_1' differ.
+    Dim lA1 As String = iRootA.OuterXml
+    Dim lB1 As String = iRootB.OuterXml
     If lA1.Equals(lB1) Then Return True
     Return False
   End Function
@@ -1978,8 +1978,8 @@ Partial Public Class WebTemplate
                   ByRef iRootB As Xml.XmlElement, _
                   Optional ByVal iIgnoreXMLNS As Boolean = False, _
                   Optional ByVal iIgnoreMetaTagAndItsAttributes As Boolean = False) As Boolean
-    ' The case-insensitive shortcut runs first. Two trees that differ only in letter case count as
-    ' equal without any attribute or child check.
+    ' The shortcut runs first. Two trees with the same text count as equal without any attribute
+    ' or child check.
     Dim lIsEqual As Boolean
 
     If ShortcutForIsEqual(iRootA, iRootB, iIgnoreXMLNS, iIgnoreMetaTagAndItsAttributes) Then

@@ -180,11 +180,13 @@ Public Class WebTemplate35
 #Region "WebTemplate Document and wadapsvc methods"
     Public Function WriteToFile(ByVal fn As String) As Boolean
         BExFileServices.StringToFile(fn, ValidDocumentText)
+        Return True
     End Function
 
 
     Public Function WriteToFileFN(ByVal ifnFull As String) As Boolean
         BExFileServices.StringToFileFN(ifnFull, ValidDocumentText)
+        Return True
     End Function
 #End Region
 
@@ -284,7 +286,7 @@ Public Class WebTemplate35
     Private Sub SetChartBlob(ByVal iName As String, _
                               ByVal lChartBlob As ChartBlobInfo3x)
         If mChartBlobs.ContainsKey(iName) Then mChartBlobs.Remove(iName)
-        mChartBlobs.Add(iName, mChartBlobs)
+        mChartBlobs.Add(iName, lChartBlob)
     End Sub
 
 
@@ -302,6 +304,7 @@ Public Class WebTemplate35
         ' A Nothing reference child makes InsertAfter put the new element first among aNode's
         ' children.
         aNode.InsertAfter(lNewCHI, Nothing)
+        lNewCHI.SetAttribute("name", "CHARTINFO")
         lNewCHI.SetAttribute("datalen", lChartBlob.ByteLen.ToString)
         ' A zero ByteLen writes data as an empty attribute instead of encoding Data.
         If lChartBlob.ByteLen > 0 Then

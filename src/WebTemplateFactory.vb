@@ -247,10 +247,11 @@ Public Class WebTemplateFactory
         Log.Push("TemplateStorage: Adding Template " & iTemplate.TechName)
 
         ' Matching is by TechName. If a template is already registered under that name, the passed
-        ' object is not stored, yet TemplateOpened is still raised and the passed object still
-        ' becomes current.
+        ' object is not stored, and TemplateOpened is raised for the registered one, which becomes
+        ' current.
         Dim iCheckName As IWebTemplate = FindTemplateByTechName(iTemplate.TechName)
         If Not iCheckName Is Nothing Then
+            iTemplate = CType(iCheckName, WebTemplate)
             If Len(iCheckName.TechName) > 0 Then
             End If
         Else
@@ -334,9 +335,8 @@ Public Class WebTemplateFactory
         RaiseEvent BeforeTemplateClose(iWebTemplate)
 
         RemoveTemplateFromStore(iWebTemplate)
-        ' This runs whether or not the closed template was current, so closing a background
-        ' template can switch the current one to the first remaining entry.
-        ActivateNextTemplate()
+        ' Only closing the current template switches to the first remaining entry.
+        If iWebTemplate Is CurTemplate Then ActivateNextTemplate()
 
         RaiseEvent AfterTemplateClose(sTechName)
     End Function
@@ -597,7 +597,7 @@ Public Class WebTemplateFactory
                 Return False
             End If
             ' The last-state strings are stored before the transform. If the transform below
-            ' throws, the same unchanged state is not transformed again on later ticks.
+            ' throws, they are reset, so a later tick transforms the same state again.
             msLastErrorDocString = stmpErrors
             msLastValidationURN = tmpValidationURN
 
@@ -663,10 +663,9 @@ Public Class WebTemplateFactory
                 ' is not required, the page is cleared instead of shown.
                 If xdoErrors.InnerText.Contains(stringStandAloneRequiredColumn) And Not iTNTValidationRequired Then
                     RaiseEvent ErrorsUpdate(Nothing, Nothing)
-                    ' Here and at the publish below, Exit Function leaves the result at its
-                    ' default False. The pusher loop therefore adds its one-second pause even
-                    ' after the page was cleared or published.
-                    Exit Function
+                    ' Here and at the publish below, True tells the pusher loop that the page
+                    ' was cleared or published.
+                    Return True
                 End If
 
                 Dim tmpString As String
@@ -677,9 +676,10 @@ Public Class WebTemplateFactory
                 Log.Push("New Error update: " & tmpString)
                 If isErrorPusherThreadBlocked(CurTemplate) Then Return False
                 RaiseEvent ErrorsUpdate(tmpString, CurTemplate)
-                Exit Function
+                Return True
             Catch bex As BExXMLServiceException
                 Log.Debug.Exception("Failed to Generate Error document", bex)
+                msLastErrorDocString = "INITIAL"
                 ' Only XML service errors are handled here. Anything else reaches the outer
                 ' handlers, which also end in False.
                 Return False 'We will try again next tick

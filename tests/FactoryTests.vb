@@ -41,6 +41,10 @@ Public Class FactoryTests
             Assert.Equal("NewTemplate_2", lSecond.TechName)
             Assert.Equal("Sales", lSecond.TxtLG)
             WebTemplateFactory.RegisterTemplateOrLibrary(lSecond)
+            ' Another object under a registered name is not stored; the registered one becomes current.
+            WebTemplateFactory.RegisterTemplateOrLibrary(lFactory.CreateNewTemplate(False, "NewTemplate_1"))
+            Assert.Same(lFirst, WebTemplateFactory.CurTemplate)
+            Assert.Same(lFirst, WebTemplateFactory.AllTemplates("NewTemplate_1"))
 
             Dim lLibrary As WebTemplate = CType(lFactory.CreateNewTemplate(True, "LIB"), WebTemplate)
             Assert.Equal("bi:library", lLibrary.XML.DocumentElement.Name)

@@ -149,6 +149,12 @@ Public Class TemplateXmlTests
             lTemplate.TrySetXMLAbout(Generic("<bi:item type=""TABLE"" name=""ABOUT"" />"))
             lTemplate.WriteToFile(lFile)
             Assert.Contains("ABOUT", File.ReadAllText(lFile))
+            ' The older template class reports its writes.
+            Dim lOld As WebTemplate35 = WebTemplate35.CreateNewTemplate(False, "OLD_W")
+            lOld.SetDocumentText("<old/>")
+            Assert.True(lOld.WriteToFileFN(lFile))
+            Assert.True(lOld.WriteToFile(lFile))
+            Assert.Equal("<old/>", File.ReadAllText(lFile))
         Finally
             File.Delete(lFile)
         End Try
@@ -197,10 +203,20 @@ Public Class TemplateXmlTests
 
         Dim lWidth As XmlElement = CType(lTemplate.XML.SelectSingleNode("//bi:param[@name='WIDTH']", BINamespaceManager.xmlnsmgr), XmlElement)
         lWidth.SetAttribute("value", "5")
+        ' The template's own state decides, not that of the current template.
+        Dim lOther As WebTemplate = NewTemplate()
+        lOther.ObtainRepresentationCallbackAT = Function(v) False
+        WebTemplateFactory.ActivateTemplateForced(lOther)
         Assert.True(lTemplate.isStoredXmlHasChanged())
+        WebTemplateFactory.ActivateTemplateForced(lTemplate)
         Assert.True(lTemplate.ToBeSaved())
 
         lWidth.SetAttribute("value", "1")
+        lTemplate.IsModified = False
+        ' A change of letter case is a change.
+        CType(lChart, XmlElement).SetAttribute("name", "c")
+        Assert.True(lTemplate.isStoredXmlHasChanged())
+        CType(lChart, XmlElement).SetAttribute("name", "C")
         lTemplate.IsModified = False
         Assert.False(lTemplate.IsModified)
         lWidth.ParentNode.AppendChild(lWidth.CloneNode(True))
