@@ -6,7 +6,7 @@ Imports com.sap.bi.et.wad.wadconst
 Imports com.sap.bi.et.wad.WADServices
 Imports DPKind = com.sap.bi.et.wad.wadconst.IWebDataProvider.EnumDataDPInitialStateType
 
-''' <summary>Template content: queries, edits, data providers, item tags and large data (issue 4).</summary>
+''' <summary>Template content: queries, edits, data providers, item tags and large data.</summary>
 Public Class ContentTests
     Private Const cHead As String = "<bi:bisp xmlns:bi='" & BisP & "' xmlns:h='http://www.w3.org/1999/xhtml'>"
 

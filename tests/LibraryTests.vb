@@ -8,7 +8,7 @@ Imports com.sap.bi.et.wad.wadconst
 Imports com.sap.bi.et.wad.WADSnapShots
 Imports com.sap.bi.et.wad.WADServices
 
-''' <summary>Library items and chart blobs (issue 8).</summary>
+''' <summary>Library items and chart blobs.</summary>
 Public Class LibraryTests
 
     Private Shared Function Element(ByVal iXml As String) As XmlElement
