@@ -45,8 +45,8 @@ Public Class WADSplitTemplate
     ''' AlignNodes keeps every item whose own element is missing as long as an element with this id
     ''' exists anywhere in the layout document.
     ''' </summary>
-    Const cIEHMTLELEMENT1 As String = "SAPBWEAABACAAA"
-    Const cIEHMTLELEMENT2 As String = "SAPBWEAABACAAA"
+    Const cIEHTMLELEMENT1 As String = "SAPBWEAABACAAA"
+    Const cIEHTMLELEMENT2 As String = "SAPBWEAABACAAA"
 
 #End Region
     Private mHTMLDocument As mshtml.IHTMLDocument2
@@ -86,7 +86,7 @@ Public Class WADSplitTemplate
     ''' and skips name generation and the layout transform. The parent lookup only takes effect when
     ''' this is False.
     ''' </summary>
-    Private iAlwaysInsertOnTop As Boolean = True
+    Private mAlwaysInsertOnTop As Boolean = True
     ''' <summary>
     ''' Change of templatep parameters has occured
     ''' </summary>
@@ -473,26 +473,26 @@ Public Class WADSplitTemplate
 
         For Each lKey As String In mObjectKeys.mAccessTable.Keys
             Dim lAP As ObjectKeyAccess.AccessPtr = mObjectKeys.getAccessPtr(lKey)
-            Dim lNewNode As XmlNode
+            Dim lNewNode As XmlElement
             Select Case lAP.ObjectType
                 Case ObjectKeyAccess.EnumObjectType.ITEM
                     lNewNode = lRDoc.CreateElement(BINamespaceManager.biprefix, "item", BINamespaceManager.biuri)
                     lRDoc.DocumentElement.AppendChild(lNewNode)
                     ' pTrueNode resolves an idptr wrapper to the real item, so name and type come
                     ' from the item and not from the wrapper.
-                    CType(lNewNode, XmlElement).SetAttribute(cNameID, lAP.pTrueNode.GetAttribute(cNameID))
+                    lNewNode.SetAttribute(cNameID, lAP.pTrueNode.GetAttribute(cNameID))
                     Dim lTypeAttr As String = lAP.pTrueNode.GetAttribute("type")
-                    CType(lNewNode, XmlElement).SetAttribute("type", lTypeAttr)
+                    lNewNode.SetAttribute("type", lTypeAttr)
                     ' For type X, items get "MDITEM/X/X_ICON.gif" and data providers
                     ' "MDITEM/X/X.gif".
-                    CType(lNewNode, XmlElement).SetAttribute("icongif", "MDITEM/" + lTypeAttr + "/" + lTypeAttr + "_ICON.gif")
+                    lNewNode.SetAttribute("icongif", "MDITEM/" + lTypeAttr + "/" + lTypeAttr + "_ICON.gif")
                 Case ObjectKeyAccess.EnumObjectType.DATA_PROVIDER
                     lNewNode = lRDoc.CreateElement(BINamespaceManager.biprefix, "data_provider", BINamespaceManager.biuri)
                     lRDoc.DocumentElement.AppendChild(lNewNode)
-                    CType(lNewNode, XmlElement).SetAttribute(cNameID, lAP.pTrueNode.GetAttribute(cNameID))
+                    lNewNode.SetAttribute(cNameID, lAP.pTrueNode.GetAttribute(cNameID))
                     Dim lTypeAttr As String = lAP.pTrueNode.GetAttribute("type")
-                    CType(lNewNode, XmlElement).SetAttribute("type", lTypeAttr)
-                    CType(lNewNode, XmlElement).SetAttribute("icongif", "MDITEM/" + lTypeAttr + "/" + lTypeAttr + ".gif")
+                    lNewNode.SetAttribute("type", lTypeAttr)
+                    lNewNode.SetAttribute("icongif", "MDITEM/" + lTypeAttr + "/" + lTypeAttr + ".gif")
                 Case ObjectKeyAccess.EnumObjectType.UNKNOWN
                     Log.Trace.Fail("Unknown Object Type !!! ", "")
                 ' Command and script entries are left out of the list without a trace message.
@@ -522,7 +522,7 @@ Public Class WADSplitTemplate
         Dim lMItemKey As String
         If BExTrace.TrcApp.TraceVerbose Then
             Try
-                StringToFile(ldirname + "\" + CStr(0) + "_INITIAL.html", CType(Me.HTMLDocument, mshtml.IHTMLDocument3).documentElement.outerHTML)
+                StringToFile(ldirname + "\" + "0_INITIAL.html", CType(Me.HTMLDocument, mshtml.IHTMLDocument3).documentElement.outerHTML)
             Catch ex As Exception
                 Log.Debug.Exception(ex, Nothing)
 
@@ -535,30 +535,29 @@ Public Class WADSplitTemplate
             Dim lAP As ObjectKeyAccess.AccessPtr = mObjectKeys.getAccessPtr(lKey)
             Select Case lAP.ObjectType
                 Case ObjectKeyAccess.EnumObjectType.ITEM
-                    Dim liAP As ObjectKeyAccess.AccessPtr = lAP
                     ' Only pointers with both an HTML id and a tag are checked. Entries made by
                     ' injectMDItem have no tag and always stay.
-                    If CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID <> String.Empty AndAlso CType(liAP, ObjectKeyAccess.AccessPtr).HTMLTag <> String.Empty Then
+                    If lAP.HTMLID <> String.Empty AndAlso lAP.HTMLTag <> String.Empty Then
                         If Not HTMLDocument Is Nothing Then
-                            If Not CType(HTMLDocument, mshtml.IHTMLDocument3).getElementById(CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID) Is Nothing Then
-                                Log.Push(Log.Level.Debug1, " present: " + CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID + " - " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectKey + " " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectMasterLocation.ToString, Nothing)
+                            If Not CType(HTMLDocument, mshtml.IHTMLDocument3).getElementById(lAP.HTMLID) Is Nothing Then
+                                Log.Push(Log.Level.Debug1, " present: " + lAP.HTMLID + " - " + lAP.ObjectKey + " " + lAP.ObjectMasterLocation.ToString, Nothing)
                             Else
-                                If Not CType(HTMLDocument, mshtml.IHTMLDocument3).getElementById(cIEHMTLELEMENT1) Is Nothing Then
-                                    Log.Push(Log.Level.Debug1, " present: " + CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID + " - " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectKey + " " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectMasterLocation.ToString, Nothing)
-                                ElseIf HTMLDocumentVerify.Contains(CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID) Then
-                                    Log.Push(Log.Level.Debug1, " present: " + CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID + " - " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectKey + " " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectMasterLocation.ToString, Nothing)
+                                If Not CType(HTMLDocument, mshtml.IHTMLDocument3).getElementById(cIEHTMLELEMENT1) Is Nothing Then
+                                    Log.Push(Log.Level.Debug1, " present: " + lAP.HTMLID + " - " + lAP.ObjectKey + " " + lAP.ObjectMasterLocation.ToString, Nothing)
+                                ElseIf HTMLDocumentVerify.Contains(lAP.HTMLID) Then
+                                    Log.Push(Log.Level.Debug1, " present: " + lAP.HTMLID + " - " + lAP.ObjectKey + " " + lAP.ObjectMasterLocation.ToString, Nothing)
                                 Else
-                                    Log.Push(Log.Level.Debug1, " Missing? " + CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID + " - " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectKey + " " + CType(liAP, ObjectKeyAccess.AccessPtr).ObjectMasterLocation.ToString, Nothing)
+                                    Log.Push(Log.Level.Debug1, " Missing? " + lAP.HTMLID + " - " + lAP.ObjectKey + " " + lAP.ObjectMasterLocation.ToString, Nothing)
                                     If BExTrace.TrcApp.TraceVerbose Then
                                         Try
-                                            StringToFile(ldirname + "\" + CStr(lNumb) + "_" + CType(liAP, ObjectKeyAccess.AccessPtr).HTMLID.Replace(":", "_") + ".html", CType(Me.HTMLDocument, mshtml.IHTMLDocument3).documentElement.outerHTML)
+                                            StringToFile(ldirname + "\" + CStr(lNumb) + "_" + lAP.HTMLID.Replace(":", "_") + ".html", CType(Me.HTMLDocument, mshtml.IHTMLDocument3).documentElement.outerHTML)
                                         Catch ex As Exception
                                             Log.Debug.Exception(ex, Nothing)
 
                                         End Try
                                     End If
                                     If lRemovals Is Nothing Then lRemovals = New ArrayList
-                                    lRemovals.Add(CType(liAP, ObjectKeyAccess.AccessPtr))
+                                    lRemovals.Add(lAP)
                                 End If
                             End If
                         Else
@@ -567,17 +566,16 @@ Public Class WADSplitTemplate
                     End If
 
                 Case ObjectKeyAccess.EnumObjectType.DATA_PROVIDER
-                    Dim ldAP As ObjectKeyAccess.AccessPtr = lAP
                     ' Data providers have no fallback checks. A missing id is queued directly, and
                     ' nothing is queued when HTMLDocument is Nothing.
-                    If ldAP.HTMLID <> String.Empty AndAlso ldAP.HTMLTag <> String.Empty Then
+                    If lAP.HTMLID <> String.Empty AndAlso lAP.HTMLTag <> String.Empty Then
 
                         If Not HTMLDocument Is Nothing Then
-                            If Not CType(HTMLDocument, mshtml.IHTMLDocument3).getElementById(CType(ldAP, ObjectKeyAccess.AccessPtr).HTMLID) Is Nothing Then
-                                Log.Push(Log.Level.Debug1, " present: " + CType(ldAP, ObjectKeyAccess.AccessPtr).HTMLID + " - " + CType(ldAP, ObjectKeyAccess.AccessPtr).ObjectKey + " " + CType(ldAP, ObjectKeyAccess.AccessPtr).ObjectMasterLocation.ToString, Nothing)
+                            If Not CType(HTMLDocument, mshtml.IHTMLDocument3).getElementById(lAP.HTMLID) Is Nothing Then
+                                Log.Push(Log.Level.Debug1, " present: " + lAP.HTMLID + " - " + lAP.ObjectKey + " " + lAP.ObjectMasterLocation.ToString, Nothing)
                             Else
                                 If lDPRemovals Is Nothing Then lDPRemovals = New ArrayList
-                                lDPRemovals.Add(CType(ldAP, ObjectKeyAccess.AccessPtr))
+                                lDPRemovals.Add(lAP)
                             End If
                         End If
                     End If
@@ -667,7 +665,7 @@ Public Class WADSplitTemplate
         Dim lobjectstring As String = DecStringUTF7(CType(iImg.getAttribute("SAPBWPACK", 0), String))
         Dim lIDDoc As New BExXMLDoc
 
-        lIDDoc = CType(WADServices.WADsBIXDoc.LoadXMLForcingNamespaces(lobjectstring, Nothing), BExXMLDoc)
+        lIDDoc = WADServices.WADsBIXDoc.LoadXMLForcingNamespaces(lobjectstring, Nothing)
 
         Return lIDDoc.DocumentElement
 
@@ -718,26 +716,26 @@ Public Class WADSplitTemplate
             GetFirstParentItemOrNothing(iImg, lXREF)
             Dim lNList As XmlNodeList = Nothing
             If Not lXREF Is Nothing Then
-                lNList = CType(Me.Extracts, XmlDocument).DocumentElement.SelectNodes(lXREF, BINamespaceManager.xmlnsmgr)
+                lNList = Me.Extracts.DocumentElement.SelectNodes(lXREF, BINamespaceManager.xmlnsmgr)
             End If
             Dim lParentNode As XmlNode = Nothing
 
 
             ' Several matches also fall back to the document element, after logging.
-            If iAlwaysInsertOnTop OrElse lNList Is Nothing OrElse lNList.Count = 0 Then
-                lParentNode = CType(Me.Extracts, XmlDocument).DocumentElement
+            If mAlwaysInsertOnTop OrElse lNList Is Nothing OrElse lNList.Count = 0 Then
+                lParentNode = Me.Extracts.DocumentElement
             ElseIf lNList.Count = 1 Then
-                lParentNode = CType(Me.Extracts, XmlDocument).DocumentElement.SelectSingleNode(lXREF, BINamespaceManager.xmlnsmgr)
+                lParentNode = Me.Extracts.DocumentElement.SelectSingleNode(lXREF, BINamespaceManager.xmlnsmgr)
             ElseIf lNList.Count > 1 Then
                 Log.Debug.Fail("too many matches, probably more items with same name attribute", "")
-                lParentNode = CType(Me.Extracts, XmlDocument).DocumentElement
+                lParentNode = Me.Extracts.DocumentElement
             End If
 
             Dim lNIDDoc As BExXMLDoc = New BExXMLDoc
             ' Copied into a BExXMLDoc because TransformByRule is called on that type.
             lNIDDoc.LoadXml(lBIXML.OuterXml)
-            If Not iAlwaysInsertOnTop Then
-                lNIDDoc.DocumentElement.SetAttribute(cNameID, CType(WADServices.WADsBIXDoc.GenerateInitialName(CType(Me.Extracts, XmlDocument), WADServices.WADsBIXDoc.EnumNameType.Item, lNIDDoc.DocumentElement.GetAttribute("type")), String))
+            If Not mAlwaysInsertOnTop Then
+                lNIDDoc.DocumentElement.SetAttribute(cNameID, WADServices.WADsBIXDoc.GenerateInitialName(Me.Extracts, WADServices.WADsBIXDoc.EnumNameType.Item, lNIDDoc.DocumentElement.GetAttribute("type")))
                 Dim lXSLTAL As New BExXSLTArgumentList
                 lXSLTAL.AddParam("WADMDLANG", BExFileServices.ResolveFilename(WADDirectories.WADMDLANG))
                 ' The transform wraps the item in its layout view form, so the inner item is
@@ -748,10 +746,10 @@ Public Class WADSplitTemplate
 
             ' ImportNode is needed because the node belongs to another document. InsertAfter with
             ' a Nothing reference inserts as the first child, which puts the item on top.
-            Dim lnode As XmlNode = CType(Me.Extracts, XmlDocument).ImportNode(lNIDDoc.DocumentElement, True)
+            Dim lnode As XmlNode = Me.Extracts.ImportNode(lNIDDoc.DocumentElement, True)
 
             lnode = lParentNode.InsertAfter(lnode, Nothing)
-            If Not iAlwaysInsertOnTop Then
+            If Not mAlwaysInsertOnTop Then
                 lnode = lnode.SelectSingleNode("descendant::" + BINamespaceManager.biprefix + ":item", BINamespaceManager.xmlnsmgr)
             End If
             Log.Debug.Assert(Not lnode Is Nothing, "No information provided", "")
@@ -759,15 +757,15 @@ Public Class WADSplitTemplate
             ' One GUID serves as the HTML id "SAPBWID:item:<guid>", the table key "item:<guid>"
             ' and the name attribute. It replaces any name generated above.
             Dim lItemGuid = BExGUID.GetGuid25()
-            Dim lHTMLObjectKey As String = "SAPBWID:item:" + CType(lItemGuid, String)
-            Dim lExtractkey As String = "item:" + CType(lItemGuid, String)
+            Dim lHTMLObjectKey As String = "SAPBWID:item:" + lItemGuid
+            Dim lExtractkey As String = "item:" + lItemGuid
 
             Dim lAccessPtr As ObjectKeyAccess.AccessPtr = New ObjectKeyAccess.AccessPtr(ObjectKeyAccess.AccessPtr.EnumMasterLocation.InExtracts, lExtractkey, lHTMLObjectKey, iImg.tagName.ToLower, ObjectKeyAccess.EnumObjectType.ITEM)
 
 
             'when adding - set the namehint in the lex
 
-            CType(lnode, XmlElement).SetAttribute(cNameID, CType(lItemGuid, String))
+            CType(lnode, XmlElement).SetAttribute(cNameID, lItemGuid)
             lAccessPtr.pNode = CType(lnode, XmlElement)
 
             ' addAccessPtr assigns through the indexer, so an existing entry with the same key is
@@ -807,7 +805,7 @@ Public Class WADSplitTemplate
                     Dim lBIXML As XmlNode
                     Dim lDoc As New BExXMLDoc
 
-                    lBIXML = CType(WADServices.WADsBIXDoc.LoadXMLForcingNamespaces(lobjectstring, Nothing), BExXMLDoc).DocumentElement
+                    lBIXML = WADServices.WADsBIXDoc.LoadXMLForcingNamespaces(lobjectstring, Nothing).DocumentElement
                     iXREF = "//" + lBIXML.Name + "[@type='" + lBIXML.Attributes.GetNamedItem("type").Value + "' and  @name='" + lBIXML.Attributes.GetNamedItem(cNameID).Value + "']"
                     Return
                 End If
@@ -909,8 +907,7 @@ Public Class WADSplitTemplate
         If mObjectKeys Is Nothing Then Return String.Empty
 
         ' Returns "" when no entry has this HTML id.
-        Dim lMD As String = mObjectKeys.MDItemKeyfromHTMLID(iHTMLID)
-        Return lMD
+        Return mObjectKeys.MDItemKeyfromHTMLID(iHTMLID)
     End Function
 
     Private Sub OnTemplateChanged()
@@ -1011,31 +1008,31 @@ Public Class WADSplitTemplate
 
         lExtracts = CType(lsel, XmlElement)
         If lExtracts Is Nothing Then
-            lExtracts = CType(CType(Extracts, XmlDocument).DocumentElement.FirstChild, XmlElement)
+            lExtracts = CType(Extracts.DocumentElement.FirstChild, XmlElement)
         End If
 
 
-        Dim Node As XmlNode = lExtracts.OwnerDocument.ImportNode(iItemNode, True)
+        Dim lNode As XmlNode = lExtracts.OwnerDocument.ImportNode(iItemNode, True)
 
-        lExtracts.AppendChild(Node)
+        lExtracts.AppendChild(lNode)
 
         ' Only template parameters get a table entry: key "item:<name>", HTML id
         ' "SAPBWID:item:<name>" and no tag. Data providers injected here are not registered.
-        If Node.LocalName = "item" AndAlso CType(Node, XmlElement).GetAttribute("type") = "TEMPLATE_PARAMETERS" Then
+        If lNode.LocalName = "item" AndAlso CType(lNode, XmlElement).GetAttribute("type") = "TEMPLATE_PARAMETERS" Then
             'key: item:name
             'href-> id in html-> 1 string, can make unique
             'extracs: item: sequence..inject->item of template only!
-            Dim newkey As String
-            Dim ObjectKey, lTechName As String
-            lTechName = CType(Node, XmlElement).GetAttribute(cNameID)
-            newkey = "SAPBWID:item:" + lTechName
-            ObjectKey = "item:" + lTechName
-            Dim lAccessPtr As ObjectKeyAccess.AccessPtr = New ObjectKeyAccess.AccessPtr(ObjectKeyAccess.AccessPtr.EnumMasterLocation.InExtracts, ObjectKey, newkey, "", ObjectKeyAccess.EnumObjectType.ITEM)
-            lAccessPtr.pNode = CType(Node, XmlElement)
+            Dim lHTMLObjectKey As String
+            Dim lObjectKey, lTechName As String
+            lTechName = CType(lNode, XmlElement).GetAttribute(cNameID)
+            lHTMLObjectKey = "SAPBWID:item:" + lTechName
+            lObjectKey = "item:" + lTechName
+            Dim lAccessPtr As ObjectKeyAccess.AccessPtr = New ObjectKeyAccess.AccessPtr(ObjectKeyAccess.AccessPtr.EnumMasterLocation.InExtracts, lObjectKey, lHTMLObjectKey, "", ObjectKeyAccess.EnumObjectType.ITEM)
+            lAccessPtr.pNode = CType(lNode, XmlElement)
             mObjectKeys.addAccessPtr(lAccessPtr)
         End If
 
-        Return CType(Node, XmlElement)
+        Return CType(lNode, XmlElement)
     End Function
     ''' <summary>
     ''' Split the template
@@ -1057,7 +1054,7 @@ Public Class WADSplitTemplate
         Dim lmatch As Match
         'split pieces out of the htmlsource and replace withb IID keyword
 
-        Dim lExtractsHave As New BExXMLDoc(CType(Extracts, XmlDocument).DocumentElement)
+        Dim lExtractsHave As New BExXMLDoc(Extracts.DocumentElement)
         lmatch = lregsearch.Match(iHTMLXML)
         While lmatch.Success
             Dim lstr As String = lmatch.Groups(1).Value
@@ -1109,23 +1106,23 @@ Public Class WADSplitTemplate
         ' Data providers shown as img in the layout: their extract copy replaces the template node
         ' of the same name. Their idptr is removed from the extract before it reaches the merge
         ' transform.
-        Dim lxXMLlist As XmlNodeList = lEXML.SelectNodes("//" + BINamespaceManager.biprefix + ":idptr[@ptrtype='HTML' and @type='data_provider' and @htmltag='img']", BINamespaceManager.xmlnsmgr)
+        Dim lDPIdptrList As XmlNodeList = lEXML.SelectNodes("//" + BINamespaceManager.biprefix + ":idptr[@ptrtype='HTML' and @type='data_provider' and @htmltag='img']", BINamespaceManager.xmlnsmgr)
 
-        If Not lxXMLlist Is Nothing AndAlso lxXMLlist.Count <> 0 Then
+        If Not lDPIdptrList Is Nothing AndAlso lDPIdptrList.Count <> 0 Then
 
             ' first apply all dps to template extracts that differ !
 
             Dim ldpToRemove As New ArrayList
-            For Each lDpNode As XmlNode In lxXMLlist
+            For Each lDpNode As XmlNode In lDPIdptrList
 
                 If TypeOf (lDpNode) Is XmlElement Then
-                    Dim lingroupnode As XmlNode = CType(lDpNode, XmlElement).SelectSingleNode(".//" + BINamespaceManager.biprefix + ":data_provider", BINamespaceManager.xmlnsmgr)
-                    If TypeOf (lingroupnode) Is XmlElement Then
-                        Dim lname = CType(lingroupnode, XmlElement).GetAttribute(cNameID)
+                    Dim lInnerDPNode As XmlNode = CType(lDpNode, XmlElement).SelectSingleNode(".//" + BINamespaceManager.biprefix + ":data_provider", BINamespaceManager.xmlnsmgr)
+                    If TypeOf (lInnerDPNode) Is XmlElement Then
+                        Dim lname = CType(lInnerDPNode, XmlElement).GetAttribute(cNameID)
 
                         Dim lNTemplateNode As XmlNode = lHXML.SelectSingleNode("//" + BINamespaceManager.biprefix + ":data_provider[@name='" + lname + "']", BINamespaceManager.xmlnsmgr)
                         If Not lNTemplateNode Is Nothing Then
-                            BExXMLShared.replaceNode(lNTemplateNode, lingroupnode)
+                            BExXMLShared.replaceNode(lNTemplateNode, lInnerDPNode)
                         End If
                         ldpToRemove.Add(lDpNode)
                     End If
@@ -1138,8 +1135,7 @@ Public Class WADSplitTemplate
         End If
         Dim lXSLTAL As BExXSLTArgumentList = New BExXSLTArgumentList
         ' The merge transform gets the extract by its URN as the EXTRACTFILE parameter.
-        Dim lEXTRACTFILEURN As String = lEXML.URN
-        lXSLTAL.AddParam("EXTRACTFILE", lEXTRACTFILEURN)
+        lXSLTAL.AddParam("EXTRACTFILE", lEXML.URN)
 
         lHXML.TransformInplaceByRule(rules.LayoutView2TemplateMerge.rule, lXSLTAL)
         CleanseXML(lHXML)
@@ -1242,7 +1238,7 @@ Public Class WADSplitTemplate
                 Log.Push("Splitting ... " + iXML.ToIndentString)
             End If
             'preprocessng 
-            ReAlignDesignWidtAndHeightForItemsBasedOnRWIItems(iXML)
+            ReAlignDesignWidthAndHeightForItemsBasedOnRWIItems(iXML)
  
             Dim lXSLTAL As BExXSLTArgumentList = New BExXSLTArgumentList
             lXSLTAL.AddParam("WADMDLANG", BExFileServices.ResolveFilename(WADDirectories.WADMDLANG))
@@ -1297,8 +1293,8 @@ Public Class WADSplitTemplate
     ''' designwidth when the item has no such param of its own. The original string is copied: "300"
     ''' gives designheight="300". Values that are not positive integers, such as "50%", are skipped.
     ''' </summary>
-    Private Sub ReAlignDesignWidtAndHeightForItemsBasedOnRWIItems(ByVal lxmlid As BExXMLDoc)
-        Dim litemlist As XmlNodeList = lxmlid.SelectNodes("//" + BINamespaceManager.biprefix + ":item" + "[@webitem!='']", BINamespaceManager.xmlnsmgr)
+    Private Sub ReAlignDesignWidthAndHeightForItemsBasedOnRWIItems(ByVal iXML As BExXMLDoc)
+        Dim litemlist As XmlNodeList = iXML.SelectNodes("//" + BINamespaceManager.biprefix + ":item" + "[@webitem!='']", BINamespaceManager.xmlnsmgr)
         For Each lElement As XmlElement In litemlist
             Dim lwebitem = WebLibItemFactory.FindWebLibItemByTechName(lElement.GetAttribute("webitem"))
             If Not lwebitem Is Nothing Then
@@ -1310,13 +1306,13 @@ Public Class WADSplitTemplate
                         If Not lSPECheightnode Is Nothing Then
                             Dim lheightvalue As String = lSPECheightnode.Attributes.GetNamedItem("value").Value
 
-                            Dim ilheight As Integer = 0
+                            Dim lHeight As Integer = 0
                             Try
-                                ilheight = Integer.Parse(lheightvalue)
+                                lHeight = Integer.Parse(lheightvalue)
                             Catch ex As Exception
                                 'do nothing
                             End Try
-                            If ilheight > 0 Then
+                            If lHeight > 0 Then
                                 lElement.SetAttribute("designheight", lheightvalue)
                             End If
                         End If
@@ -1357,36 +1353,36 @@ Public Class WADSplitTemplate
     ''' <param name="isrcDoc"></param>
     ''' <remarks></remarks>
     Public Sub testSplit(ByVal ipath As String, ByVal isrcDoc As XmlDocument)
-        Dim iel As XmlElement
-        Dim iellist As XmlNodeList
+        Dim lEl As XmlElement
+        Dim lElList As XmlNodeList
 
-        Using itl As TextWriter = New StreamWriter(ipath + "log.xml")
+        Using lLogWriter As TextWriter = New StreamWriter(ipath + "log.xml")
 
-        iellist = isrcDoc.SelectNodes("//" + BINamespaceManager.biprefix + ":item", BINamespaceManager.xmlnsmgr)
-        For Each iel In iellist
-            Dim lKey As String = "item:" + iel.GetAttribute(cNameID)
+        lElList = isrcDoc.SelectNodes("//" + BINamespaceManager.biprefix + ":item", BINamespaceManager.xmlnsmgr)
+        For Each lEl In lElList
+            Dim lKey As String = "item:" + lEl.GetAttribute(cNameID)
 
-            Dim lDP As XmlElement = mObjectKeys.getAccessPtr(lKey)?.pTrueNode
-            If Not lDP Is Nothing Then
+            Dim lTrueNode As XmlElement = mObjectKeys.getAccessPtr(lKey)?.pTrueNode
+            If Not lTrueNode Is Nothing Then
                 ' Key "item:A" writes a file named "ex_item__A".
-                StringToFileFN(ipath + "ex_" + lKey.Replace(":", "__"), lDP.OuterXml)
+                StringToFileFN(ipath + "ex_" + lKey.Replace(":", "__"), lTrueNode.OuterXml)
             Else
-                itl.WriteLine("key : " + lKey + " not found: ")
+                lLogWriter.WriteLine("key : " + lKey + " not found: ")
             End If
-            itl.WriteLine("key : " + lKey + "  " + iel.OuterXml)
+            lLogWriter.WriteLine("key : " + lKey + "  " + lEl.OuterXml)
         Next
-        iellist = isrcDoc.SelectNodes("//" + BINamespaceManager.biprefix + ":data_provider", BINamespaceManager.xmlnsmgr)
-        For Each iel In iellist
-            Dim lKey As String = "data_provider:" + iel.GetAttribute(cNameID)
+        lElList = isrcDoc.SelectNodes("//" + BINamespaceManager.biprefix + ":data_provider", BINamespaceManager.xmlnsmgr)
+        For Each lEl In lElList
+            Dim lKey As String = "data_provider:" + lEl.GetAttribute(cNameID)
 
-            Dim lDP As XmlElement = mObjectKeys.getAccessPtr(lKey)?.pTrueNode
+            Dim lTrueNode As XmlElement = mObjectKeys.getAccessPtr(lKey)?.pTrueNode
 
-            If Not lDP Is Nothing Then
-                StringToFileFN(ipath + "ex_" + lKey.Replace(":", "__"), lDP.OuterXml)
+            If Not lTrueNode Is Nothing Then
+                StringToFileFN(ipath + "ex_" + lKey.Replace(":", "__"), lTrueNode.OuterXml)
             Else
-                itl.WriteLine("key : " + lKey + " not found: ")
+                lLogWriter.WriteLine("key : " + lKey + " not found: ")
             End If
-            itl.WriteLine("key : " + lKey + "  " + iel.OuterXml)
+            lLogWriter.WriteLine("key : " + lKey + "  " + lEl.OuterXml)
         Next
         End Using
     End Sub
@@ -1506,28 +1502,28 @@ Public Class WADSplitTemplate
                 Get
                     If mNode Is Nothing Then Return Nothing
                     If mNode.Name = (BINamespaceManager.biprefix + ":idptr") Then
-                        Dim lRulename() As String = mNode.GetAttribute("key").Split(":"c)
-                        Dim lName As String
+                        Dim lKeyParts() As String = mNode.GetAttribute("key").Split(":"c)
+                        Dim lXPath As String
 
-                        If lRulename(1) <> String.Empty Then
-                            Dim lRname As String = lRulename(1)
-                            If lRulename.Length > 2 Then
-                                For i = 2 To lRulename.Length - 1
-                                    lRname = lRname + ":" + lRulename(i)
+                        If lKeyParts(1) <> String.Empty Then
+                            Dim lObjectName As String = lKeyParts(1)
+                            If lKeyParts.Length > 2 Then
+                                For i = 2 To lKeyParts.Length - 1
+                                    lObjectName = lObjectName + ":" + lKeyParts(i)
                                 Next
                             End If
                             ' The name is HTML-attribute-encoded before it goes into the XPath
                             ' literal.
-                            lRname = HTMLAttributeEncode(lRname)
-                            lName = ".//" + BINamespaceManager.biprefix + ":" + CType(lRulename(0), String) + "[@" + cNameID + "='" + lRname + "']"
+                            lObjectName = HTMLAttributeEncode(lObjectName)
+                            lXPath = ".//" + BINamespaceManager.biprefix + ":" + lKeyParts(0) + "[@" + cNameID + "='" + lObjectName + "']"
                         Else
-                            lName = ".//" + BINamespaceManager.biprefix + ":" + CType(lRulename(0), String)
+                            lXPath = ".//" + BINamespaceManager.biprefix + ":" + lKeyParts(0)
                         End If
 
                         Dim lNode As XmlElement
 
                         Try
-                            lNode = CType(mNode.SelectSingleNode(lName, BINamespaceManager.xmlnsmgr), XmlElement)
+                            lNode = CType(mNode.SelectSingleNode(lXPath, BINamespaceManager.xmlnsmgr), XmlElement)
 
                         Catch ex As Exception
                             Log.Debug.Fail("OBJECT NOT FOUND !", "")
@@ -1727,14 +1723,14 @@ Public Class WADSplitTemplate
         ''' <remarks></remarks>
         Friend Function getAccessPtrByHTMLID(ByVal iHTMLid As String) As AccessPtr
             ''No splitting error detection here
-            Dim lrator As IEnumerator = mAccessTable.GetEnumerator
+            Dim lEnumerator As IEnumerator = mAccessTable.GetEnumerator
             ' Enumerating NameObjectCollectionBase yields keys. The scan is linear and returns the
             ' first match in table order, or Nothing.
-            lrator.Reset()
-            Do While lrator.MoveNext()
-                Dim ls As String = CType(lrator.Current, String)
-                If mAccessTable.Item(ls).HTMLID = iHTMLid Then
-                    Return mAccessTable.Item(ls)
+            lEnumerator.Reset()
+            Do While lEnumerator.MoveNext()
+                Dim lKey As String = CType(lEnumerator.Current, String)
+                If mAccessTable.Item(lKey).HTMLID = iHTMLid Then
+                    Return mAccessTable.Item(lKey)
                 End If
             Loop
             Return Nothing
@@ -1767,12 +1763,12 @@ Public Class WADSplitTemplate
         ''' <returns></returns>
         ''' <remarks></remarks>
         Friend Function MDItemKeyfromHTMLID(ByVal iHTMLID As String) As String
-            Dim lrator As IEnumerator = mAccessTable.GetEnumerator
-            lrator.Reset()
-            Do While lrator.MoveNext()
-                Dim ls As String = CType(lrator.Current, String)
-                If mAccessTable.Item(ls).HTMLID = iHTMLID Then
-                    Return (ls)
+            Dim lEnumerator As IEnumerator = mAccessTable.GetEnumerator
+            lEnumerator.Reset()
+            Do While lEnumerator.MoveNext()
+                Dim lKey As String = CType(lEnumerator.Current, String)
+                If mAccessTable.Item(lKey).HTMLID = iHTMLID Then
+                    Return (lKey)
                 End If
             Loop
             Return ("")
@@ -1780,13 +1776,13 @@ Public Class WADSplitTemplate
         End Function
 
         Friend Sub RealignNodesWithExtractxx(ByVal iExtractsDoc As BExXMLDoc)
-            Dim lrator As IEnumerator = mAccessTable.GetEnumerator
+            Dim lEnumerator As IEnumerator = mAccessTable.GetEnumerator
 
 
-            lrator.Reset()
-            Do While lrator.MoveNext()
-                Dim ls As String = CType(lrator.Current, String)
-                Dim lAP As AccessPtr = mAccessTable.Item(ls)
+            lEnumerator.Reset()
+            Do While lEnumerator.MoveNext()
+                Dim lKey As String = CType(lEnumerator.Current, String)
+                Dim lAP As AccessPtr = mAccessTable.Item(lKey)
                 If lAP.CloneList Is Nothing Then
                     For Each lp As ObjectKeyAccess.AccessPtr In lAP.CloneList
                         MapAccessPtrToXMLNode(lp, iExtractsDoc)
@@ -1815,12 +1811,7 @@ Public Class WADSplitTemplate
             If iActPtr.pNode.Name <> "bi:PACKIT" AndAlso iActPtr.pNode.Name <> "bi:idptr" AndAlso iActPtr.pNode.Name.StartsWith("bi:") Then
                 Return iActPtr.pNode
             Else
-                Dim lFAP As XmlElement = ObjectKeyAccess.FindFirstNonPAckitBINode(iActPtr.pNode.FirstChild)
-                If lFAP Is Nothing Then
-                    Return Nothing
-                Else
-                    Return lFAP
-                End If
+                Return ObjectKeyAccess.FindFirstNonPackitBINode(iActPtr.pNode.FirstChild)
             End If
 
         End Function
@@ -1830,7 +1821,7 @@ Public Class WADSplitTemplate
         ''' <param name="iNode"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Private Shared Function FindFirstNonPAckitBINode(ByVal iNode As XmlNode, Optional ByVal iDepth As Integer = 0) As XmlElement
+        Private Shared Function FindFirstNonPackitBINode(ByVal iNode As XmlNode, Optional ByVal iDepth As Integer = 0) As XmlElement
             ' Depth counts both child and sibling steps. An element that is the seventh sibling
             ' after the first child is at depth 6 and is not found.
             If iNode Is Nothing OrElse iDepth > 5 Then Return Nothing
@@ -1839,10 +1830,9 @@ Public Class WADSplitTemplate
                 Return CType(iNode, XmlElement)
             Else
                 Dim lEL As XmlElement
-                lEL = FindFirstNonPAckitBINode(iNode.FirstChild, iDepth + 1)
+                lEL = FindFirstNonPackitBINode(iNode.FirstChild, iDepth + 1)
                 If Not lEL Is Nothing Then Return lEL
-                lEL = FindFirstNonPAckitBINode(iNode.NextSibling, iDepth + 1)
-                Return lEL
+                Return FindFirstNonPackitBINode(iNode.NextSibling, iDepth + 1)
             End If
         End Function
         ''' <summary>
@@ -1858,23 +1848,23 @@ Public Class WADSplitTemplate
 
             mAccessTable.Clear()
 
-            Dim listNC As XmlNodeList
+            Dim lIdptrList As XmlNodeList
 
-            listNC = iIDGenerationDoc.SelectNodes("//" + BINamespaceManager.biprefix + ":idptr", BINamespaceManager.xmlnsmgr)
+            lIdptrList = iIDGenerationDoc.SelectNodes("//" + BINamespaceManager.biprefix + ":idptr", BINamespaceManager.xmlnsmgr)
 
-            For Each xele As XmlElement In listNC
+            For Each lIdptr As XmlElement In lIdptrList
 
                 Dim lAP As AccessPtr
 
                 ' ptrtype "HTML" marks the HTML side as master; any other value means the extract
                 ' is master.
-                If CType(xele, XmlElement).GetAttribute("ptrtype") = "HTML" Then
-                    lAP = New AccessPtr(AccessPtr.EnumMasterLocation.InHTML, CType(xele, XmlElement).GetAttribute("key"), CType(xele, XmlElement).GetAttribute("id"), CType(xele, XmlElement).GetAttribute("htmltag"), StringToObjectType(CType(xele, XmlElement).GetAttribute("type")))
+                If lIdptr.GetAttribute("ptrtype") = "HTML" Then
+                    lAP = New AccessPtr(AccessPtr.EnumMasterLocation.InHTML, lIdptr.GetAttribute("key"), lIdptr.GetAttribute("id"), lIdptr.GetAttribute("htmltag"), StringToObjectType(lIdptr.GetAttribute("type")))
 
-                    lAP.pNode = xele
+                    lAP.pNode = lIdptr
                 Else
-                    lAP = New AccessPtr(AccessPtr.EnumMasterLocation.InExtracts, CType(xele, XmlElement).GetAttribute("key"), CType(xele, XmlElement).GetAttribute("id"), CType(xele, XmlElement).GetAttribute("htmltag"), StringToObjectType(CType(xele, XmlElement).GetAttribute("type")))
-                    lAP.pNode = xele
+                    lAP = New AccessPtr(AccessPtr.EnumMasterLocation.InExtracts, lIdptr.GetAttribute("key"), lIdptr.GetAttribute("id"), lIdptr.GetAttribute("htmltag"), StringToObjectType(lIdptr.GetAttribute("type")))
+                    lAP.pNode = lIdptr
                 End If
 
                 Try
@@ -1884,7 +1874,7 @@ Public Class WADSplitTemplate
                     ' under that key.
                     mAccessTable.Item(lAP.ObjectKey).AddClone(lAP) ' For aligning not created yet!
                     Log.Debug.Fail("Invalid (nonunique) Key?" + ex.Message, "")
-                    Log.Debug.Exception("$ Access Pointer Addition Failed " + xele.OuterXml, ex)
+                    Log.Debug.Exception("$ Access Pointer Addition Failed " + lIdptr.OuterXml, ex)
                 End Try
             Next
         End Sub
