@@ -526,9 +526,9 @@ Partial Public Class WebTemplate
   End Sub
 
   Private Sub DeSerializeTemplate(ByVal cArgs As WADSnapShots.UDDeSerializeStepEventArgs)
-    Dim mark As Object = cArgs.GetMyContext(Me)
+    Dim lContext As Object = cArgs.GetMyContext(Me)
     ' A step without a context for this template changes nothing here.
-    If mark IsNot Nothing Then CType(mark, TemplSer).restore(Me)
+    If lContext IsNot Nothing Then CType(lContext, TemplSer).restore(Me)
   End Sub
 
   ''' <summary>
@@ -778,14 +778,14 @@ Partial Public Class WebTemplate
     For Each lChild As Xml.XmlElement In XML.SelectNodes("//bi:*", BINamespaceManager.xmlnsmgr)
       Select Case lChild.LocalName
         Case "item"
-          lElement = CType(lDoc.CreateElement("bi", "item", "http://xml.sap.com/2005/01/bi/wad/bisp"), Xml.XmlElement)
+          lElement = lDoc.CreateElement("bi", "item", BINamespaceManager.biuri)
           lDoc.DocumentElement.AppendChild(lElement)
           lElement.SetAttribute(cNAMEID, lChild.GetAttribute(cNAMEID))
           Dim lType As String = lChild.GetAttribute("type")
           lElement.SetAttribute("type", lType)
           lElement.SetAttribute("icongif", "MDITEM/" & lType & "/" & lType & "_ICON.gif")
         Case "data_provider"
-          lElement = CType(lDoc.CreateElement("bi", "data_provider", "http://xml.sap.com/2005/01/bi/wad/bisp"), Xml.XmlElement)
+          lElement = lDoc.CreateElement("bi", "data_provider", BINamespaceManager.biuri)
           lDoc.DocumentElement.AppendChild(lElement)
           lElement.SetAttribute(cNAMEID, lChild.GetAttribute(cNAMEID))
           Dim lType As String = lChild.GetAttribute("type")
@@ -1119,7 +1119,7 @@ Partial Public Class WebTemplate
               Return mLastUserDP
             Case "DQ"
               Const lXpathstring As String = "//bi:data_provider[@name='"
-              Dim lDataProv As Xml.XmlNode = CType(Me.CurrentBestXML.DocumentElement.SelectSingleNode(lXpathstring & mLastUserDP & "']", BINamespaceManager.xmlnsmgr), Xml.XmlNode)
+              Dim lDataProv As Xml.XmlNode = Me.CurrentBestXML.DocumentElement.SelectSingleNode(lXpathstring & mLastUserDP & "']", BINamespaceManager.xmlnsmgr)
               If TypeOf lDataProv Is Xml.XmlElement Then
                 If CType(lDataProv, Xml.XmlElement).GetAttribute("type").Equals("QUERY_VIEW_DATA_PROVIDER") Then
                   Return mLastUserDP
@@ -1316,23 +1316,23 @@ Partial Public Class WebTemplate
         Dim lNode As Xml.XmlNode
         For Each lNode In lListOfIncludeTemplates
           If TypeOf lNode Is Xml.XmlElement Then
-            Dim lttnt As Xml.XmlElement = CType(lNode, Xml.XmlElement)
-            Dim lParamInclude As Xml.XmlElement = CType(lttnt.SelectSingleNode("bi:param[@name='TEMPLATE']", BINamespaceManager.xmlnsmgr), Xml.XmlElement)
+            Dim lIncludeItem As Xml.XmlElement = CType(lNode, Xml.XmlElement)
+            Dim lParamInclude As Xml.XmlElement = CType(lIncludeItem.SelectSingleNode("bi:param[@name='TEMPLATE']", BINamespaceManager.xmlnsmgr), Xml.XmlElement)
             If lParamInclude IsNot Nothing Then
               Dim lTechName As String = lParamInclude.GetAttribute("value")
-              Dim lItemName As String = lttnt.GetAttribute("webitem")
+              Dim lItemName As String = lIncludeItem.GetAttribute("webitem")
               If Not lTechName Is Nothing AndAlso Not lTechName.Equals(String.Empty) Then
                 ' Only include items whose source was registered through addIncludeTemplateSource
                 ' are cleansed. The others keep their content.
-                Dim luterdoc As BExXMLServices.BExXMLDoc = CType(IncludeTemplateSources.Item(lTechName), BExXMLServices.BExXMLDoc)
-                If Not luterdoc Is Nothing Then
-                  Me.checkAndRemoveEmptyItemAndDPTags(lttnt, luterdoc)
+                Dim lIncludeSourceDoc As BExXMLServices.BExXMLDoc = CType(IncludeTemplateSources.Item(lTechName), BExXMLServices.BExXMLDoc)
+                If Not lIncludeSourceDoc Is Nothing Then
+                  Me.checkAndRemoveEmptyItemAndDPTags(lIncludeItem, lIncludeSourceDoc)
                 End If
               Else
                 Log.Debug.Fail("Item does not have a name? Can not find a corresponding Template Include Item then.")
               End If
               ' "resolved" is dropped even when no source was registered.
-              lttnt.RemoveAttribute("resolved")
+              lIncludeItem.RemoveAttribute("resolved")
             Else
               Log.Debug.Fail("Item TnT without parameter 'TEMPLATE'. Cannot be resolved.")
             End If
@@ -1357,7 +1357,7 @@ Partial Public Class WebTemplate
     End Try
   End Function
   Private Shared CacheCounter As Integer = 0
-  Private Shared lArrayList As New ArrayList
+  Private Shared msDeletionCaches As New ArrayList
   ''' <summary>
   ''' returns the Cache ID of the newly created
   ''' collection / cache.
@@ -1366,7 +1366,7 @@ Partial Public Class WebTemplate
     ' Each call takes a new slot in the shared list. Slots are emptied after deletion but stay in
     ' the list, so the counter only grows.
     Dim lActiveCache As New ArrayList
-    lArrayList.Insert(CacheCounter, lActiveCache)
+    msDeletionCaches.Insert(CacheCounter, lActiveCache)
     InitializeNewDeletionCache = CacheCounter
     CacheCounter += 1
   End Function
@@ -1375,7 +1375,7 @@ Partial Public Class WebTemplate
   ''' that has been initialized with InitializeNewDeletionCache
   ''' </summary>
   Private Shared Sub markForDeletion(ByVal iCacheID As Integer, ByRef iXmlElement As Xml.XmlElement)
-    Dim lActiveCache As ArrayList = CType(lArrayList.Item(iCacheID), ArrayList)
+    Dim lActiveCache As ArrayList = CType(msDeletionCaches.Item(iCacheID), ArrayList)
     ' An element is marked only once, even if it is checked twice.
     If Not lActiveCache.Contains(iXmlElement) Then
       lActiveCache.Add(iXmlElement)
@@ -1384,7 +1384,7 @@ Partial Public Class WebTemplate
 
   Private Shared Sub deleteMarkedElements(ByVal iCacheId As Integer)
     Dim lXmlElement As Xml.XmlElement
-    Dim lActivatedCache As ArrayList = CType(lArrayList.Item(iCacheId), ArrayList)
+    Dim lActivatedCache As ArrayList = CType(msDeletionCaches.Item(iCacheId), ArrayList)
     For Each lXmlElement In lActivatedCache
       lXmlElement.ParentNode.RemoveChild(lXmlElement)
     Next
@@ -1545,16 +1545,15 @@ Partial Public Class WebTemplate
   ''' </summary>
   Public Property LastStoredXml() As BExXMLServices.BExXMLDoc
     Get
-      Return lLastStoredXml
+      Return mLastStoredXml
     End Get
     Set(ByVal Value As BExXMLServices.BExXMLDoc)
       ' Stored as a copy, so edits to the live document do not move the baseline used by
       ' isStoredXmlHasChanged.
-      Dim lTemp As BExXMLServices.BExXMLDoc = Value
-      lLastStoredXml = CloneXmlDoc(lTemp)
+      mLastStoredXml = CloneXmlDoc(Value)
     End Set
   End Property
-  Private lLastStoredXml As BExXMLServices.BExXMLDoc
+  Private mLastStoredXml As BExXMLServices.BExXMLDoc
   Private Shared pRememberNodeB As Xml.XmlNode
   Private Function CloneXmlDoc(ByVal iBexXmlDoc As BExXMLServices.BExXMLDoc) As BExXMLServices.BExXMLDoc
     If iBexXmlDoc Is Nothing Then
@@ -1589,17 +1588,17 @@ Partial Public Class WebTemplate
         Catch ex As Exception
           Log.Trace.Exception(ex)
         End Try
-        Dim lNewXml As BExXMLServices.BExXMLDoc
-        lNewXml = LastStoredXml
+        Dim lStoredXml As BExXMLServices.BExXMLDoc
+        lStoredXml = LastStoredXml
 
 
         ' Without a stored copy there is nothing to compare against, so the template counts as
         ' changed.
-        If lNewXml Is Nothing Then ' not calling isNew when the serialization takes place.
+        If lStoredXml Is Nothing Then ' not calling isNew when the serialization takes place.
           Return True
         Else
           Try
-            ArrangeTemplate(lNewXml, Me)
+            ArrangeTemplate(lStoredXml, Me)
 
           Catch ex As Exception
             Log.Debug.Exception(ex)
@@ -1607,22 +1606,22 @@ Partial Public Class WebTemplate
         End If
 
         WADsLargeData.injectLargeData(lCurrentXML)
-        WADsLargeData.injectLargeData(lNewXml)
+        WADsLargeData.injectLargeData(lStoredXml)
 
         ' The cheap count check runs first. The tree walk only runs when the param, item, command
         ' and data provider counts agree.
-        If TemplateHasBigChange(lNewXml, lCurrentXML) Then
+        If TemplateHasBigChange(lStoredXml, lCurrentXML) Then
           WADsLargeData.extractLargeData(lCurrentXML)
-          WADsLargeData.extractLargeData(lNewXml)
+          WADsLargeData.extractLargeData(lStoredXml)
           Return True
 
-        ElseIf TreeIsEqual(lCurrentXML.DocumentElement, lNewXml.DocumentElement, True, True) Then
+        ElseIf TreeIsEqual(lCurrentXML.DocumentElement, lStoredXml.DocumentElement, True, True) Then
           WADsLargeData.extractLargeData(lCurrentXML)
-          WADsLargeData.extractLargeData(lNewXml)
+          WADsLargeData.extractLargeData(lStoredXml)
           Return False
         Else
           WADsLargeData.extractLargeData(lCurrentXML)
-          WADsLargeData.extractLargeData(lNewXml)
+          WADsLargeData.extractLargeData(lStoredXml)
           ' A detected difference is also kept in oIsModified. IsModified then stays True even
           ' after the trees become equal again, until the flag is reset.
           oIsModified = True
@@ -1640,23 +1639,23 @@ Partial Public Class WebTemplate
   ''' 12 params stored against 13 now returns True without looking at content. Equal counts return
   ''' False even when values differ.
   ''' </summary>
-  Private Function TemplateHasBigChange(ByVal lLastStoredXmlDocument As BExXMLServices.BExXMLDoc, _
-                                        ByVal lCurrentXmlDocument As BExXMLServices.BExXMLDoc) As Boolean
+  Private Function TemplateHasBigChange(ByVal iLastStoredXml As BExXMLServices.BExXMLDoc, _
+                                        ByVal iCurrentXml As BExXMLServices.BExXMLDoc) As Boolean
 
-    If lLastStoredXmlDocument.SelectNodes("//bi:param", BINamespaceManager.xmlnsmgr).Count <> _
-        lCurrentXmlDocument.SelectNodes("//bi:param", BINamespaceManager.xmlnsmgr).Count Then
+    If iLastStoredXml.SelectNodes("//bi:param", BINamespaceManager.xmlnsmgr).Count <> _
+        iCurrentXml.SelectNodes("//bi:param", BINamespaceManager.xmlnsmgr).Count Then
       Return True
 
-    ElseIf lLastStoredXmlDocument.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr).Count <> _
-        lCurrentXmlDocument.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr).Count Then
+    ElseIf iLastStoredXml.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr).Count <> _
+        iCurrentXml.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr).Count Then
       Return True
 
-    ElseIf lLastStoredXmlDocument.SelectNodes("//bi:command", BINamespaceManager.xmlnsmgr).Count <> _
-        lCurrentXmlDocument.SelectNodes("//bi:command", BINamespaceManager.xmlnsmgr).Count Then
+    ElseIf iLastStoredXml.SelectNodes("//bi:command", BINamespaceManager.xmlnsmgr).Count <> _
+        iCurrentXml.SelectNodes("//bi:command", BINamespaceManager.xmlnsmgr).Count Then
       Return True
 
-    ElseIf lLastStoredXmlDocument.SelectNodes("//bi:data_provider", BINamespaceManager.xmlnsmgr).Count <> _
-        lCurrentXmlDocument.SelectNodes("//bi:data_provider", BINamespaceManager.xmlnsmgr).Count Then
+    ElseIf iLastStoredXml.SelectNodes("//bi:data_provider", BINamespaceManager.xmlnsmgr).Count <> _
+        iCurrentXml.SelectNodes("//bi:data_provider", BINamespaceManager.xmlnsmgr).Count Then
       Return True
     End If
     Return False
@@ -1866,8 +1865,8 @@ Partial Public Class WebTemplate
     Dim lIsEqual As Boolean
 
     Dim haveDifferentAmountOfChildren As Boolean = False
-    Dim lns As Xml.XmlNodeList
-    Dim lns_other As Xml.XmlNodeList
+    Dim lChildren As Xml.XmlNodeList
+    Dim lOtherChildren As Xml.XmlNodeList
     Dim lnumberChildrenA As Integer = iRootA.ChildNodes.Count
     Dim lnumberChildrenB As Integer = iRootB.ChildNodes.Count
     If lnumberChildrenA <> lnumberChildrenB Then
@@ -1879,15 +1878,15 @@ Partial Public Class WebTemplate
     End If
     If haveDifferentAmountOfChildren Then
       If lnumberChildrenA > lnumberChildrenB Then
-        lns = iRootA.ChildNodes
-        lns_other = iRootB.ChildNodes
+        lChildren = iRootA.ChildNodes
+        lOtherChildren = iRootB.ChildNodes
       Else
-        lns_other = iRootA.ChildNodes
-        lns = iRootB.ChildNodes
+        lOtherChildren = iRootA.ChildNodes
+        lChildren = iRootB.ChildNodes
       End If
     Else
-      lns = iRootA.ChildNodes
-      lns_other = iRootB.ChildNodes
+      lChildren = iRootA.ChildNodes
+      lOtherChildren = iRootB.ChildNodes
     End If
 
 
@@ -1898,12 +1897,12 @@ Partial Public Class WebTemplate
     Dim lNode2Comment As Xml.XmlComment
     Dim lElement1 As Xml.XmlElement
     Dim lElement2 As Xml.XmlElement
-    Dim lIterator1 As IEnumerator = lns.GetEnumerator
-    Dim lIterator2 As IEnumerator = lns_other.GetEnumerator
-    Dim lIterationNotFinished As Boolean = False
+    Dim lIterator1 As IEnumerator = lChildren.GetEnumerator
+    Dim lIterator2 As IEnumerator = lOtherChildren.GetEnumerator
+    Dim lIterationFinished As Boolean = False
 
     ' The loop ends when neither iterator finds a further relevant node.
-    While Not lIterationNotFinished
+    While Not lIterationFinished
       lNode1Text = Nothing
       lNode1Comment = Nothing
       lElement1 = Nothing
@@ -1914,7 +1913,7 @@ Partial Public Class WebTemplate
       Dim lFoundAMatch2 As Boolean = DetermineRelevantNode(lIterator2, lNode2Text, lNode2Comment, lElement2, iIgnoreXmlns, iIgnoreMetaTagAndItsAttributes)
       If Not lFoundAMatch1 AndAlso Not lFoundAMatch2 Then
         'no more elements => leave the loop.
-        lIterationNotFinished = True
+        lIterationFinished = True
       Else
         If lFoundAMatch1 AndAlso Not lFoundAMatch2 Then
           Return False
@@ -1962,10 +1961,7 @@ Partial Public Class WebTemplate
                           Optional ByVal iIgnoreXmlns As Boolean = False, _
                           Optional ByVal iIgnoreMetaTagAndItsAttributes As Boolean = False) As Boolean
     ' The whole subtree is serialized. Example: value='Dp_1' and value='DP_1' differ.
-    Dim lA1 As String = iRootA.OuterXml
-    Dim lB1 As String = iRootB.OuterXml
-    If lA1.Equals(lB1) Then Return True
-    Return False
+    Return iRootA.OuterXml.Equals(iRootB.OuterXml)
   End Function
 
   ''' <summary>
@@ -2015,12 +2011,12 @@ Partial Public Class WebTemplate
     ' With a callback set, its answer for the valid state is used. The internal flag is only
     ' cross-checked at SUPER trace level.
     If Not mDelegORCB Is Nothing Then
-      Dim lCTS As Boolean = mDelegORCB(True)
-      If Not lCTS AndAlso _
+      Dim lIsValidAccepted As Boolean = mDelegORCB(True)
+      If Not lIsValidAccepted AndAlso _
           Log.TraceLevel = Log.Level.SUPER Then
         Log.Debug.Assert(IsValidAcceptedXMLState, "Wrong return of ORCBW")
       End If
-      Return lCTS
+      Return lIsValidAccepted
     Else
       Return IsValidAcceptedXMLState()
     End If
@@ -2253,7 +2249,7 @@ Partial Public Class WebTemplate
   ''' </summary>
   Public Function CreateUniqueSensefulItemOrDpName(ByRef iXmlElement As Xml.XmlElement) As String
     Dim preliminaryName As String
-    Dim listOfUnknowns As Xml.XmlNodeList
+    Dim listOfExistingElements As Xml.XmlNodeList
     Dim OrigName As String = iXmlElement.GetAttribute(cNAMEID)
     If Me.CurrentBestXML Is Nothing Then
       Log.Debug.Fail("no currentBestXml available for this template?")
@@ -2266,16 +2262,16 @@ Partial Public Class WebTemplate
     End If
     Select Case iXmlElement.Name.ToUpper
       Case "BI:ITEM"
-        listOfUnknowns = DocumentElement.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr)
+        listOfExistingElements = DocumentElement.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr)
       Case "BI:DATA_PROVIDER"
-        listOfUnknowns = DocumentElement.SelectNodes("//bi:data_provider", BINamespaceManager.xmlnsmgr)
+        listOfExistingElements = DocumentElement.SelectNodes("//bi:data_provider", BINamespaceManager.xmlnsmgr)
     End Select
 
     Dim found As Boolean = False
     preliminaryName = ProposeName(iXmlElement, True)
     Do While Not found
       found = True
-      For Each lItemOrDP As Xml.XmlNode In listOfUnknowns
+      For Each lItemOrDP As Xml.XmlNode In listOfExistingElements
         If TypeOf lItemOrDP Is Xml.XmlElement Then
           Dim referenceElement As Xml.XmlElement = CType(lItemOrDP, Xml.XmlElement)
           Dim BufferName As String = referenceElement.GetAttribute(cNAMEID)
@@ -2330,17 +2326,17 @@ Partial Public Class WebTemplate
   ''' value="DP_2".
   ''' </summary>
   Public Function UpdateItemAndDataproviderReferences(ByRef iXmlElement As Xml.XmlElement, ByVal iOldName As String) As Boolean
-    Dim reference As Xml.XmlElement
+    Dim rootElement As Xml.XmlElement
     If Me.CurrentBestXML.OwnerDocument Is Nothing Then
-      reference = Me.CurrentBestXML.DocumentElement
+      rootElement = Me.CurrentBestXML.DocumentElement
     Else
-      reference = Me.CurrentBestXML.OwnerDocument.DocumentElement
+      rootElement = Me.CurrentBestXML.OwnerDocument.DocumentElement
     End If
     Dim listOfPossibleReferences As Xml.XmlNodeList
     If iXmlElement.Name.ToUpper.Equals("BI:ITEM") Then
-      listOfPossibleReferences = reference.SelectNodes("//bi:item[@name=""" & iOldName & """]", BINamespaceManager.xmlnsmgr)
+      listOfPossibleReferences = rootElement.SelectNodes("//bi:item[@name=""" & iOldName & """]", BINamespaceManager.xmlnsmgr)
     ElseIf iXmlElement.Name.ToUpper.Equals("BI:DATA_PROVIDER") Then
-      listOfPossibleReferences = reference.SelectNodes("//bi:data_provider[@name=""" & iOldName & """]", BINamespaceManager.xmlnsmgr)
+      listOfPossibleReferences = rootElement.SelectNodes("//bi:data_provider[@name=""" & iOldName & """]", BINamespaceManager.xmlnsmgr)
     Else
       Log.Debug.Fail("can only update references of items and dataproviders, not of: " & iXmlElement.Name)
     End If
@@ -2355,7 +2351,7 @@ Partial Public Class WebTemplate
       Dim newName As String = iXmlElement.GetAttribute(cNAMEID)
       Log.Debug.Assert(Not newName Is Nothing AndAlso _
                        Not newName.Equals(String.Empty), "No information provided")
-      Dim listOfReferencingParameters As Xml.XmlNodeList = reference.SelectNodes("//bi:param[@value=""" & iOldName & """]", BINamespaceManager.xmlnsmgr)
+      Dim listOfReferencingParameters As Xml.XmlNodeList = rootElement.SelectNodes("//bi:param[@value=""" & iOldName & """]", BINamespaceManager.xmlnsmgr)
       For Each lParamNode1 As Xml.XmlNode In listOfReferencingParameters
         If TypeOf lParamNode1 Is Xml.XmlElement Then
           Dim lParameterToItemTag As Xml.XmlElement = CType(lParamNode1, Xml.XmlElement)
@@ -2366,7 +2362,7 @@ Partial Public Class WebTemplate
           While Not checkedDocElement AndAlso Not lIsFromNewItem
             ' Any ancestor counts, not only the direct parent.
             If currentElement.ParentNode Is iXmlElement Then lIsFromNewItem = True
-            If currentElement.ParentNode Is reference Then
+            If currentElement.ParentNode Is rootElement Then
               checkedDocElement = True
               Exit While
             Else
@@ -2409,11 +2405,10 @@ Partial Public Class WebTemplate
     ' Select Case True runs the first case whose test is True. A representation that refuses the
     ' removal stops it, and no event is raised. Without a representation, the tag is detached from
     ' its parent directly.
-    Dim lFlag As Boolean = True
-    Select Case lFlag
+    Select Case True
       Case WADsBIXDoc.isDPNode(iMItemTag, False)
 
-        Dim lDPName As String = CStr(iMItemTag.GetAttribute(cNAMEID))
+        Dim lDPName As String = iMItemTag.GetAttribute(cNAMEID)
         If Not Me.WebTemplateRepresentation Is Nothing Then
           If Not WebTemplateRepresentation.removeMItem(iMItemTag) Then
             Exit Sub
@@ -2427,7 +2422,7 @@ Partial Public Class WebTemplate
         RaiseEvent DataproviderRemoved(Me, lDPName)
       Case WADsBIXDoc.isItemNode(iMItemTag, False)
 
-        Dim itemName As String = CType(iMItemTag.GetAttribute(cNAMEID), String)
+        Dim itemName As String = iMItemTag.GetAttribute(cNAMEID)
         If Not Me.WebTemplateRepresentation Is Nothing Then
           If Not WebTemplateRepresentation.removeMItem(iMItemTag) Then
             Exit Sub
@@ -2638,7 +2633,7 @@ Partial Public Class WebTemplate
 
         Else
           ' A prefix missing from the table is bound to the bisp namespace URI.
-          lToBeCreatedNS = "http://xml.sap.com/2005/01/bi/wad/bisp"
+          lToBeCreatedNS = BINamespaceManager.biuri
         End If
         Log.Push("Replacing unknown Namespace " & lToBeCreatedNSSHORTCUT & " with " & lToBeCreatedNS)
         ' Example: "<bi:report>" becomes "<bi:report xmlns:bi="..." >". This pattern does not
@@ -2744,7 +2739,7 @@ Partial Public Class WebTemplate
 
     ' The mass update flag is set around the attribute change and then restored to its previous
     ' value, so an enclosing mass update keeps its flag.
-    If CStr(iMItemNode.GetAttribute(cNAMEID)) <> iNewTechName Then
+    If iMItemNode.GetAttribute(cNAMEID) <> iNewTechName Then
 
       Dim objXDoc As BExXMLServices.BExXMLDoc
       Dim blnMUIP As Boolean
@@ -2778,16 +2773,16 @@ Partial Public Class WebTemplate
     ' quotes in the XPath.
     If iOldTechName <> String.Empty AndAlso iOldTechName.IndexOf("?"c) <= -1 Then
 
-      Dim dpReferences As New ArrayList
+      Dim lReferringItems As New ArrayList
       Dim lParaList As Xml.XmlNodeList = iDoc.SelectNodes("//bi:param[@value='" & iOldTechName & "']", wadconst.BINamespaceManager.xmlnsmgr)
       For Each lParam As Xml.XmlElement In lParaList
         If lParam.HasAttribute(cNAMEID) AndAlso WADcMDParam.getMDParam(lParam).F4TYPE.ToString = iReferenceType Then
           lParam.SetAttribute("value", iNewTechname)
-          dpReferences.Add(WADsBIXDoc.GetBIContextElement(lParam, False))
+          lReferringItems.Add(WADsBIXDoc.GetBIContextElement(lParam, False))
         End If
       Next
       If Not Me.WebTemplateRepresentation Is Nothing Then
-        For Each lItem As Xml.XmlElement In dpReferences
+        For Each lItem As Xml.XmlElement In lReferringItems
           If Not lItem Is Nothing Then
             Me.TouchItemTagNode(lItem.GetAttribute(cNAMEID))
           End If
@@ -2809,7 +2804,7 @@ Partial Public Class WebTemplate
       Me.WebTemplateRepresentation.renameItem(iMItemNode, iNewTechName, iOldTechName)
     End If
 
-    If CStr(iMItemNode.GetAttribute(cNAMEID)) <> iNewTechName Then
+    If iMItemNode.GetAttribute(cNAMEID) <> iNewTechName Then
 
       Dim objXDoc As BExXMLServices.BExXMLDoc
       Dim blnMUIP As Boolean
@@ -2853,12 +2848,11 @@ Partial Public Class WebTemplate
     If Not iTemplate.TemplateHeadTxts Is Nothing Then
       TemplateHeadTxts = iTemplate.TemplateHeadTxts.Copy
     End If
-    Dim lcText As New wadconst.WADTmplLocalTexts
     If Not iTemplate.TemplateTexts Is Nothing Then
-      Dim lcText2 As New wadconst.WADTmplLocalTexts
+      Dim lLocalTexts As New wadconst.WADTmplLocalTexts
       ' Local texts go into a fresh table with rows imported one by one, so the two templates do
       ' not share rows.
-      Me.TemplateTexts = lcText2.LOCALTEXT
+      Me.TemplateTexts = lLocalTexts.LOCALTEXT
 
       For Each lRow As DataRow In iTemplate.TemplateTexts.Rows
         Me.TemplateTexts.ImportRow(lRow)
