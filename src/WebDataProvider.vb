@@ -276,14 +276,14 @@ Public Class WebDataProvider
 
         Try
 
-            Dim lis As Object
+            Dim lValue As Object
             ' The path needs both the state name and the chosen object to match. A missing node
             ' gives DBNull, which becomes an empty string, as does any exception.
-            lis = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='" & iType & "' and @value='" & iObject & "']/bi:param[@name='" & iObject & "']/@value")
-            If lis Is DBNull.Value Then
+            lValue = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='" & iType & "' and @value='" & iObject & "']/bi:param[@name='" & iObject & "']/@value")
+            If lValue Is DBNull.Value Then
                 Return ""
             Else
-                Return CStr(lis)
+                Return CStr(lValue)
             End If
         Catch ex As System.Exception
             Log.Trace.Exception(ex, Nothing)
@@ -315,13 +315,13 @@ Public Class WebDataProvider
 
     Private Function GetText(ByVal iType As String, ByVal iObject As String)
         Try
-            Dim lis As Object
+            Dim lValue As Object
             ' A missing node gives DBNull, which becomes an empty string, as does any exception.
-            lis = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='" & iType & "' and @value='" & iObject & "']/bi:param[@name='" & iObject & "']/@text")
-            If lis Is DBNull.Value Then
+            lValue = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='" & iType & "' and @value='" & iObject & "']/bi:param[@name='" & iObject & "']/@text")
+            If lValue Is DBNull.Value Then
                 Return ""
             Else
-                Return CStr(lis)
+                Return CStr(lValue)
             End If
         Catch ex As System.Exception
             Log.Trace.Exception(ex, Nothing)
@@ -358,36 +358,36 @@ Public Class WebDataProvider
     Public ReadOnly Property ToolTipLongText() As String
         Get
             Try
-                Dim mlongText As String
+                Dim lLongText As String
                 ' Example: ID DP_1 in the QUERY state with technical name ZQ gives "DP_1 ", then
                 ' the Query text, then ": ZQ". A node without a name starts with "-- ".
-                mlongText = ID & " "
+                lLongText = ID & " "
                 Select Case InitialStateType
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.QUERY
-                        mlongText &= WADText("061", "Query") & ": " & TechnicalName 'Query
+                        lLongText &= WADText("061", "Query") & ": " & TechnicalName 'Query
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.VIEW
-                        mlongText &= WADText("060", "View") & ": " & TechnicalName 'View
+                        lLongText &= WADText("060", "View") & ": " & TechnicalName 'View
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.INFOPROVIDER
-                        mlongText &= WADText("063", "InfoProvider") & ": " & TechnicalName 'InfoProvider
+                        lLongText &= WADText("063", "InfoProvider") & ": " & TechnicalName 'InfoProvider
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_QUERY
-                        mlongText &= WADText("062", "Filter") & ": " & WADText("061", "Query") & ": " & TechnicalName
+                        lLongText &= WADText("062", "Filter") & ": " & WADText("061", "Query") & ": " & TechnicalName
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_SELECTIONOBJECT
-                        mlongText &= WADText("062", "Filter") & ": " & WADText("X56", "Selection Object") & ": " & TechnicalName
+                        lLongText &= WADText("062", "Filter") & ": " & WADText("X56", "Selection Object") & ": " & TechnicalName
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_INFOPROVIDER
-                        mlongText &= WADText("062", "Filter") & ": " & WADText("063", "InfoProvider") & ": " & TechnicalName
+                        lLongText &= WADText("062", "Filter") & ": " & WADText("063", "InfoProvider") & ": " & TechnicalName
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_VIEW
-                        mlongText &= WADText("062", "Filter") & ": " & WADText("X55", "Selector View") & ": " & TechnicalName
+                        lLongText &= WADText("062", "Filter") & ": " & WADText("X55", "Selector View") & ": " & TechnicalName
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_NAMED_PROPERTY_LIST
                         ' These two kinds hold no technical name, so only the labels are added.
-                        mlongText &= WADText("062", "Filter") & ": " & WADText("X54", "Property List")
+                        lLongText &= WADText("062", "Filter") & ": " & WADText("X54", "Property List")
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_EMPTY
-                        mlongText &= WADText("062", "Filter") & ": " & WADText("X53", "Empty")
+                        lLongText &= WADText("062", "Filter") & ": " & WADText("X53", "Empty")
                     Case Else
                         ' An unknown state still returns the ID followed by a space.
                         Log.Debug.Fail("not an option", "")
                 End Select
 
-                Return mlongText
+                Return lLongText
 
             Catch ex As System.Exception
                 ' After a caught exception there is no Return, so the property gives Nothing.
@@ -401,34 +401,34 @@ Public Class WebDataProvider
     Public ReadOnly Property TypeDescription() As String Implements wadconst.IWebDataProvider.TypeDescription
         Get
             Try
-                Dim mlongText As String
+                Dim lLongText As String
                 ' Same layout as the tooltip, but the technical name is left out and the filter
                 ' kind goes in parentheses. Example: a FILTER_QUERY state gives "DP_1 ", the
                 ' Filter text, then " (", the Query text and ")".
-                mlongText = ID & " "
+                lLongText = ID & " "
                 Select Case InitialStateType
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.QUERY
-                        mlongText &= WADText("061", "Query") 'Query
+                        lLongText &= WADText("061", "Query") 'Query
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.VIEW
-                        mlongText &= WADText("060", "View") 'View
+                        lLongText &= WADText("060", "View") 'View
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.INFOPROVIDER
-                        mlongText &= WADText("063", "InfoProvider") 'InfoProvider
+                        lLongText &= WADText("063", "InfoProvider") 'InfoProvider
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_QUERY
-                        mlongText &= WADText("062", "Filter") & " (" & WADText("061", "Query") & ")"
+                        lLongText &= WADText("062", "Filter") & " (" & WADText("061", "Query") & ")"
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_SELECTIONOBJECT
-                        mlongText &= WADText("062", "Filter") & " (" & WADText("X56", "Selection Object") & ")"
+                        lLongText &= WADText("062", "Filter") & " (" & WADText("X56", "Selection Object") & ")"
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_INFOPROVIDER
-                        mlongText &= WADText("062", "Filter") & " (" & WADText("063", "InfoProvider") & ")"
+                        lLongText &= WADText("062", "Filter") & " (" & WADText("063", "InfoProvider") & ")"
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_VIEW
-                        mlongText &= WADText("062", "Filter") & " (" & WADText("X55", "Selector View") & ")"
+                        lLongText &= WADText("062", "Filter") & " (" & WADText("X55", "Selector View") & ")"
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_NAMED_PROPERTY_LIST
-                        mlongText &= WADText("062", "Filter") & " (" & WADText("X54", "Named Property List") & ")"
+                        lLongText &= WADText("062", "Filter") & " (" & WADText("X54", "Named Property List") & ")"
                     Case wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_EMPTY
-                        mlongText &= WADText("062", "Filter") & " (" & WADText("X53", "Empty") & ")"
+                        lLongText &= WADText("062", "Filter") & " (" & WADText("X53", "Empty") & ")"
                     Case Else
                         Log.Debug.Fail("not an option", "")
                 End Select
-                Return mlongText
+                Return lLongText
             Catch ex As System.Exception
                 ' After a caught exception there is no Return, so the property gives Nothing.
                 Log.Trace.Exception(ex, Nothing)
@@ -439,41 +439,41 @@ Public Class WebDataProvider
     Public Property InitialStateType() As wadconst.IWebDataProvider.EnumDataDPInitialStateType
         Get
             Try
-                Dim lval As Object
-                Dim lval2 As Object
-                lval = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='INITIAL_STATE']/@value")
-                lval2 = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='SELECTOR_INITIAL_STATE']/@value")
+                Dim lStateValue As Object
+                Dim lSelectorStateValue As Object
+                lStateValue = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='INITIAL_STATE']/@value")
+                lSelectorStateValue = WADsBIXDoc.GetXPATHValueorDBNull(opNode, "bi:param[@name='SELECTOR_INITIAL_STATE']/@value")
 
                 ' If neither state param is present, the default is QUERY. This is also what a
                 ' node just cleared by the DataProviderType setter reports.
-                If (IsNothing(lval) OrElse lval Is DBNull.Value) And (IsNothing(lval2) OrElse lval2 Is DBNull.Value) Then
+                If (IsNothing(lStateValue) OrElse lStateValue Is DBNull.Value) And (IsNothing(lSelectorStateValue) OrElse lSelectorStateValue Is DBNull.Value) Then
                     'default
                     Return wadconst.IWebDataProvider.EnumDataDPInitialStateType.QUERY
                 End If
 
-                Dim lhasquery As Boolean = False
-                Dim lhasfilter As Boolean = False
+                Dim lHasState As Boolean = False
+                Dim lHasSelectorState As Boolean = False
 
-                If Not IsNothing(lval) AndAlso Not lval Is DBNull.Value Then
-                    lhasquery = True
+                If Not IsNothing(lStateValue) AndAlso Not lStateValue Is DBNull.Value Then
+                    lHasState = True
                 End If
 
-                If Not IsNothing(lval2) AndAlso Not lval2 Is DBNull.Value Then
-                    lhasfilter = True
+                If Not IsNothing(lSelectorStateValue) AndAlso Not lSelectorStateValue Is DBNull.Value Then
+                    lHasSelectorState = True
                 End If
 
 
                 ' A plain state and a selector state should never exist together. If they do, the
                 ' plain QUERY wins after a debug failure.
-                If lhasquery Then
-                    If lhasfilter Then
+                If lHasState Then
+                    If lHasSelectorState Then
                         Log.Debug.Fail("Both selected?", "")
                         Return wadconst.IWebDataProvider.EnumDataDPInitialStateType.QUERY
                     End If
                 End If
 
-                If lhasquery Then
-                    Select Case CStr(lval)
+                If lHasState Then
+                    Select Case CStr(lStateValue)
                         Case "QUERY"
                             Return wadconst.IWebDataProvider.EnumDataDPInitialStateType.QUERY
                         Case "VIEW"
@@ -489,8 +489,8 @@ Public Class WebDataProvider
                     End Select
                 End If
 
-                If lhasfilter Then
-                    Select Case CStr(lval2)
+                If lHasSelectorState Then
+                    Select Case CStr(lSelectorStateValue)
                         Case "QUERY"
                             Return wadconst.IWebDataProvider.EnumDataDPInitialStateType.FILTER_QUERY
                         Case "SELECTION_OBJECT"
@@ -552,17 +552,17 @@ Public Class WebDataProvider
         Try
 
             ' Delete previous state
-            Dim onode As XmlElement
+            Dim lNode As XmlElement
             ' Both the plain and the selector state are deleted before the new one is built. If
             ' both stayed, the getter would see two states and fall back to QUERY.
-            onode = opNode.SelectSingleNode("./bi:param[@name = 'INITIAL_STATE']", BINamespaceManager.xmlnsmgr)
-            If Not onode Is Nothing Then
-                onode.ParentNode.RemoveChild(onode)
+            lNode = opNode.SelectSingleNode("./bi:param[@name = 'INITIAL_STATE']", BINamespaceManager.xmlnsmgr)
+            If Not lNode Is Nothing Then
+                lNode.ParentNode.RemoveChild(lNode)
             End If
 
-            onode = opNode.SelectSingleNode("./bi:param[@name = 'SELECTOR_INITIAL_STATE']", BINamespaceManager.xmlnsmgr)
-            If Not onode Is Nothing Then
-                onode.ParentNode.RemoveChild(onode)
+            lNode = opNode.SelectSingleNode("./bi:param[@name = 'SELECTOR_INITIAL_STATE']", BINamespaceManager.xmlnsmgr)
+            If Not lNode Is Nothing Then
+                lNode.ParentNode.RemoveChild(lNode)
             End If
 
             ' Both state params were removed just above, so this always builds a fresh param with

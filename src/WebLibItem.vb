@@ -361,8 +361,7 @@ Public Class WebLibItem
 
     Public ReadOnly Property RendDescr() As String
         Get
-            Dim sRet As String = "Todo: WebLIbItem: Get Renderer Description"
-            Return sRet
+            Return "Todo: WebLIbItem: Get Renderer Description"
         End Get
     End Property
 

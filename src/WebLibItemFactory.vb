@@ -114,13 +114,13 @@ Public Class WebLibItemFactory
         ' Load all Web Items in tmpl_info under the corresponding node of current tmpl object node.
 
         ' Error and exception handling
-        Dim lr_item_map_entries As rzx2.RSZW_ITEM
+        Dim lItemRow As rzx2.RSZW_ITEM
         Dim libItem As WebLibItem
         Dim renderer As Object
 
 
         ' Do not take the items from the template content in our design since at this moment, the web lib takes the new id of the libe item from the site.
-        For Each lr_item_map_entries In iItemTable
+        For Each lItemRow In iItemTable
             '20070810 try new BI_config 
             If libItem Is Nothing Then
                 libItem = New WebLibItem()
@@ -132,8 +132,8 @@ Public Class WebLibItemFactory
             End If
 
 
-            libItem.TechName = lr_item_map_entries.ITEMID
-            libItem.Text = lr_item_map_entries.TEXT
+            libItem.TechName = lItemRow.ITEMID
+            libItem.Text = lItemRow.TEXT
 
             ' Retrieve technical name from the template element.
             ' This is the correct spelling becaus it must correpond to the code in the tempalte
@@ -143,13 +143,13 @@ Public Class WebLibItemFactory
                 If renderer IsNot Nothing Then
                     Log.Debug.Fail("NIY", "")
                 Else
-                    BExTrace.WriteLineADMIN("$UNKNOWN RENDERER DURING TEMPLATE LOAD: " & libItem.TechName & " - ", lr_item_map_entries.REN_NAME)
-                    Log.Debug.Assert(Not renderer Is Nothing, "Renderer : " & lr_item_map_entries.REN_NAME & " not found", "")
+                    BExTrace.WriteLineADMIN("$UNKNOWN RENDERER DURING TEMPLATE LOAD: " & libItem.TechName & " - ", lItemRow.REN_NAME)
+                    Log.Debug.Assert(Not renderer Is Nothing, "Renderer : " & lItemRow.REN_NAME & " not found", "")
                 End If
             End If
 
 
-        Next lr_item_map_entries
+        Next lItemRow
 
     End Function
 
@@ -209,7 +209,7 @@ Public Class WebLibItemFactory
 
             If childNode.NodeType = Xml.XmlNodeType.Element Then
                 If childNode.LocalName = "param" AndAlso _
-                    childNode.NamespaceURI = "http://xml.sap.com/2005/01/bi/wad/bisp" Then
+                    childNode.NamespaceURI = BINamespaceManager.biuri Then
                     Dim paramName As String = DirectCast(childNode, System.Xml.XmlElement).GetAttribute("name")
                     Dim paramentry As WADcMetadata.ParamEntry = WADcMetadata.getParameter(paramName)
                     ' A param is dropped when the metadata has no entry for its name or marks
@@ -223,7 +223,7 @@ Public Class WebLibItemFactory
                             childNode.LocalName = "command" Then
                         ' Data providers, items and commands in the bisp namespace belong to a
                         ' single page and are never reused.
-                        If childNode.NamespaceURI = "http://xml.sap.com/2005/01/bi/wad/bisp" Then
+                        If childNode.NamespaceURI = BINamespaceManager.biuri Then
                             lRemoveChildrens.Add(childNode)
                             Continue For
                         End If
@@ -246,7 +246,7 @@ Public Class WebLibItemFactory
         For Each childNode In iNode.ChildNodes
             If childNode.NodeType = Xml.XmlNodeType.Element AndAlso _
                 childNode.LocalName = "param" AndAlso _
-                childNode.NamespaceURI = "http://xml.sap.com/2005/01/bi/wad/bisp" Then
+                childNode.NamespaceURI = BINamespaceManager.biuri Then
 
                 returnvalue += PurgeNonReusableItemParameters(CType(childNode, System.Xml.XmlElement))
             End If
@@ -268,20 +268,20 @@ Public Class WebLibItemFactory
         For Each childNode In iNode.ChildNodes
             If childNode.NodeType = Xml.XmlNodeType.Element AndAlso _
                 childNode.LocalName = "param" AndAlso _
-                childNode.NamespaceURI = "http://xml.sap.com/2005/01/bi/wad/bisp" AndAlso _
+                childNode.NamespaceURI = BINamespaceManager.biuri AndAlso _
                 childNode.LocalName = "param" AndAlso _
-                childNode.NamespaceURI = "http://xml.sap.com/2005/01/bi/wad/bisp" Then
+                childNode.NamespaceURI = BINamespaceManager.biuri Then
 
                 Dim paramName As String = DirectCast(childNode, System.Xml.XmlElement).GetAttribute("name")
                 Dim paramentry As WADcMetadata.ParamEntry = WADcMetadata.getParameter(paramName)
                 ' Params without the purge mark are removed unless a descendant still carries
                 ' one. The True result from that descendant keeps the whole chain of parents.
                 If paramentry Is Nothing OrElse paramentry.RWIPurge <> "X" Then
-                    Dim subparam As Boolean = RemoveParamteresButKeepRWIPurgedParameters(CType(childNode, System.Xml.XmlElement))
-                    If Not subparam Then
+                    Dim hasPurgedDescendant As Boolean = RemoveParamteresButKeepRWIPurgedParameters(CType(childNode, System.Xml.XmlElement))
+                    If Not hasPurgedDescendant Then
                         lRemoveChildrens.Add(childNode)
                     End If
-                    returnvalue = returnvalue Or subparam ' do not update the returnvalue anymore after it's true!
+                    returnvalue = returnvalue Or hasPurgedDescendant ' do not update the returnvalue anymore after it's true!
                 Else
                     ' One purged param at any depth makes the result True for this node and
                     ' every ancestor.
@@ -365,8 +365,8 @@ Public Class WebLibItemFactory
                 ' The library node is used only when its type equals the element's current
                 ' type. Otherwise the default tree for that type is returned.
                 If backrefliType = mdItemType Then
-                    Dim liNode As BExXMLDoc = New BExXMLDoc(backrefli.pNode)
-                    litem = liNode.DocumentElement
+                    Dim lLibDoc As BExXMLDoc = New BExXMLDoc(backrefli.pNode)
+                    litem = lLibDoc.DocumentElement
                     ' The library item's node is combined with the default tree of the same
                     ' metadata type.
                     WADsParameterOverride.OverlayParameterSet(litem, mdItem)

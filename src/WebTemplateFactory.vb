@@ -249,10 +249,10 @@ Public Class WebTemplateFactory
         ' Matching is by TechName. If a template is already registered under that name, the passed
         ' object is not stored, and TemplateOpened is raised for the registered one, which becomes
         ' current.
-        Dim iCheckName As IWebTemplate = FindTemplateByTechName(iTemplate.TechName)
-        If Not iCheckName Is Nothing Then
-            iTemplate = CType(iCheckName, WebTemplate)
-            If Len(iCheckName.TechName) > 0 Then
+        Dim lRegistered As WebTemplate = FindTemplateByTechName(iTemplate.TechName)
+        If Not lRegistered Is Nothing Then
+            iTemplate = lRegistered
+            If Len(lRegistered.TechName) > 0 Then
             End If
         Else
             msTemplates.Add(iTemplate.TechName, iTemplate)
@@ -282,12 +282,12 @@ Public Class WebTemplateFactory
     ''' </summary>
     Public Shared Function FindTemplateByOwnerDocument(ByVal iXMLNode As XmlNode) As WebTemplate
         ' allow also for the XML Document being passed rather than an existing node
-        Dim iChildDocument As XmlDocument
+        Dim lOwnerDocument As XmlDocument
 
         If iXMLNode.NodeType = XmlNodeType.Document Then
-            iChildDocument = CType(iXMLNode, XmlDocument)
+            lOwnerDocument = CType(iXMLNode, XmlDocument)
         Else
-            iChildDocument = iXMLNode.OwnerDocument
+            lOwnerDocument = iXMLNode.OwnerDocument
         End If
 
         Dim Entry As DictionaryEntry
@@ -295,16 +295,16 @@ Public Class WebTemplateFactory
         For Each Entry In msTemplates
             aCandidate = CType(Entry.Value, WebTemplate)
 
-            If aCandidate.XML Is iChildDocument Then
+            If aCandidate.XML Is lOwnerDocument Then
                 Return aCandidate
             End If
-            If aCandidate.XMLAbout Is iChildDocument Then
+            If aCandidate.XMLAbout Is lOwnerDocument Then
                 Return aCandidate
             End If
-            If aCandidate.isXMLDoc(iChildDocument) Then
+            If aCandidate.isXMLDoc(lOwnerDocument) Then
                 Return aCandidate
             End If
-            If aCandidate.CurrentBIXML Is iChildDocument Then
+            If aCandidate.CurrentBIXML Is lOwnerDocument Then
                 Return aCandidate
             End If
         Next
@@ -315,19 +315,19 @@ Public Class WebTemplateFactory
     End Function
 
     Public Shared Function DeleteTemplate(ByVal iWebTemplate) As Boolean
-        Dim iTechName As String = iWebTemplate.TechName
-        Dim iNewCurrenTemplate As Boolean = False
+        Dim lTechName As String = iWebTemplate.TechName
+        Dim lWasCurrent As Boolean = False
         ' Decided before the handlers run, and BeforeTemplateDelete handlers still find the
         ' template in the store.
-        If iWebTemplate Is CurTemplate Then iNewCurrenTemplate = True
+        If iWebTemplate Is CurTemplate Then lWasCurrent = True
         RaiseEvent BeforeTemplateDelete(iWebTemplate)
         RemoveTemplateFromStore(iWebTemplate)
 
-        If iNewCurrenTemplate Then
+        If lWasCurrent Then
             'select a new Template
             ActivateNextTemplate()
         End If
-        RaiseEvent AfterTemplateDelete(iTechName)
+        RaiseEvent AfterTemplateDelete(lTechName)
     End Function
 
     Public Shared Function CloseTemplate(ByVal iWebTemplate) As Boolean
@@ -421,9 +421,9 @@ Public Class WebTemplateFactory
 
     Public Shared Sub SetParseResultForTemplateAT(ByVal iTemplateName As String, ByVal ixdoParseErrors As BExXMLDoc)
         'for caller see WEBTemplate.ParseXMLAT
-        Dim jsscCurTemplate As WebTemplate = FindTemplateByTechName(iTemplateName)
+        Dim lTemplate As WebTemplate = FindTemplateByTechName(iTemplateName)
         ' A name with no registered template drops the parse result.
-        If Not jsscCurTemplate Is Nothing Then jsscCurTemplate.SetErrors(ixdoParseErrors)
+        If Not lTemplate Is Nothing Then lTemplate.SetErrors(ixdoParseErrors)
     End Sub
 
 #Region "Error Pushing Thread Handling"
@@ -551,16 +551,16 @@ Public Class WebTemplateFactory
                 CurTemplate.ObtainXMLRepresentationAlternateThread(False)
             End If
 
-            Dim iParseErrors As BExXMLDoc
-            Dim iBestInXML As BExXMLDoc
+            Dim lParseErrors As BExXMLDoc
+            Dim lBestInXML As BExXMLDoc
             ' Both documents are read under the template's lock so they come from the same state.
             SyncLock CurTemplate
-                iBestInXML = CurTemplate.CurrentBestXML
-                iParseErrors = CurTemplate.ParseErrorsXML
+                lBestInXML = CurTemplate.CurrentBestXML
+                lParseErrors = CurTemplate.ParseErrorsXML
             End SyncLock
 
             ' False lets the pusher loop pause and try again once the XML has been filled in.
-            If iBestInXML Is Nothing Then
+            If lBestInXML Is Nothing Then
                 'XML of the Template not yet got filled in....
                 'Now that we are calling with AT, this should only happen at start up, or when trying to push errors before saving.
                 Return False
@@ -568,53 +568,53 @@ Public Class WebTemplateFactory
             ' Handed to the preview pusher as indented text, under the preview pusher's own lock
             ' object.
             SyncLock WebTemplatePreviewPusher.fsPreviewLockObject
-                WebTemplatePreviewPusher.fsPreviewCurrentBestXML = iBestInXML.ToIndentString
+                WebTemplatePreviewPusher.fsPreviewCurrentBestXML = lBestInXML.ToIndentString
             End SyncLock
 
-            Dim stmpErrors As String
+            Dim lErrorDocString As String
 
             If isErrorPusherThreadBlocked(CurTemplate) Then Return False
 
-            If iParseErrors IsNot Nothing Then
-                stmpErrors = iParseErrors.ToString
+            If lParseErrors IsNot Nothing Then
+                lErrorDocString = lParseErrors.ToString
             Else
                 Log.Push("$Refresh Errors: no parse Err")
-                stmpErrors = ""
+                lErrorDocString = ""
             End If
 
-            If iBestInXML Is Nothing Then
-                stmpErrors = If(stmpErrors, "")
+            If lBestInXML Is Nothing Then
+                lErrorDocString = If(lErrorDocString, "")
             Else
-                stmpErrors += iBestInXML.ToString
+                lErrorDocString += lBestInXML.ToString
             End If
-            Dim tmpValidationURN As String = CurTemplate.GetValidationErrorsURN
+            Dim lValidationURN As String = CurTemplate.GetValidationErrorsURN
 
             ' Publishing is skipped when both the combined parse-error and XML text and the
             ' validation URN match the last published state. The "INITIAL" values keep the first
             ' refresh from counting as unchanged.
-            If stmpErrors = msLastErrorDocString AndAlso msLastValidationURN = tmpValidationURN Then
+            If lErrorDocString = msLastErrorDocString AndAlso msLastValidationURN = lValidationURN Then
                 Log.Push("$No New Errors")
                 Return False
             End If
             ' The last-state strings are stored before the transform. If the transform below
             ' throws, they are reset, so a later tick transforms the same state again.
-            msLastErrorDocString = stmpErrors
-            msLastValidationURN = tmpValidationURN
+            msLastErrorDocString = lErrorDocString
+            msLastValidationURN = lValidationURN
 
             Dim sXSLFN As String
             sXSLFN = ""
-            If iParseErrors IsNot Nothing Then
-                iParseErrors.AssureCached()
-                Dim tmp As BExXMLDoc = iParseErrors.TransformByRule(HTMLParse2Perrors, Nothing)
+            If lParseErrors IsNot Nothing Then
+                lParseErrors.AssureCached()
+                Dim lParseErrorsPage As BExXMLDoc = lParseErrors.TransformByRule(HTMLParse2Perrors, Nothing)
 
-                tmp.AssureCached()
-                sXSLFN = tmp.URN
+                lParseErrorsPage.AssureCached()
+                sXSLFN = lParseErrorsPage.URN
             Else
                 Log.Push("$ No Parse Err (2)")
             End If
 
-            If iParseErrors Is Nothing AndAlso iBestInXML Is Nothing AndAlso _
-                 tmpValidationURN = String.Empty Then
+            If lParseErrors Is Nothing AndAlso lBestInXML Is Nothing AndAlso _
+                 lValidationURN = String.Empty Then
                 'Restoring to the URN:EMPTY page
                 'MSXML Refuses to traverse XML:nothing elementwise, so we cannot be clever here.
                 If msLastErrorDocString <> "" Then
@@ -629,9 +629,9 @@ Public Class WebTemplateFactory
             End If
 
             'At this point, at least one is a non null doc...
-            If iBestInXML Is Nothing Then
+            If lBestInXML Is Nothing Then
                 'Only Parse err to push.
-                If stmpErrors <> msLastErrorDocString Then
+                If lErrorDocString <> msLastErrorDocString Then
                     CurTemplate.LastErrorURLFN = ""
                     If isErrorPusherThreadBlocked(CurTemplate) Then Return False
                     RaiseEvent ErrorsUpdate(Nothing, Nothing)
@@ -648,34 +648,34 @@ Public Class WebTemplateFactory
                 ' FILENAME is the URN of the transformed parse errors, or empty when there are
                 ' none. FILENAMEVERRORS is passed only for a non-empty validation URN.
                 PArgList.AddParam("FILENAME", sXSLFN)
-                If tmpValidationURN <> String.Empty Then
-                    PArgList.AddParam("FILENAMEVERRORS", tmpValidationURN)
+                If lValidationURN <> String.Empty Then
+                    PArgList.AddParam("FILENAMEVERRORS", lValidationURN)
                 End If
                 PArgList.AddParam("MIMEPATH", WADDirectories.WADMDLANGMIME_FN)
                 PArgList.AddFileParam("RSWADMD", Resources.MDFile)
                 PArgList.AddFileParam("RSWADTAGLIST", Resources.TagListFile.TagListFileLocation)
 
                 Dim xdoErrors As BExXMLDoc
-                xdoErrors = iBestInXML.TransformByRule(Template2Errors.Rule, PArgList)
+                xdoErrors = lBestInXML.TransformByRule(Template2Errors.Rule, PArgList)
 
-                Dim iTNTValidationRequired As Boolean = TNT_Validation_Required()
+                Dim lTNTValidationRequired As Boolean = TNT_Validation_Required()
                 ' When the page reports the stand-alone required-column message and TNT validation
                 ' is not required, the page is cleared instead of shown.
-                If xdoErrors.InnerText.Contains(stringStandAloneRequiredColumn) And Not iTNTValidationRequired Then
+                If xdoErrors.InnerText.Contains(stringStandAloneRequiredColumn) And Not lTNTValidationRequired Then
                     RaiseEvent ErrorsUpdate(Nothing, Nothing)
                     ' Here and at the publish below, True tells the pusher loop that the page
                     ' was cleared or published.
                     Return True
                 End If
 
-                Dim tmpString As String
-                tmpString = xdoErrors.AsLocalURL(xdoErrors.URN)
+                Dim lErrorURL As String
+                lErrorURL = xdoErrors.AsLocalURL(xdoErrors.URN)
                 ' The URL is stored on the template before the event, so handlers can read it from
                 ' LastErrorURLFN.
-                CurTemplate.LastErrorURLFN = tmpString
-                Log.Push("New Error update: " & tmpString)
+                CurTemplate.LastErrorURLFN = lErrorURL
+                Log.Push("New Error update: " & lErrorURL)
                 If isErrorPusherThreadBlocked(CurTemplate) Then Return False
-                RaiseEvent ErrorsUpdate(tmpString, CurTemplate)
+                RaiseEvent ErrorsUpdate(lErrorURL, CurTemplate)
                 Return True
             Catch bex As BExXMLServiceException
                 Log.Debug.Exception("Failed to Generate Error document", bex)
