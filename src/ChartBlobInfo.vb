@@ -123,32 +123,32 @@ Public Class ChartBlobInfo
     Public Class WADBackendServicesChart35
 
         Friend Shared Sub CreateBlobFromTables(ByRef iTemplate As WebItemLib35, ByRef iItem As WebLibItem, ByVal itBlobInfo As RZX2.RSZW_BLOBINFOTable, ByVal itBlobData As RZX2.RSZW_BLOBDATATable)
-            Dim lChartBlobData As Integer, DataLen As Int16, BLOBInfoID As String
+            Dim lLine4Prev As Integer, lLineLen As Int16, lBlobID As String
             Dim lChartBlob As ChartBlobInfo3x, lItemNode As System.Xml.XmlElement
 
             'This is a snippet, which get the Blob data and create the ChartBlob. THE DIGITAL WAY
             If (Not itBlobInfo Is Nothing) AndAlso itBlobData.Count <> 0 Then
-                lChartBlobData = 0
+                lLine4Prev = 0
 
                 Dim ABlobData As RZX2.RSZW_BLOBDATA = New RZX2.RSZW_BLOBDATA
                 ' Each backend row holds 255 bytes as 510 hex characters.
-                DataLen = 256 - 1 'Chart
+                lLineLen = 256 - 1 'Chart
 
                 'Extract Data and reassemble into array
                 For Each ABlobInfo As RZX2.RSZW_BLOBINFO In itBlobInfo
-                    ' Rows are read in blob order, and lChartBlobData carries the running row
+                    ' Rows are read in blob order, and lLine4Prev carries the running row
                     ' offset from one blob to the next.
-                    lChartBlob = ChartBlobInfo.WADBackendServicesChart35.GetNextChartBLob(ABlobInfo, itBlobData, lChartBlobData, DataLen)
-                    BLOBInfoID = ABlobInfo.BLOBID
+                    lChartBlob = ChartBlobInfo.WADBackendServicesChart35.GetNextChartBLob(ABlobInfo, itBlobData, lLine4Prev, lLineLen)
+                    lBlobID = ABlobInfo.BLOBID
 
                     If iTemplate Is Nothing Then    'Technically valid here, because 3.0-3.4 had everything in WL
                         If Not iItem Is Nothing Then
-                            If iItem.TechName = BLOBInfoID Then
+                            If iItem.TechName = lBlobID Then
                                 SetChartBlob(iItem, lChartBlob)
                             End If
                         End If
                     Else
-                        lItemNode = iTemplate.FindItemTagByName(BLOBInfoID)
+                        lItemNode = iTemplate.FindItemTagByName(lBlobID)
                         If Not lItemNode Is Nothing Then
                             SetChartBlob(lItemNode, lChartBlob)
                         End If
@@ -209,29 +209,29 @@ Public Class ChartBlobInfo
             Return lChartBlob
         End Function
 
-        Private Shared Sub SetChartBlob(ByVal cWebItem As WebLibItem, ByVal lChartBlob As ChartBlobInfo3x)
-            SetChartBlob(cWebItem.pNode, lChartBlob)
+        Private Shared Sub SetChartBlob(ByVal iWebItem As WebLibItem, ByVal iChartBlob As ChartBlobInfo3x)
+            SetChartBlob(iWebItem.pNode, iChartBlob)
         End Sub
 
         'Sets the chart blob on a XML node
-        Private Shared Sub SetChartBlob(ByVal aNode As System.Xml.XmlElement, ByVal lChartBlob As ChartBlobInfo3x)
+        Private Shared Sub SetChartBlob(ByVal iNode As System.Xml.XmlElement, ByVal iChartBlob As ChartBlobInfo3x)
 
             Dim lnode As System.Xml.XmlElement
             Try
                 ' If there is no CHARTINFO child, the exception is swallowed and a new node is
                 ' still added.
-                aNode.RemoveChild(aNode.SelectSingleNode("bi:iip[@name='CHARTINFO']", BINamespaceManager.xmlnsmgr))
+                iNode.RemoveChild(iNode.SelectSingleNode("bi:iip[@name='CHARTINFO']", BINamespaceManager.xmlnsmgr))
             Catch ex As Exception
 
             End Try
-            lnode = aNode.OwnerDocument.CreateElement("bi", "iip", "http://xml.sap.com/2005/01/bi/wad/bisp")
-            ' With a null reference node, InsertAfter puts lnode first among aNode's children.
-            aNode.InsertAfter(lnode, Nothing)
+            lnode = iNode.OwnerDocument.CreateElement("bi", "iip", BINamespaceManager.biuri)
+            ' With a null reference node, InsertAfter puts lnode first among iNode's children.
+            iNode.InsertAfter(lnode, Nothing)
             lnode.SetAttribute("name", "CHARTINFO")
             ' datalen is always written, even when it is 0.
-            lnode.SetAttribute("datalen", lChartBlob.ByteLen.ToString)
-            If lChartBlob.ByteLen > 0 Then
-                lnode.SetAttribute("data", com.sap.bi.et.common.EscapingServices.EncStringUTF7(lChartBlob.Data))
+            lnode.SetAttribute("datalen", iChartBlob.ByteLen.ToString)
+            If iChartBlob.ByteLen > 0 Then
+                lnode.SetAttribute("data", com.sap.bi.et.common.EscapingServices.EncStringUTF7(iChartBlob.Data))
             Else
                 lnode.SetAttribute("data", "")
             End If

@@ -112,18 +112,18 @@ Public Class ChartBlobInfo3x
     ''' in the other.
     ''' </summary>
     Function Clone() As IChartBlobInfo3x Implements IChartBlobInfo3x.Clone
-        Dim temp As IChartBlobInfo3x
-        temp = New ChartBlobInfo3x()
+        Dim lClone As IChartBlobInfo3x
+        lClone = New ChartBlobInfo3x()
 
-        temp.Data = Data
-        temp.ByteLen = ByteLen
-        temp.Changed = Changed
-        temp.ChartType = ChartType
-        temp.NumOfDatapoints = NumOfDatapoints
-        temp.NumOfSeries = NumOfSeries
-        temp.Used = Used
+        lClone.Data = Data
+        lClone.ByteLen = ByteLen
+        lClone.Changed = Changed
+        lClone.ChartType = ChartType
+        lClone.NumOfDatapoints = NumOfDatapoints
+        lClone.NumOfSeries = NumOfSeries
+        lClone.Used = Used
 
-        Clone = temp
+        Clone = lClone
     End Function
 
     Private Shared Function Str2Byte(ByRef s As String) As Byte
@@ -204,7 +204,7 @@ Public Class ChartBlobInfo3x
             Dim lBlobInfoRow As RSZW_BLOBINFO
             Dim lByteLen As Integer
             Dim lChartBLob As ChartBlobInfo3x
-            Dim lChartType As String
+            Dim lBlobID As String
             Dim lNewDataLine As RSZW_BLOBDATA
             Dim lIdx As Short
             Dim lLine4Prev As Integer
@@ -225,16 +225,16 @@ Public Class ChartBlobInfo3x
                         ' row would make every later blob read the wrong lines.
                         lChartBLob = GetNextChartBLob(lBlobInfoRow, itBlobData, lLine4Prev, lLineLen)
 
-                        lChartType = lBlobInfoRow.BLOBID
+                        lBlobID = lBlobInfoRow.BLOBID
                         If iTemplate Is Nothing Then
                             If Not iItem Is Nothing Then
-                                If iItem.TechName = lChartType Then
+                                If iItem.TechName = lBlobID Then
                                     SetChartBlob(iItem, lChartBLob)
                                 End If
                             End If
                         Else
                             Dim lNode As Xml.XmlElement
-                            lNode = iTemplate.FindItemTagByName(lChartType)
+                            lNode = iTemplate.FindItemTagByName(lBlobID)
                             If Not lNode Is Nothing Then
                                 SetChartBlob(lNode, lChartBLob)
                             End If
@@ -304,32 +304,32 @@ Public Class ChartBlobInfo3x
             GetNextChartBLob = lChartBLob
         End Function
 
-        Private Shared Sub SetChartBlob(ByVal cWebItem As WebLibItem, ByVal lChartBlob As ChartBlobInfo3x)
-            SetChartBlob(cWebItem.pNode, lChartBlob)
+        Private Shared Sub SetChartBlob(ByVal iWebItem As WebLibItem, ByVal iChartBlob As ChartBlobInfo3x)
+            SetChartBlob(iWebItem.pNode, iChartBlob)
         End Sub
 
         ''' <summary>
-        ''' Replaces any CHARTINFO iip child of aNode with a new iip element holding the byte
+        ''' Replaces any CHARTINFO iip child of iNode with a new iip element holding the byte
         ''' length and the encoded data.
         ''' </summary>
-        Private Shared Sub SetChartBlob(ByVal aNode As Xml.XmlElement, ByVal lChartBlob As ChartBlobInfo3x)
+        Private Shared Sub SetChartBlob(ByVal iNode As Xml.XmlElement, ByVal iChartBlob As ChartBlobInfo3x)
             Dim lNewNode As Xml.XmlElement, lVariantNode As Xml.XmlElement
             Try
                 ' Errors from removing an existing CHARTINFO child are ignored, so the new
                 ' child is still added.
-                aNode.RemoveChild(aNode.SelectSingleNode("bi:iip[@name='CHARTINFO']", BINamespaceManager.xmlnsmgr))
+                iNode.RemoveChild(iNode.SelectSingleNode("bi:iip[@name='CHARTINFO']", BINamespaceManager.xmlnsmgr))
             Catch ex As Exception
             End Try
 
-            lNewNode = aNode.OwnerDocument.CreateElement("bi", "iip", "http://xml.sap.com/2005/01/bi/wad/bisp")
+            lNewNode = iNode.OwnerDocument.CreateElement("bi", "iip", BINamespaceManager.biuri)
             ' A Nothing reference child makes InsertAfter place the new node first among
-            ' aNode's children.
-            aNode.InsertAfter(lNewNode, Nothing)
+            ' iNode's children.
+            iNode.InsertAfter(lNewNode, Nothing)
             lNewNode.SetAttribute("name", "CHARTINFO")
-            lNewNode.SetAttribute("datalen", lChartBlob.ByteLen.ToString)
+            lNewNode.SetAttribute("datalen", iChartBlob.ByteLen.ToString)
             ' A zero-length blob gets an empty data attribute instead of encoded bytes.
-            If lChartBlob.ByteLen > 0 Then
-                lNewNode.SetAttribute("data", EscapingServices.EncStringUTF7(lChartBlob.Data))
+            If iChartBlob.ByteLen > 0 Then
+                lNewNode.SetAttribute("data", EscapingServices.EncStringUTF7(iChartBlob.Data))
             Else
                 lNewNode.SetAttribute("data", "")
             End If

@@ -82,12 +82,12 @@ Public Class WADTextObjectKey
         Try
             ' Only the part after the last "|" is read, and a key without "|" is parsed whole.
             ' Example: "TEXT_1|3,4" gives row 3, column 4.
-            Dim lSplit() As String = iKey.Split(CChar("|"))
+            Dim lSplit() As String = iKey.Split("|"c)
             Dim lRowColStr As String = lSplit(lSplit.Length - 1)
-            Dim lRow As Integer = Integer.Parse(lRowColStr.Split(CChar(","))(0))
+            Dim lRow As Integer = Integer.Parse(lRowColStr.Split(","c)(0))
             ' A missing comma or a non-numeric part throws and lands in the catch. Parts after a
             ' second comma are ignored.
-            Dim lCol As Integer = Integer.Parse(lRowColStr.Split(CChar(","))(1))
+            Dim lCol As Integer = Integer.Parse(lRowColStr.Split(","c)(1))
             eRow = lRow
             eCol = lCol
             Return True

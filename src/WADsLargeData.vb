@@ -34,11 +34,11 @@ Public Class WADsLargeData
 
         Dim lParentToStartWith As XmlNode
         Dim lParentNode As XmlNode
-        Dim lRunningPage As XmlElement
-        lRunningPage = iXmlElement
+        Dim lRunningNode As XmlElement
+        lRunningNode = iXmlElement
         ' The document element has no parent element to climb to, so the loop is skipped and
         ' only the document is walked.
-        If lRunningPage Is iXmlElement.OwnerDocument.DocumentElement Then
+        If lRunningNode Is iXmlElement.OwnerDocument.DocumentElement Then
             lcontinue = False
             lParentToStartWith = Nothing
         End If
@@ -48,7 +48,7 @@ Public Class WADsLargeData
         ' node without a parent, the element sits in a detached subtree that the document walk
         ' never reaches, so that subtree root is walked first.
         Do While lcontinue
-            lParentNode = lRunningPage.ParentNode
+            lParentNode = lRunningNode.ParentNode
             If lParentNode IsNot Nothing Then
                 If iXmlElement.OwnerDocument.DocumentElement Is lParentNode Then
                     lcontinue = False
@@ -56,7 +56,7 @@ Public Class WADsLargeData
                 Else
                     lcontinue = True
                     If TypeOf lParentNode Is XmlElement Then
-                        lRunningPage = CType(lParentNode, XmlElement)
+                        lRunningNode = CType(lParentNode, XmlElement)
                     Else
                         ' A detached subtree under a document fragment is walked from the
                         ' fragment.
@@ -66,7 +66,7 @@ Public Class WADsLargeData
                 End If
             Else
                 lcontinue = False
-                lParentToStartWith = lRunningPage
+                lParentToStartWith = lRunningNode
             End If
         Loop
 
@@ -159,9 +159,9 @@ Public Class WADsLargeData
 
         Dim lParentToStartWith As XmlNode
         Dim lParentNode As XmlNode
-        Dim lRunningPage As XmlNode
-        lRunningPage = iXmlNode
-        If lRunningPage Is iXmlNode.OwnerDocument.DocumentElement Then
+        Dim lRunningNode As XmlNode
+        lRunningNode = iXmlNode
+        If lRunningNode Is iXmlNode.OwnerDocument.DocumentElement Then
             lcontinue = False
             lParentToStartWith = Nothing
         End If
@@ -170,18 +170,18 @@ Public Class WADsLargeData
         ' subtree whose top is, for example, a document fragment is therefore walked from that
         ' topmost node.
         Do While lcontinue
-            lParentNode = lRunningPage.ParentNode
+            lParentNode = lRunningNode.ParentNode
             If lParentNode IsNot Nothing Then
                 If iXmlNode.OwnerDocument.DocumentElement Is lParentNode Then
                     lcontinue = False
                     lParentToStartWith = Nothing
                 Else
                     lcontinue = True
-                    lRunningPage = lParentNode
+                    lRunningNode = lParentNode
                 End If
             Else
                 lcontinue = False
-                lParentToStartWith = lRunningPage
+                lParentToStartWith = lRunningNode
             End If
         Loop
 
@@ -425,14 +425,14 @@ Public Class WADsLargeData
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function getParamValueXMLContent(ByVal iParam As XmlElement, ByVal iNSURI As String) As String
-        Dim ltmp As String = Nothing
+        Dim lValue As String = Nothing
         If iParam.HasAttribute("value") Then
             ' A keyed value is resolved through the shared table; a key not in the table gives
             ' Nothing and ends as an empty result. Any other value is parsed as literal XML.
             If isKey(iParam.GetAttribute("value")) Then
-                ltmp = getLargeData(iParam.GetAttribute("value"))
+                lValue = getLargeData(iParam.GetAttribute("value"))
             Else
-                ltmp = iParam.GetAttribute("value")
+                lValue = iParam.GetAttribute("value")
             End If
 
             Dim lbexdoc As BExXMLDoc
@@ -441,8 +441,8 @@ Public Class WADsLargeData
             ' by the stored content.
             lbexdoc.XmlResolver = Nothing
             Try
-                If ltmp IsNot Nothing And ltmp <> "" Then
-                    lbexdoc.LoadXml(ltmp)
+                If lValue IsNot Nothing And lValue <> "" Then
+                    lbexdoc.LoadXml(lValue)
                 Else
                     Return ""
                 End If
@@ -452,7 +452,7 @@ Public Class WADsLargeData
                 Return lbexdoc.OuterXml
             Catch ex As Exception
                 Log.Push("Strange PArameter value in " & iParam.OuterXml() & vbCrLf _
-                    & " expected xml, got " & ltmp)
+                    & " expected xml, got " & lValue)
                 Return ""
             End Try
         End If
@@ -471,7 +471,7 @@ Public Class WADsLargeData
             End If
         Catch ex As Exception
             Log.Push("Strange PArameter value in " & iParam.OuterXml() & vbCrLf _
-                & " expected xml, got " & ltmp)
+                & " expected xml, got " & lValue)
             Return ""
         End Try
     End Function  ' getParamValueXMLContent

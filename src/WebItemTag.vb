@@ -216,7 +216,7 @@ Public Class WebItemTag
                 ' above keeps it from ending that literal. The freshly created default %NV%
                 ' gives //bi:data_provider[@name='%NV%'], which matches only a provider with
                 ' exactly that name. Only the first match in the whole document is used.
-                lDPNode = CType(rNameNode.OwnerDocument, System.Xml.XmlDocument).SelectSingleNode("//bi:data_provider[@name='" & lDPName & "']", BINamespaceManager.xmlnsmgr)
+                lDPNode = rNameNode.OwnerDocument.SelectSingleNode("//bi:data_provider[@name='" & lDPName & "']", BINamespaceManager.xmlnsmgr)
 
                 ' Association to an non existing dataprovider (e.g. after deletion, ... )
                 If lDPNode Is Nothing Then
@@ -230,14 +230,14 @@ Public Class WebItemTag
         Set(ByVal Value As IWebDataProvider)
             ' Nothing is stored as an empty value rather than removing the param.
             If (Value Is Nothing) Then
-                WADsBIXDoc.CreateOverwriteParamAttribute(CType(iItemNode, XmlNode), _
+                WADsBIXDoc.CreateOverwriteParamAttribute(iItemNode, _
                                                          "DATA_PROVIDER_REF", _
                                                          "value", _
                                                          String.Empty)
             Else
                 ' The getter matches this value against a provider's name attribute, so a
                 ' provider can be found again only when its ID equals that name.
-                WADsBIXDoc.CreateOverwriteParamAttribute(CType(iItemNode, XmlNode), _
+                WADsBIXDoc.CreateOverwriteParamAttribute(iItemNode, _
                                                          "DATA_PROVIDER_REF", _
                                                          "value", _
                                                          Value.ID)

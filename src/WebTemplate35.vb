@@ -21,7 +21,7 @@ Public Class WebTemplate35
     ''' <summary>
     ''' Starts as cNewTemplate (-5). Only cTabLayout (0) enables the property grid.
     ''' </summary>
-    Private mCurrentView As Integer = -5
+    Private mCurrentView As Integer = WADViewState.cNewTemplate
     Public Class WADViewState
         Public Const cRestoredTemplate As Integer = -4
         Public Const cNewTemplate As Integer = -5
@@ -96,13 +96,11 @@ Public Class WebTemplate35
     ''' Needs mTemplateState to be set, which the constructor does. Always returns True.
     ''' </summary>
     Public Function SetTemplateStateValidXML() As Boolean
-        Dim Rc As Boolean
         With mTemplateState
             .XMLValid = True
             .XMLAbout = False
         End With
-        Rc = True
-        Return Rc
+        Return True
     End Function
 
     Private mBEKnown As Boolean = False
@@ -284,31 +282,31 @@ Public Class WebTemplate35
     End Sub
 
     Private Sub SetChartBlob(ByVal iName As String, _
-                              ByVal lChartBlob As ChartBlobInfo3x)
+                              ByVal iChartBlob As ChartBlobInfo3x)
         If mChartBlobs.ContainsKey(iName) Then mChartBlobs.Remove(iName)
-        mChartBlobs.Add(iName, lChartBlob)
+        mChartBlobs.Add(iName, iChartBlob)
     End Sub
 
 
-    Private Shared Sub SetChartBlob(ByVal aNode As XmlElement, _
-                              ByVal lChartBlob As ChartBlobInfo3x)
+    Private Shared Sub SetChartBlob(ByVal iNode As XmlElement, _
+                              ByVal iChartBlob As ChartBlobInfo3x)
         Dim lNewCHI As XmlElement
         Try
             ' Any existing CHARTINFO child is removed first. The empty Catch lets the method
             ' go on when there is none to remove.
-            aNode.RemoveChild(aNode.SelectSingleNode("bi:iip[@name='CHARTINFO']", BINamespaceManager.xmlnsmgr))
+            iNode.RemoveChild(iNode.SelectSingleNode("bi:iip[@name='CHARTINFO']", BINamespaceManager.xmlnsmgr))
         Catch ex As Exception
 
         End Try
-        lNewCHI = aNode.OwnerDocument.CreateElement("bi", "iip", "http://xml.sap.com/2005/01/bi/wad/bisp")
-        ' A Nothing reference child makes InsertAfter put the new element first among aNode's
+        lNewCHI = iNode.OwnerDocument.CreateElement("bi", "iip", BINamespaceManager.biuri)
+        ' A Nothing reference child makes InsertAfter put the new element first among iNode's
         ' children.
-        aNode.InsertAfter(lNewCHI, Nothing)
+        iNode.InsertAfter(lNewCHI, Nothing)
         lNewCHI.SetAttribute("name", "CHARTINFO")
-        lNewCHI.SetAttribute("datalen", lChartBlob.ByteLen.ToString)
+        lNewCHI.SetAttribute("datalen", iChartBlob.ByteLen.ToString)
         ' A zero ByteLen writes data as an empty attribute instead of encoding Data.
-        If lChartBlob.ByteLen > 0 Then
-            lNewCHI.SetAttribute("data", EscapingServices.EncStringUTF7(lChartBlob.Data))
+        If iChartBlob.ByteLen > 0 Then
+            lNewCHI.SetAttribute("data", EscapingServices.EncStringUTF7(iChartBlob.Data))
         Else
             lNewCHI.SetAttribute("data", "")
         End If
@@ -360,22 +358,22 @@ Public Class WebTemplate35
                 ' iSample holds the original text only on the first call; recursive calls pass
                 ' "".
                 WADServices.WADsBIXDoc.SupersedeExtractedNamespaces(iNamespaces, iSample)
-                Dim lNS As String = lMat.Groups(1).Value
-                Dim rNS As String
+                Dim lPrefix As String = lMat.Groups(1).Value
+                Dim lNamespaceURI As String
                 ' A prefix missing from iNamespaces is bound to the bisp namespace.
-                If iNamespaces.ContainsKey(lNS) Then
-                    rNS = CType(iNamespaces(lNS), String)
-                Else : rNS = "http://xml.sap.com/2005/01/bi/wad/bisp"
+                If iNamespaces.ContainsKey(lPrefix) Then
+                    lNamespaceURI = CType(iNamespaces(lPrefix), String)
+                Else : lNamespaceURI = BINamespaceManager.biuri
                 End If
-                Log.Push("Replacing unknown Namespace " & lNS & " with " & rNS)
+                Log.Push("Replacing unknown Namespace " & lPrefix & " with " & lNamespaceURI)
                 ' This handles text with no XML declaration. For example, "<bi:x>" becomes
                 ' "<bi:x xmlns:bi=""…"" >". [^?] keeps this from matching a leading "<?xml
                 ' ...?>".
-                Dim lParsedString As String = Regex.Replace(aParsedString, "^\s*(<[^?][^>]+)>", "$1 xmlns:" & lNS & "=""" & rNS & """ >")
+                Dim lParsedString As String = Regex.Replace(aParsedString, "^\s*(<[^?][^>]+)>", "$1 xmlns:" & lPrefix & "=""" & lNamespaceURI & """ >")
                 ' This handles text that starts with an XML declaration; the namespace goes on
                 ' the element that follows it. At most one of the two replacements changes the
                 ' text.
-                lParsedString = Regex.Replace(lParsedString, "^\s*(<\?[^>]+\?>\s*<[^?][^>]+)>", "$1 xmlns:" & lNS & "=""" & rNS & """ >")
+                lParsedString = Regex.Replace(lParsedString, "^\s*(<\?[^>]+\?>\s*<[^?][^>]+)>", "$1 xmlns:" & lPrefix & "=""" & lNamespaceURI & """ >")
                 ' If neither pattern changed the text, retrying would fail the same way
                 ' forever, so the original exception is rethrown.
                 If lParsedString = aParsedString Then
@@ -446,10 +444,7 @@ Public Class WebTemplate35
         Optional ByVal iTechName As String = "",
         Optional ByVal iText As String = "") As WebTemplate35
 
-        Dim lRc As WebTemplate35
-        lRc = MakeNewTemplate(iAsFragment, iTechName, iText)
-
-        Return lRc
+        Return MakeNewTemplate(iAsFragment, iTechName, iText)
 
     End Function
 
